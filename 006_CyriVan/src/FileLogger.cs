@@ -1,0 +1,53 @@
+using System.Runtime.InteropServices;
+
+namespace CyriVan
+{
+    /// <summary>
+    /// Static facade over the native log state; every setter writes a shared field directly, so
+    /// changes apply to all callers at once.
+    /// </summary>
+    public class FileLogger
+    {
+        private FileLogger() { }
+
+        /// <summary>
+        /// Values are single bits, so types can be OR-ed into the mask passed to SetEntryTypeMask.
+        /// </summary>
+        public enum EntryTypes : int
+        {
+            UILayer = 0x0008,
+            Command = 0x0004,
+            Loop = 0x0002,
+            Error = 0x0001
+        }
+
+        /// <summary>
+        /// Marshalled as one byte so the bool crosses to native code unchanged.
+        /// </summary>
+        [return: MarshalAs(UnmanagedType.U1)]
+        public static bool CloseLog()
+        {
+    	    return Module1.ard();
+        }
+        public static void SetDetailLevel(uint _DetailLevel)
+        {
+    	    Module1.om = _DetailLevel;
+        }
+        public static void SetEntryTypeMask(uint _EntryTypeMask)
+        {
+    	    Module1.oo = _EntryTypeMask;
+        }
+        public static void SetEnabled([MarshalAs(UnmanagedType.U1)]bool _Enabled)
+        {
+    	    Module1.ol = _Enabled;
+        }
+        public static uint GetEntryCount()
+        {
+    	    return Module1.ok;
+        }
+        public static void SetDebugOutput([MarshalAs(UnmanagedType.U1)]bool EnableDebug)
+        {
+    	    Module1.oj = EnableDebug;
+        }
+    }
+}
