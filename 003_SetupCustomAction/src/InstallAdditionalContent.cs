@@ -32,7 +32,7 @@ namespace SetupCustomAction
         {
             if (string.IsNullOrEmpty(Folders.InstallerDirectory))
             {
-                throw new ArgumentNullException("The location of the MSI file was not set.", "installerDirectory");
+                throw new ArgumentNullException("installerDirectory", "The location of the MSI file was not set.");
             }
             StringBuilder errorMessage = new StringBuilder();
             XElement config = GetConfiguration(Folders.InstallerDirectory);
