@@ -9,7 +9,7 @@ namespace CyriVan {
   /// Root wrapper that owns the native store when created through the public constructor. Child
   /// wrappers returned by its properties borrow native objects that the store holds.
   /// </summary>
-  public class ConfigurationStore: IDisposable {
+  public partial class ConfigurationStore: IDisposable {
     internal unsafe CConfigurationStore *pStore;
     internal bool OwnCreate;
     internal unsafe ConfigurationStore(CConfigurationStore *_pStore) {

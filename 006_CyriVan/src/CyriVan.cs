@@ -211,6 +211,10 @@ namespace CyriVan
             {
                 return (Sensor.SensorBaseUnits)(*(int*)(((byte*)this.pSensor) + 0x10));
             }
+            set
+            {
+                *(int*)(((byte*)this.pSensor) + 0x10) = (int)value;
+            }
         }
 
         /// <summary>
@@ -237,6 +241,10 @@ namespace CyriVan
             {
                 return (Sensor.SensorIcons)(*(int*)(((byte*)this.pSensor) + 0x18));
             }
+            set
+            {
+                *(int*)(((byte*)this.pSensor) + 0x18) = (int)value;
+            }
         }
         
         /// <summary>
@@ -249,6 +257,10 @@ namespace CyriVan
             {
                 return *(int*)(((byte*)this.pSensor) + 0x70);
             }
+            set
+            {
+                *(int*)(((byte*)this.pSensor) + 0x70) = (int)value;
+            }
         }
 
         public unsafe int RayQualityIndex
@@ -256,6 +268,10 @@ namespace CyriVan
             get
             {
                 return *(int*)(((byte*)this.pSensor) + 0x6c);
+            }
+            set
+            {
+                *(int*)(((byte*)this.pSensor) + 0x6c) = (int)value;
             }
         }
         
@@ -265,6 +281,10 @@ namespace CyriVan
             get
             {
                 return *(int*)(((byte*)this.pSensor) + 0x68);
+            }
+            set
+            {
+                *(int*)(((byte*)this.pSensor) + 0x68) = (int)value;
             }
         }
 
@@ -279,6 +299,10 @@ namespace CyriVan
             {
                 return *(double*)(((byte*)this.pSensor) + 120);
             }
+            set
+            {
+                *(double*)(((byte*)this.pSensor) + 120) = value;
+            }
         }
       
         public unsafe double LimitTimeFilter
@@ -287,6 +311,10 @@ namespace CyriVan
             {
                 return *(double*)(((byte*)this.pSensor) + 144);
             }
+            set
+            {
+                *(double*)(((byte*)this.pSensor) + 144) = value;
+            }
         }
 
         public unsafe int LimitPulseWidth
@@ -294,6 +322,10 @@ namespace CyriVan
             get
             {
                 return *(int*)(((byte*)this.pSensor) + 136);
+            }
+            set
+            {
+                *(int*)(((byte*)this.pSensor) + 136) = (int)value;
             }
         }
 
@@ -308,6 +340,11 @@ namespace CyriVan
             {
                 return (*(((byte*)this.pSensor) + 0x98) != 0);
             }
+            [param: MarshalAs(UnmanagedType.U1)]
+            set
+            {
+                *((bool*)(((byte*)this.pSensor) + 0x98)) = value;
+            }
         }
         
         public unsafe double DisplayUnitFactor
@@ -316,6 +353,10 @@ namespace CyriVan
             {
                 return *(double*)(((byte*)this.pSensor) + 160);
             }
+            set
+            {
+                *(double*)(((byte*)this.pSensor) + 160) = value;
+            }
         }
 
         public unsafe double DisplayUnitAdditive
@@ -323,6 +364,10 @@ namespace CyriVan
             get
             {
                 return *(double*)(((byte*)this.pSensor) + 0xa8);
+            }
+            set
+            {
+                *(double*)(((byte*)this.pSensor) + 0xa8) = value;
             }
         }
 

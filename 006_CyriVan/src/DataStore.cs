@@ -6,7 +6,7 @@ namespace CyriVan
     /// Wraps a native CDataStore pointer; every property reads through it, so none may be used
     /// after ReleaseBuffer has set it to null.
     /// </summary>
-    public class DataStore
+    public partial class DataStore
     {
         internal unsafe CDataStore* pDataStore;
 

@@ -7,7 +7,7 @@ namespace CyriVan
   /// <summary>
   /// class to control a dose session and to receive data
   /// </summary>
-  public class DoseSession : IDisposable
+  public partial class DoseSession : IDisposable
   {
     /// <summary>
     /// This pointer is null after Dispose or finalization, and every property dereferences it
@@ -55,7 +55,7 @@ namespace CyriVan
     /// <summary>
     /// TriggerMode
     /// </summary>
-    public unsafe Measurement.TriggerModes TriggerMode { get { return (Measurement.TriggerModes)pNative->TriggerMode; } }
+    public unsafe Measurement.TriggerModes TriggerMode { get { return (Measurement.TriggerModes)pNative->TriggerMode; } set { CDoseSession.SetTriggerMode(pNative, (int)value); } }
     /// <summary>
     /// BackCompEnabled
     /// </summary>
@@ -63,11 +63,11 @@ namespace CyriVan
     /// <summary>
     /// SessionDataStore  (get only)
     /// </summary>
-    public unsafe DataStore SessionDataStore { get { return new DataStore((IntPtr)pNative->DataStore_result); } }
+    public unsafe DataStore SessionDataStore { get { return new DataStore(pNative->DataStore_result); } }
     /// <summary>
     /// MeasRingTimeSpan
     /// </summary>
-    public unsafe int MeasRingTimeSpan { get { return pNative->MeasRingTimeSpan; } }
+    public unsafe int MeasRingTimeSpan { get { return pNative->MeasRingTimeSpan; } set { pNative->MeasRingTimeSpan = value; } }
     /// <summary>
     /// LoopState
     /// </summary>
@@ -143,6 +143,7 @@ namespace CyriVan
       // The native value is cast without validation. There is no setter, so the filter can only be
       // read here.
       get { return (TimePostFilters)pNative->TimePostFilter; }
+      set { pNative->TimePostFilter = (uint)value; }
     }
     /// <summary>
     /// MaxMeasurementEndPendingTime
@@ -155,6 +156,7 @@ namespace CyriVan
         result = pNative->MaxMeasurementEndPendingTime;
         return result;
       }
+      set { pNative->MaxMeasurementEndPendingTime = value; }
     }
     /// <summary>
     /// EnableDynamicBCTrigger

@@ -6,7 +6,7 @@ namespace CyriVan
     /// Static facade over the native log state; every setter writes a shared field directly, so
     /// changes apply to all callers at once.
     /// </summary>
-    public class FileLogger
+    public partial class FileLogger
     {
         private FileLogger() { }
 
@@ -15,6 +15,7 @@ namespace CyriVan
         /// </summary>
         public enum EntryTypes : int
         {
+            Warning = 0x0010,
             UILayer = 0x0008,
             Command = 0x0004,
             Loop = 0x0002,

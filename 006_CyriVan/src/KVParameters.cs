@@ -219,10 +219,16 @@ namespace CyriVan {
       get {
         return new string(CKVParameters.GetName(pNative));
       }
+      set {
+        CKVParameters.SetName(pNative, value);
+      }
     }
     public unsafe string Description {
       get {
         return new string(CKVParameters.GetDesc(pNative));
+      }
+      set {
+        CKVParameters.SetDesc(pNative, value);
       }
     }
     public unsafe Modalities ModalityType {

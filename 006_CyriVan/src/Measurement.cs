@@ -8,7 +8,7 @@ namespace CyriVan
     /// Wrapper over a native CMeasurement. The constructor shown borrows the pointer (OwnCreate
     /// false), so disposing such an instance never frees the measurement.
     /// </summary>
-    public class Measurement : IDisposable
+    public partial class Measurement : IDisposable
     {
         #region embedded types and classes
         public enum TriggerModes

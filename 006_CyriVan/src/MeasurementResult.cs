@@ -8,7 +8,7 @@ namespace CyriVan
     /// Wrapper over a native CMeasurementResult. The pulse wrappers are made once in the
     /// constructor and point into its Pulses block.
     /// </summary>
-    public class MeasurementResult : IDisposable
+    public partial class MeasurementResult : IDisposable
     {
         #region embedded types and classes
         /// <summary>
@@ -93,7 +93,7 @@ namespace CyriVan
         /// Thin view into one pulse stored inside a native CMeasurementResult. It has no memory of
         /// its own and is valid only while that result lives.
         /// </summary>
-        public class PulseResult
+        public partial class PulseResult
         {
             internal unsafe CPulseResult* pNative;
             internal unsafe PulseResult(CPulseResult* _pNative)

@@ -8,7 +8,7 @@ namespace CyriVan
     /// Wraps a native CMeasurementResultList. When owned, the native Destroy runs before the block
     /// is freed.
     /// </summary>
-    public class MeasurementResultList : IDisposable
+    public partial class MeasurementResultList : IDisposable
     {
         #region embedded types and classes
         public enum CSVSeparations

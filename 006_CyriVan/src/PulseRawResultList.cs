@@ -8,7 +8,7 @@ namespace CyriVan
     /// Read-only view of the CPulseRawResultList held by a Measurement. It never frees native
     /// memory; disposal only drops the pointer.
     /// </summary>
-    public class PulseRawResultList : IDisposable
+    public partial class PulseRawResultList : IDisposable
     {
         internal unsafe CPulseRawResultList* pNative;
         internal bool OwnCreate;

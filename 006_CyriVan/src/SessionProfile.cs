@@ -9,7 +9,7 @@ namespace CyriVan {
   /// Wraps one native session profile. OwnCreate decides whether this wrapper destroys the native
   /// object; a borrowed profile stays owned by its native container.
   /// </summary>
-  public class SessionProfile: IDisposable {
+  public partial class SessionProfile: IDisposable {
     internal bool OwnCreate;
     internal unsafe CSessionProfile *pProfile;
     /// <summary>
@@ -193,25 +193,40 @@ namespace CyriVan {
       get {
         return pProfile->Intervall;
       }
+      set {
+        pProfile->Intervall = value;
+      }
     }
     public unsafe int ChannelCount {
       get {
         return pProfile->ChannelCount;
+      }
+      set {
+        pProfile->ChannelCount = value;
       }
     }
     public unsafe int MaxStoreTime {
       get {
         return pProfile->MaxStoreTime;
       }
+      set {
+        pProfile->MaxStoreTime = value;
+      }
     }
     public unsafe int DividentChIndex {
       get {
         return pProfile->DividentChIndex;
       }
+      set {
+        pProfile->DividentChIndex = value;
+      }
     }
     public unsafe int DivisorChIndex {
       get {
         return pProfile->DivisorChIndex;
+      }
+      set {
+        pProfile->DivisorChIndex = value;
       }
     }
     public unsafe double LimitMeas {
@@ -222,6 +237,9 @@ namespace CyriVan {
     public unsafe double TimePostFilterThreshold {
       get {
         return pProfile->TimePostFilterThreshold;
+      }
+      set {
+        pProfile->TimePostFilterThreshold = value;
       }
     }
     public unsafe int SensorChoiceCount {

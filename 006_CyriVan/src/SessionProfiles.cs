@@ -9,7 +9,7 @@ namespace CyriVan {
   /// Wraps the native collection of session profiles. Only an owned collection is destroyed by this
   /// wrapper.
   /// </summary>
-  public class SessionProfiles: IDisposable {
+  public partial class SessionProfiles: IDisposable {
     internal bool OwnCreate;
     internal unsafe CSessionProfiles *pProfiles;
     /// <summary>
