@@ -94,7 +94,7 @@ Public Class Connection : Implements System.IDisposable
         End If
 
         'just in case...
-        If _magicMax.GetOnlineState <> MagicMax.MMStates.Offline Then
+        If _magicMax.GetOnlineState <> MagicMax.MMStates.MMStateClosed Then
             ' A port left open is closed, and 300 ms pass, before it is opened again.
             _magicMax.PortClose()
             System.Threading.Thread.Sleep(300)
@@ -143,9 +143,9 @@ Public Class Connection : Implements System.IDisposable
 
             'Check for low-level errors
             Select Case CheckMagicMaxLowLevelErrors()
-                ' Only an error state of exactly 0 lets the connection go on. The two voltage
+                ' Only an error state of exactly 0 lets the connection go on. The voltage
                 ' errors and any other value stop here.
-                Case MagicMax.LowLevelErrors.LowVoltage, MagicMax.LowLevelErrors.HighVoltage
+                Case MagicMax.LowLevelErrors.Pwr3VError, MagicMax.LowLevelErrors.Pwr5VError, MagicMax.LowLevelErrors.HvError
                     mmState = State.States.CriticalLowLevelVoltage
                     Exit Try 'Critical
                 ' After the flash read, low-level errors raise exceptions, so failures in the
@@ -206,7 +206,7 @@ Public Class Connection : Implements System.IDisposable
         If mmState <> State.States.ConnectionEstablished Then
 
             'disconnect USB if needed
-            If _magicMax.GetOnlineState <> MagicMax.MMStates.Offline Then _magicMax.PortClose()
+            If _magicMax.GetOnlineState <> MagicMax.MMStates.MMStateClosed Then _magicMax.PortClose()
             ' The port is closed before the state is set, so a failed connect does not leave
             ' the port open.
             _parent.State.SetState(State.OnlineStates.Offline, State.ErrorLevels.Critical, mmState)
@@ -231,7 +231,7 @@ Public Class Connection : Implements System.IDisposable
         ' Nothing is done while not online or while a dose session is running. False tells the
         ' caller that nothing changed.
         If _parent.CurrentSession IsNot Nothing Then
-            If _parent.CurrentSession.SessionState <> DoseSession.SessionStates.NotRunning Then
+            If _parent.CurrentSession.SessionState <> DoseSession.SessionStates.SessionInit Then
                 Return False
             End If
         End If
@@ -346,7 +346,7 @@ Public Class Connection : Implements System.IDisposable
     ''' <remarks></remarks>
     Private Function CheckMagicMaxVersion() As Boolean
         'Read Firmware and Hardware-version
-        If _magicMax.GetOnlineState <> MagicMax.MMStates.Online Then Return False
+        If _magicMax.GetOnlineState <> MagicMax.MMStates.MMStateOpen Then Return False
 
         Dim ret As Integer
         Dim intFWMajor As Integer = 0
@@ -397,7 +397,7 @@ Public Class Connection : Implements System.IDisposable
     Private Function ConnectUsb() As Boolean
 
         'Already open?
-        If _magicMax.GetOnlineState = MagicMax.MMStates.Online Then Return True
+        If _magicMax.GetOnlineState = MagicMax.MMStates.MMStateOpen Then Return True
 
         'Try several times to open USB-Port
         Dim boolRes As Boolean = False
@@ -587,26 +587,26 @@ Public Class Connection : Implements System.IDisposable
             det.ConfigID = .ConfigID
             'ModuleType
             Select Case .ModuleType
-                Case CyriVan.ModuleInfo.ModuleTypes.DoseMeter
+                Case CyriVan.ModuleInfo.ModuleTypes.ModuleTypeDoseMeter
                     det.Type = Detector.DetectorTypes.DoseMeter
-                Case CyriVan.ModuleInfo.ModuleTypes.MultiMeter
+                Case CyriVan.ModuleInfo.ModuleTypes.ModuleTypeMultiMeter
                     det.Type = Detector.DetectorTypes.MultiMeter
-                Case CyriVan.ModuleInfo.ModuleTypes.kVMeter
+                Case CyriVan.ModuleInfo.ModuleTypes.ModuleTypekVMeter
                     det.Type = Detector.DetectorTypes.kVMeter
-                Case CyriVan.ModuleInfo.ModuleTypes.MammoMeter
+                Case CyriVan.ModuleInfo.ModuleTypes.ModuleTypeMammoMeter
                     det.Type = Detector.DetectorTypes.MammoMeter
-                Case CyriVan.ModuleInfo.ModuleTypes.RadMammo
+                Case CyriVan.ModuleInfo.ModuleTypes.ModuleTypeRadMammoMeter
                     det.Type = Detector.DetectorTypes.RadMammoMeter
                 Case Else
                     det.Type = Detector.DetectorTypes.Other
             End Select
 
             'RadFluAbility and MammoAbility
-            det.RadFluAbility = (.ModuleType = CyriVan.ModuleInfo.ModuleTypes.MultiMeter Or .ModuleType = CyriVan.ModuleInfo.ModuleTypes.RadMammo) _
+            det.RadFluAbility = (.ModuleType = CyriVan.ModuleInfo.ModuleTypes.ModuleTypeMultiMeter Or .ModuleType = CyriVan.ModuleInfo.ModuleTypes.ModuleTypeRadMammoMeter) _
                                 And _parent.ConfigStore.ConfigKVParameterList.Count > 0
             ' RadFlu needs a MultiMeter or RadMammo module, and Mammo needs a MammoMeter or
             ' RadMammo module. Both need at least one kV parameter set.
-            det.MammoAbility = (.ModuleType = CyriVan.ModuleInfo.ModuleTypes.MammoMeter Or .ModuleType = CyriVan.ModuleInfo.ModuleTypes.RadMammo) _
+            det.MammoAbility = (.ModuleType = CyriVan.ModuleInfo.ModuleTypes.ModuleTypeMammoMeter Or .ModuleType = CyriVan.ModuleInfo.ModuleTypes.ModuleTypeRadMammoMeter) _
                                And _parent.ConfigStore.ConfigKVParameterList.Count > 0
 
             'Check kV coefficient sets

@@ -294,13 +294,13 @@ Public Class Measure
         With profile0
             ' The clone is changed rather than the configured profile, so the stored
             ' configuration keeps its own settings.
-            .TimePostFilterMethod = SessionProfile.TimePostFilterMethods.PostMeasurement
+            .TimePostFilterMethod = SessionProfile.TimePostFilterMethods.PostFilterStandard
 
             .UseLinearizer = True
             .UseBackgroundCompensation = True
             .Intervall = _sampleInterval
             .MaxStoreTime = 300
-            .RateBaseTime = SessionProfile.RateBaseTimes.MaxProfileTime
+            .RateBaseTime = SessionProfile.RateBaseTimes.RateBaseTimeSecond
             .UseAutoStoreReset = True
             .UsePulseTrigger = True
             .UseSensorThresholds = False
@@ -335,7 +335,7 @@ Public Class Measure
             End With
 
             With profile0
-                .ChannelType(4) = SessionProfile.ChannelTypes.RadFluAndMammoChannel
+                .ChannelType(4) = SessionProfile.ChannelTypes.ChannelTypeDoseExternal
                 .SensorAssignment(4) = _externalSensors(0).InternalID
                 ' IndexOf returns -1 when the chosen calibration is not in that sensor's
                 ' Calibrations list.
@@ -363,7 +363,7 @@ Public Class Measure
             End With
         Else
             With profile0
-                .ChannelType(4) = SessionProfile.ChannelTypes.NoChannel
+                .ChannelType(4) = SessionProfile.ChannelTypes.ChannelTypeUnused
                 .ChannelCount = 4
                 .UseQuotient = False
             End With
@@ -409,7 +409,7 @@ Public Class Measure
         ' modalities 1.0.
         usableDeltaKV = 1.0
 
-        If _internalkVSet.ModalityType = KVParameters.Modalities.Diagnostic Then
+        If _internalkVSet.ModalityType = KVParameters.Modalities.RadFlu Then
             usableDeltaKV = 3.0
         End If
 
@@ -420,18 +420,18 @@ Public Class Measure
 
         Try
             'Start the session to establish the module session in the current context
-            sflags = DoseSession.SessionDebugFlags.Standard
+            sflags = DoseSession.SessionDebugFlags.NoFlags
             ' Any failure while building or configuring the session is treated as a failed
             ' start, including a failure in SetDebugSaveRawData.
             TmpSession = New DoseSession(_parent.MagicMax, cfg.ConfigModuleInfo, _
                                         profile0, _internalkVSet, _
                                         cfg.ConfigLinParameters, sflags)
             TmpSession.MeasRingTimeSpan = 300
-            TmpSession.ApplicationPriorityClass = DoseSession.PriorityClasses.MultimeterConnector
+            TmpSession.ApplicationPriorityClass = DoseSession.PriorityClasses.AboveNormalPriorityClass
 
             TmpSession.EnableTimeFilterOnPulsedMeasurements = True
-            TmpSession.RateCalculationBase = DoseSession.RateCalculationBases.Standard
-            TmpSession.TimePostFilter = DoseSession.TimePostFilters.PostScan
+            TmpSession.RateCalculationBase = DoseSession.RateCalculationBases.BaseTriggerDose
+            TmpSession.TimePostFilter = DoseSession.TimePostFilters.TimePostFilterDose
             TmpSession.MaxMeasurementEndPendingTime = usableDeltaKV
             If recordRawData Then
                 TmpSession.SetDebugSaveRawData(rawDataFileName)
@@ -469,7 +469,7 @@ Public Class Measure
         ' timeout the start still proceeds.
         Dim t0 As Integer = Environment.TickCount
 
-        Do While TmpSession.LoopState = DoseSession.LoopStates.None And (Environment.TickCount - t0) < 3500
+        Do While TmpSession.LoopState = DoseSession.LoopStates.LoopInactive And (Environment.TickCount - t0) < 3500
             Thread.Sleep(50)
         Loop
         MMTickCount = Environment.TickCount - t0
@@ -615,7 +615,7 @@ Public Class Measure
 
         ' The background-too-large bit is tested before the general nonzero check so that it
         ' gets its own state, CriticalBCTooHigh.
-        If (_parent.MagicMax.LastLowLevelErrorCode And CyriVan.MagicMax.LowLevelErrors.ErrorBCTooLarge) > 0 Then
+        If (_parent.MagicMax.LastLowLevelErrorCode And CyriVan.MagicMax.LowLevelErrors.BkgCompError) > 0 Then
             _parent.Connection.Disconnect()
             _parent.State.SetState(State.OnlineStates.Offline, State.ErrorLevels.Critical, State.States.CriticalBCTooHigh)
             Throw New MultiMeter.MultiMeterException("Background too high!")
@@ -691,6 +691,7 @@ Public Class Measure
         ' watchdog has been stopped.
         Thread.Sleep(200)
         StopWatchDogThread()
+        _parent.CurrentSession = Nothing
         If _parent.State IsNot Nothing Then
             _parent.State.SetState(State.OnlineStates.Online, State.ErrorLevels.OK, State.States.ConnectionEstablished)
         End If
@@ -773,7 +774,7 @@ Public Class Measure
         End If
 
         Dim ms0 As Integer = Environment.TickCount
-        Do While TmpSession.LoopState = DoseSession.LoopStates.None And (Environment.TickCount - ms0) < 3500
+        Do While TmpSession.LoopState = DoseSession.LoopStates.LoopInactive And (Environment.TickCount - ms0) < 3500
             Thread.Sleep(50)
         Loop
         Dim MMTickCount As Integer = Environment.TickCount - ms0
@@ -837,12 +838,12 @@ Public Class Measure
         Dim adjustedProfile As SessionProfile = srcProfile.Clone()
 
         With adjustedProfile
-            .TimePostFilterMethod = SessionProfile.TimePostFilterMethods.PostMeasurement
+            .TimePostFilterMethod = SessionProfile.TimePostFilterMethods.PostFilterStandard
             .UseLinearizer = True
             .UseBackgroundCompensation = True
             .Intervall = _sampleInterval
             .MaxStoreTime = 400
-            .RateBaseTime = SessionProfile.RateBaseTimes.MaxProfileTime
+            .RateBaseTime = SessionProfile.RateBaseTimes.RateBaseTimeSecond
             .UseAutoStoreReset = False
             .UsePulseTrigger = True
             .UseSensorThresholds = False
@@ -852,7 +853,7 @@ Public Class Measure
         End With
         If _externalSensors.Count > 0 Then
             With adjustedProfile
-                .ChannelType(4) = SessionProfile.ChannelTypes.RadFluAndMammoChannel
+                .ChannelType(4) = SessionProfile.ChannelTypes.ChannelTypeDoseExternal
                 .SensorAssignment(4) = _externalSensors(0).InternalID
                 .RayQualityIndex(4) = _externalSensors(0).Calibrations.IndexOf(_externalSensorsCalibration(0))
                 .ChannelCount = 5
@@ -863,7 +864,7 @@ Public Class Measure
             End With
         Else
             With adjustedProfile
-                .ChannelType(4) = SessionProfile.ChannelTypes.NoChannel
+                .ChannelType(4) = SessionProfile.ChannelTypes.ChannelTypeUnused
                 .UseQuotient = False
             End With
 
@@ -925,16 +926,16 @@ Public Class Measure
 
         Try
             'Start the session to establish the module session in the current context
-            Dim sflags As DoseSession.SessionDebugFlags = DoseSession.SessionDebugFlags.Standard
+            Dim sflags As DoseSession.SessionDebugFlags = DoseSession.SessionDebugFlags.NoFlags
             TmpSession = New DoseSession(_parent.MagicMax, _parent.ConfigStore.ConfigModuleInfo, _
                                         profile, _internalkVSet, _
                                         _parent.ConfigStore.ConfigLinParameters, sflags)
             TmpSession.MeasRingTimeSpan = 300
-            TmpSession.ApplicationPriorityClass = DoseSession.PriorityClasses.MultimeterConnector
+            TmpSession.ApplicationPriorityClass = DoseSession.PriorityClasses.AboveNormalPriorityClass
 
             TmpSession.EnableTimeFilterOnPulsedMeasurements = True
-            TmpSession.RateCalculationBase = DoseSession.RateCalculationBases.Standard
-            TmpSession.TimePostFilter = DoseSession.TimePostFilters.PostScan
+            TmpSession.RateCalculationBase = DoseSession.RateCalculationBases.BaseTriggerDose
+            TmpSession.TimePostFilter = DoseSession.TimePostFilters.TimePostFilterDose
             Return TmpSession
 
         Catch ex As Exception
@@ -998,8 +999,8 @@ Public Class Measure
             If _parent.CurrentSession Is Nothing Then Throw New MultiMeter.MultiMeterException("state error")
 
             Try
-                Dim tmode As CyriVan.Measurement.TriggerModes = CyriVan.Measurement.TriggerModes.Triggered
-                If value = TriggerModes.FreeRun Then tmode = CyriVan.Measurement.TriggerModes.FreeRun
+                Dim tmode As CyriVan.Measurement.TriggerModes = CyriVan.Measurement.TriggerModes.TriggerActive
+                If value = TriggerModes.FreeRun Then tmode = CyriVan.Measurement.TriggerModes.TriggerFreeRun
                 _parent.CurrentSession.TriggerMode = tmode
                 _triggerMode = value
             Catch ex As Exception
@@ -1030,7 +1031,7 @@ Public Class Measure
         ' The guard tests State.Measuring, not _active. A set can therefore be changed during
         ' an active session while the state is ReadyToMeasure, and it is then pushed to the
         ' session below.
-        If _parent.State.CurrentState = State.States.Measuring Then
+        If _parent.State.State = State.States.Measuring Then
             Throw New MultiMeter.MultiMeterException("kV coefficient can not be set while measuring.")
         End If
 
@@ -1113,8 +1114,8 @@ Public Class Measure
             If _parent.CurrentSession Is Nothing Then Exit Sub
 
             'check whether loop is stopped:
-            If TmpSession.SessionState = DoseSession.SessionStates.Stopped And _
-               TmpSession.LoopState = DoseSession.LoopStates.None Then
+            If TmpSession.SessionState = DoseSession.SessionStates.SessionStop And _
+               TmpSession.LoopState = DoseSession.LoopStates.LoopInactive Then
                 ' A session that is stopped with an idle loop, without StopMeasuring, is
                 ' treated as a failure. The connection is dropped, state goes Offline,
                 ' MeasurementLoopFailure is raised and the thread ends.
@@ -1133,7 +1134,7 @@ Public Class Measure
             ' pass.
             Dim changeFlags As CyriVan.MeasurementResult.RequestStates = collMeas.Update()
 
-            If changeFlags <> CyriVan.MeasurementResult.RequestStates.None Then
+            If changeFlags <> CyriVan.MeasurementResult.RequestStates.ReqNone Then
 
                 Dim currentResult As MeasurementResult = collMeas.Current
                 currentMeasurementIndex = currentResult.Index
@@ -1190,7 +1191,7 @@ Public Class Measure
                 Lastindex = currentMeasurementIndex
 
 
-                Dim measNoChange As Boolean = (changeFlags = CyriVan.MeasurementResult.RequestStates.NoChange)
+                Dim measNoChange As Boolean = (changeFlags = CyriVan.MeasurementResult.RequestStates.ReqClosed)
                 If measNoChange = False Then
 
                     Dim cmo As MeasurementMap = Nothing
@@ -1235,7 +1236,7 @@ Public Class Measure
 
                     ' Update is raised only for changes reported as Updated and only until
                     ' Finished has been raised.
-                    If changeFlags = CyriVan.MeasurementResult.RequestStates.Updated And cmo.EventClosedFired = False Then
+                    If changeFlags = CyriVan.MeasurementResult.RequestStates.ReqCurrent And cmo.EventClosedFired = False Then
                         RaiseEvent MeasurementUpdate(Me, _currentMeasurement)
                     End If
 

@@ -63,22 +63,22 @@ Friend Class MeasurementConverter
         ' the IDs from the raw measurement, cast directly, so their numeric values must match
         ' AnodeFilterID.
         If OutMeas.ModalityType = MultiMeterConnector.Measurement.Modality.RadFlu Then
-            OutMeas.AnodeMaterial = CyriVan.kVCoefficientSet.AnodeFilterID.Unknown
-            OutMeas.FilterMaterial = CyriVan.kVCoefficientSet.AnodeFilterID.Al
+            OutMeas.AnodeMaterial = MultiMeterConnector.kVCoefficientSet.AnodeFilterID.Unknown
+            OutMeas.FilterMaterial = MultiMeterConnector.kVCoefficientSet.AnodeFilterID.Al
         Else
-            OutMeas.AnodeMaterial = CType(lMeas.AnodeID, CyriVan.kVCoefficientSet.AnodeFilterID)
-            OutMeas.FilterMaterial = CType(lMeas.FilterID, CyriVan.kVCoefficientSet.AnodeFilterID)
+            OutMeas.AnodeMaterial = CType(lMeas.AnodeID, MultiMeterConnector.kVCoefficientSet.AnodeFilterID)
+            OutMeas.FilterMaterial = CType(lMeas.FilterID, MultiMeterConnector.kVCoefficientSet.AnodeFilterID)
         End If
         ' Any other trigger mode leaves OutMeas.TriggerMode unchanged.
-        If lMeas.TriggerMode = CyriVan.Measurement.TriggerModes.Triggered Then
+        If lMeas.TriggerMode = CyriVan.Measurement.TriggerModes.TriggerActive Then
             OutMeas.TriggerMode = MultiMeterConnector.Measurement.TriggerModes.Triggered
         End If
-        If lMeas.TriggerMode = CyriVan.Measurement.TriggerModes.FreeRun Then
+        If lMeas.TriggerMode = CyriVan.Measurement.TriggerModes.TriggerFreeRun Then
             OutMeas.TriggerMode = MultiMeterConnector.Measurement.TriggerModes.FreeRun
         End If
 
         ConvertTimeDetail(InMeas.StartTime, OutMeas.StartTime)
-        ConvertTimeDetail(InMeas.FinalDuration.BaseUnitValue, OutMeas.Duration)
+        ConvertTimeDetail(InMeas.FilteredDuration.BaseUnitValue, OutMeas.Duration)
         ' Channel 3 is the internal sensor and 4 the first external one, the same numbering as
         ' the dose channel map.
         ConvertChannelResults(3, InMeas, OutMeas.InternalDoseChannel)
@@ -214,10 +214,9 @@ Friend Class MeasurementConverter
             .Active = InResult.Active
             .Changed = InResult.Changed
             Select Case InResult.RangeValidity
-                ' Ranging counts as valid; the caller's IsValid can only turn validity off,
-                ' never on.
-                Case CyriVan.MeasurementResult.ResultValueSet.RangeValidities.Valid, _
-                     CyriVan.MeasurementResult.ResultValueSet.RangeValidities.Ranging
+                ' Only a value within range counts as valid; the caller's IsValid can only turn
+                ' validity off, never on.
+                Case CyriVan.MeasurementResult.ResultValueSet.RangeValidities.RangeWithin
                     .IsValid = True
                 Case Else
                     .IsValid = False
@@ -326,8 +325,8 @@ Friend Class MeasurementConverter
             'Average
             With .Average
                 ConvertDetailResultSet(InMeas.TypicalPulse.Dose(ChIndex), .Dose, True, True, 0)
-                ConvertDetailResultSet(InMeas.AveragePulse.DoseRate(ChIndex), .Rate, True, False, .Dose.SignificantDigitCount)
-                .PulseIndex = InMeas.AveragePulse.PulseIndex
+                ConvertDetailResultSet(InMeas.TypicalPulse.DoseRate(ChIndex), .Rate, True, False, .Dose.SignificantDigitCount)
+                .PulseIndex = InMeas.TypicalPulse.PulseIndex
             End With
             'MinWidth
             With .MinWidth
@@ -738,7 +737,7 @@ Friend Class MeasurementConverter
 
         'in the no detection case we only want to check for technique and filter,
         '  thus having a mammox with no valid wave should set the channels to valid
-        If doseCorrectionLevel = CyriVan.KVParameters.DoseCorrectionLevels.noDetection Then
+        If doseCorrectionLevel = CyriVan.KVParameters.DoseCorrectionLevels.OnAndDisablekV Then
             Return True
         End If
 

@@ -357,33 +357,33 @@ Public Class MeasurementConverter
     ''' </summary>
     Public Shared Function ConvertWave(ByVal SrcWave As MultiMeterConnector.Waveform) As Wave
         Dim w As New Wave
-        ' User waveforms map to ScopeVolt and ScopeWave on either channel.
+        ' Scope waveforms map to ScopeVolt and ScopeWave on either channel.
         Select Case SrcWave.WaveformType
             Case MultiMeterConnector.Waveform.WaveformTypes.DoseRate
                 w.SourceBaseUnit = MeasurementItem.BaseUnits.Gray
             Case MultiMeterConnector.Waveform.WaveformTypes.kV
                 w.SourceBaseUnit = MeasurementItem.BaseUnits.Volt
-            Case MultiMeterConnector.Waveform.WaveformTypes.User
+            Case MultiMeterConnector.Waveform.WaveformTypes.Scope
                 w.SourceBaseUnit = MeasurementItem.BaseUnits.ScopeVolt
         End Select
 
         Select Case SrcWave.SourceChannel
-            Case MultiMeterConnector.Waveform.SourceChannels.Main
+            Case MultiMeterConnector.Waveform.SourceChannels.Multi
                 Select Case SrcWave.WaveformType
                     Case MultiMeterConnector.Waveform.WaveformTypes.DoseRate
                         w.SourceItemType = Measurement.ItemTypes.InternalDoseRateWave
                     Case MultiMeterConnector.Waveform.WaveformTypes.kV
                         w.SourceItemType = Measurement.ItemTypes.InternalkVWave
-                    Case MultiMeterConnector.Waveform.WaveformTypes.User
+                    Case MultiMeterConnector.Waveform.WaveformTypes.Scope
                         w.SourceItemType = Measurement.ItemTypes.ScopeWave
                 End Select
-            Case MultiMeterConnector.Waveform.SourceChannels.Optional1
+            Case MultiMeterConnector.Waveform.SourceChannels.External1
                 Select Case SrcWave.WaveformType
                     Case MultiMeterConnector.Waveform.WaveformTypes.DoseRate
                         w.SourceItemType = Measurement.ItemTypes.ExternalDoseRateWave
                     Case MultiMeterConnector.Waveform.WaveformTypes.kV
                         w.SourceItemType = Measurement.ItemTypes.ExternalkVWave
-                    Case MultiMeterConnector.Waveform.WaveformTypes.User
+                    Case MultiMeterConnector.Waveform.WaveformTypes.Scope
                         w.SourceItemType = Measurement.ItemTypes.ScopeWave
                 End Select
             Case Else
@@ -396,7 +396,7 @@ Public Class MeasurementConverter
         w.MinValue = SrcWave.ValueMin
         w.MaxValue = SrcWave.ValueMax
         w.SampleInterval = SrcWave.SampleInterval
-        w.Data = SrcWave.WaveArray
+        w.w = SrcWave.WaveArray
 
         Return w
     End Function
@@ -510,7 +510,7 @@ Public Class MeasurementConverter
                         Case MultiMeterConnector.Detector.DetectorTypes.kVMeter : .Type = MeasurementConfiguration.DetectorInfo.DetectorTypes.kVMeter
                         Case MultiMeterConnector.Detector.DetectorTypes.MammoMeter : .Type = MeasurementConfiguration.DetectorInfo.DetectorTypes.MammoMeter
                         Case MultiMeterConnector.Detector.DetectorTypes.MultiMeter : .Type = MeasurementConfiguration.DetectorInfo.DetectorTypes.MultiMeter
-                        Case MultiMeterConnector.Detector.DetectorTypes.OEMMeter : .Type = MeasurementConfiguration.DetectorInfo.DetectorTypes.OEMMeter
+                        Case MultiMeterConnector.Detector.DetectorTypes.Other : .Type = MeasurementConfiguration.DetectorInfo.DetectorTypes.OEMMeter
                         Case MultiMeterConnector.Detector.DetectorTypes.RadMammometer : .Type = MeasurementConfiguration.DetectorInfo.DetectorTypes.RadMammoMeter
                     End Select
                 End With

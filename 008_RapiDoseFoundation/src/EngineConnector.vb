@@ -278,7 +278,7 @@ Public Class EngineConnector
     Private Sub _engine_Connected(connectedEngine As IRapiDoseEngine) Handles _engine.Connected
         ' Only a MultiMeterEngine carries sensor channels. Any other engine leaves the sensor
         ' lists untouched.
-        If (connectedEngine.GetType() Is GetType(MultimeterEngine.MultiMeterEngine)) Then
+        If (connectedEngine.GetType() Is GetType(MultiMeterEngine)) Then
             ' set initial channels here where the device is found so we can store the current
             ' calibrations and channels. The external channel must also hold the hidden channel
             ' in case changes are needed to be disposed of
@@ -292,9 +292,9 @@ Public Class EngineConnector
             End If
 
             ' store the channels and calibrations currently known by the device
-            For Each sen In CType(connectedEngine, MultimeterEngine.MultiMeterEngine).MultiMeter.Configuration.Sensors
-                ' Only visible temperature sensors become selectable external channels.
-                If (sen.SensorType = CyriVan.Sensor.SensorTypes.Temperature And Not sen.Hidden) Then
+            For Each sen In CType(connectedEngine, MultiMeterEngine).MultiMeter.Configuration.Sensors
+                ' Only visible optional sensors become selectable external channels.
+                If (sen.SensorType = CyriVan.Sensor.SensorTypes.SensorTypeOptional And Not sen.Hidden) Then
                     SensorInfoExternalChannels.Add(sen)
                     ' A calibration is stored once per serial. Reconnecting never overwrites a
                     ' calibration kept from an earlier connection.
@@ -366,6 +366,8 @@ Public Class EngineConnector
     End Sub
 
     Private Sub _engine_NewMeasurement(ByVal MyMeasurement As Measurement) Handles _engine.NewMeasurement
+        ' Numbered by its place in the session, so the list, wave view and export can tell it apart.
+        MyMeasurement.Index.Init(_myMeasurementSession.Items.Count + 1, MeasurementItem.BaseUnits.None, 0, False, True, True)
         _myMeasurementSession.Items.Add(MyMeasurement)
 
         ' Raised after the add, so listeners already find the measurement in the session.

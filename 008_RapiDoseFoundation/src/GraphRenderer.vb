@@ -110,7 +110,7 @@ Public Class GraphRenderer
             ' Any failure, including the case where no view window exists yet, gives "-" as the
             ' label.
             Try
-                Return MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, _viewWindow.EndTime, MeasurementItem.BaseUnits.Second, ErrorValueSet.ErrorValueSets.NoError, False, True, True), Format)
+                Return MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, _viewWindow.EndTime, MeasurementItem.BaseUnits.Second, Measurement.ErrorValueSet.ErrorValueSets.NoError, False, True, True), Format)
             Catch ex As Exception
                 Dim localresult As New FormattedMeasurementItem
                 localresult.ItemType = Measurement.ItemTypes.None
@@ -130,7 +130,7 @@ Public Class GraphRenderer
                 Format.ScalingType = MeasurementItemFormat.ScalingTypes.Fix
             End If
             Try
-                Return MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, _viewWindow.StartTime, MeasurementItem.BaseUnits.Second, ErrorValueSet.ErrorValueSets.NoError, False, True, True), Format)
+                Return MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, _viewWindow.StartTime, MeasurementItem.BaseUnits.Second, Measurement.ErrorValueSet.ErrorValueSets.NoError, False, True, True), Format)
             Catch ex As Exception
                 Dim localresult As New FormattedMeasurementItem
                 localresult.ItemType = Measurement.ItemTypes.None

@@ -191,7 +191,7 @@ Public Class MeasurementFormatter
     ''' </summary>
     ''' <param name="Value">The MeasurementItem to be formatted</param>
     ''' <param name="ItemFormat">The MeasurementItemFormat specifying the formatting of a MeasurementItem</param>
-    Public Shared Function Format(ByVal Value As MeasurementItem, ByVal ItemFormat As MeasurementItemFormat, ByVal measurement As Measurement) As FormattedMeasurementItem
+    Public Shared Function Format(ByVal Value As MeasurementItem, ByVal ItemFormat As MeasurementItemFormat, Optional ByVal measurement As Measurement = Nothing) As FormattedMeasurementItem
 
         Dim myFormattedMeasurementItem As New FormattedMeasurementItem
         If ItemFormat IsNot Nothing Then myFormattedMeasurementItem.ItemType = ItemFormat.ItemType

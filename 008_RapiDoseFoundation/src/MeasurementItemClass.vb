@@ -74,6 +74,15 @@ Public Class MeasurementItem
         Me.Value = Value
     End Sub
 
+    ''' <summary>
+    ''' A value in its base unit, for formatting; flags stay at their defaults.
+    ''' </summary>
+    Public Sub New(ByVal MyItemType As Measurement.ItemTypes, ByVal Value As Object, ByVal BaseUnit As BaseUnits, Optional ByVal SignificantDigitCount As Integer = 0)
+        Me.New(MyItemType, Value)
+        Me.BaseUnit = BaseUnit
+        Me.SignificantDigitCount = SignificantDigitCount
+    End Sub
+
     Public Sub New(ByVal MyItemType As Measurement.ItemTypes, _
                    ByVal Value As Object, _
                    ByVal BaseUnit As BaseUnits, _

@@ -173,6 +173,13 @@ Public Class MeasurementItemFormat
         _itemType = MyType
     End Sub
 
+    ''' <summary>
+    ''' A format with no parent, for no item type (axis and scale labels).
+    ''' </summary>
+    Public Sub New()
+        Me.New(Nothing, Measurement.ItemTypes.None)
+    End Sub
+
     Public Shared Function CreateTextPairFormat(ByVal parent As MeasurementFormat, ByVal MyType As Measurement.ItemTypes, ByVal MyTrueText As String, ByVal MyFalseText As String) As MeasurementItemFormat
         Dim re As New MeasurementItemFormat(parent, MyType)
         With re

@@ -298,7 +298,7 @@ Public Class MeasurementSession
             Dim tempList As MeasurementSession
             Try
 
-                FileLogger.Write2Log(FileLogger.EntryTypes.Message, 0, "MeasurementSession.ToXml", "We are serializing a session.")
+                FileLogger.Write2Log(FileLogger.EntryTypes.UILayer, 0, "MeasurementSession.ToXml", "We are serializing a session.")
                 ' MemberwiseClone is shallow, so the clone shares this session's Items list.
                 tempList = CType(Clone(), MeasurementSession)
                 stream = New StreamWriter(Filename)

@@ -31,12 +31,12 @@ Namespace kVLicenseData
             ' Both Anode and Filter must be non-zero for the mammography path; if either is 0 the
             ' set uses normal mode with the traditional PPV method.
             If Anode <> 0 And Filter <> 0 Then
-                returnClass.ModalityType = KVParameters.Modalities.MammoMeter
+                returnClass.ModalityType = KVParameters.Modalities.Mammo
                 ' force HvlQualit method
-                returnClass.PPVMethod = KVParameters.PPVMethods.PPVHvl
+                returnClass.PPVMethod = KVParameters.PPVMethods.PPVMammo
             Else
-                returnClass.ModalityType = KVParameters.Modalities.Normal
-                returnClass.PPVMethod = KVParameters.PPVMethods.Traditional
+                returnClass.ModalityType = KVParameters.Modalities.RadFlu
+                returnClass.PPVMethod = KVParameters.PPVMethods.PPVStandard
             End If
 
             returnClass.Description = simple.Comment
