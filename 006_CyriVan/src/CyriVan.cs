@@ -98,6 +98,7 @@ namespace CyriVan
 
         public enum SensorTypes
         {
+            SensorTypeIR = 4,
             SensorTypeDummy = 3,
             SensorTypeOptional = 2,
             SensorTypeMulti = 1,

@@ -35,7 +35,7 @@ Partial Public Class About
         ' Opens the URI with the shell's default handler. Handled is then set so the hyperlink
         ' does no navigation of its own.
         Dim pro As New ProcessStartInfo(navigateUri)
-        Diagnostics.Process.Start(pro)
+        System.Diagnostics.Process.Start(pro)
         e.Handled = True
     End Sub
 

@@ -12,7 +12,7 @@ Public Class ChangeUserSetData
   ''' Shared with the caller, so every edit reaches the caller's measurement at once, even before
   ''' OK.
   ''' </summary>
-  Private _measurement As Measurement  ''' Referenz auf Messobject
+  Private _measurement As RapiDoseFoundation.Measurement  ''' Referenz auf Messobject
   Private _orgKv As MeasurementItem = Nothing
   Private _orgMa As MeasurementItem = Nothing
   Private _orgMas As MeasurementItem = Nothing
@@ -156,7 +156,6 @@ Public Class ChangeUserSetData
     _measurement = Measurement
     LayoutRoot.DataContext = Me
     CheckBoxDefaultValues.IsChecked = My.Settings.ApplicationSettings.Item("List_UserSetDataIsDefaultForNew").Value
-    CheckBoxDefaultValues.IsChecked = My.Settings.UserSetData_UseForNew
     TextBoxKv.Focus()
   End Sub
 
@@ -211,10 +210,10 @@ Public Class ChangeUserSetData
   End Sub
 
   Private Sub ButtonOk_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-    My.Settings.UserSetData_UseForNew = CheckBoxDefaultValues.IsChecked
+    My.Settings.ApplicationSettings.Item("List_UserSetDataIsDefaultForNew").Value = CheckBoxDefaultValues.IsChecked
     ' Defaults are written only when the box is checked. Otherwise the stored defaults stay as
     ' they were.
-    If My.Settings.UserSetData_UseForNew = True Then
+    If CheckBoxDefaultValues.IsChecked = True Then
       My.Settings.UserSetData_kV = _measurement.UserSetkV.Value
       My.Settings.UserSetData_Location = _measurement.UserLocation.Value
       My.Settings.UserSetData_mA = _measurement.UserSetmA.Value

@@ -216,8 +216,6 @@ Public Class EditDisplayProfileWindow
         ' This call is required by the designer.
         InitializeComponent()
 
-        LayoutRoot.DataContext = Me
-
         ComboBoxColumns.Items.Clear()
         ComboBoxRows.Items.Clear()
         ' Limits the grid to 1 to 5 rows and columns, so at most 25 cells.
@@ -230,41 +228,42 @@ Public Class EditDisplayProfileWindow
         ' Builds the choices once, in enum order, leaving out the listed types.
         For Each item In [Enum].GetValues(GetType(RapiDoseFoundation.Measurement.ItemTypes))
             If Not (
-            item = Measurement.ItemTypes.Comment OrElse
-            item = Measurement.ItemTypes.S_ESD OrElse
-            item = Measurement.ItemTypes.C2 OrElse
-            item = Measurement.ItemTypes.BatteryControl OrElse
-            item = Measurement.ItemTypes.LAST_Custom OrElse
-            item = Measurement.ItemTypes.AvgCountRate OrElse
-            item = Measurement.ItemTypes.StartTime OrElse
-            item = Measurement.ItemTypes.AudioThreshold OrElse
-            item = Measurement.ItemTypes.AudioChoice OrElse
-            item = Measurement.ItemTypes.AudioRange OrElse
-            item = Measurement.ItemTypes.AlarmThreshold OrElse
-            item = Measurement.ItemTypes.AudioValue OrElse
-            item = Measurement.ItemTypes.Elements OrElse
-            item = Measurement.ItemTypes.HV OrElse
-            item = Measurement.ItemTypes.ProbeDetector OrElse
-            item = Measurement.ItemTypes.SPECTRW_AMBIENT_REP_RATE OrElse
-            item = Measurement.ItemTypes.LastAmbientReportRateLength OrElse
-            item = Measurement.ItemTypes.ProbeDetector OrElse
-            item = Measurement.ItemTypes.SPECTRW_ACQ_TIME OrElse
-            item = Measurement.ItemTypes.Range OrElse
-            item = Measurement.ItemTypes.LastSpectrometerWriteMode OrElse
-            item = Measurement.ItemTypes.LastSpectrometerWriteAcquisitionTime OrElse
-            item = Measurement.ItemTypes.ChargeTime OrElse
-            item = Measurement.ItemTypes.Averaging OrElse
-            item = Measurement.ItemTypes.DedicatedNeutronChannelSpectrum_CPS OrElse
-            item = Measurement.ItemTypes.BackgroundCorrectionRate OrElse
-            item = Measurement.ItemTypes.NeutronChannelBackgroundCPS OrElse
-            item = Measurement.ItemTypes.NetNeutronChRate OrElse
-            item = Measurement.ItemTypes.ParameterReport) Then
-                _comboboxItemsList.Add(New ItemTypeObject(CType(item, Measurement.ItemTypes)))
+            item = RapiDoseFoundation.Measurement.ItemTypes.Comment OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.S_ESD OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.C2 OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.BatteryControl OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.LAST_Custom OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.AvgCountRate OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.StartTime OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.AudioThreshold OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.AudioChoice OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.AudioRange OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.AlarmThreshold OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.AudioValue OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.Elements OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.HV OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.ProbeDetector OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.SPECTRW_AMBIENT_REP_RATE OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.LastAmbientReportRateLength OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.ProbeDetector OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.SPECTRW_ACQ_TIME OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.Range OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.LastSpectrometerWriteMode OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.LastSpectrometerWriteAcquisitionTime OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.ChargeTime OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.Averaging OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.DedicatedNeutronChannelSpectrum_CPS OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.BackgroundCorrectionRate OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.NeutronChannelBackgroundCPS OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.NetNeutronChRate OrElse
+            item = RapiDoseFoundation.Measurement.ItemTypes.ParameterReport) Then
+                _comboboxItemsList.Add(New ItemTypeObject(CType(item, RapiDoseFoundation.Measurement.ItemTypes)))
             End If
         Next
 
         ' Cancel therefore leaves the caller's profile untouched.
         _displayProfile = DisplayProfile.Clone        'Creates a deep copy for editing
+        LayoutRoot.DataContext = Me
         ' The grid is built on the first tick, after the constructor has returned, not inside it.
         _timer.Interval = 1
         _timer.Start()

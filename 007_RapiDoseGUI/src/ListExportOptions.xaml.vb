@@ -80,167 +80,167 @@ Public Class ListExportOptions
             .Predefined = True
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.Label
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.Label
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.Date
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.StartTime
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.DoseOUT_uGy
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseOUT_uGy
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.DAP_nGyM2
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DAP_nGyM2
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.DoseIN_uGy
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseIN_uGy
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.SystemSerial
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DetectorSerial
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PSDSerial
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PSDSerial
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.Modality
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.ModalityType
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.KermaRateMax_IN_ugy_s
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.KermaRateMax_IN_ugy_s
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.KermaRateMax_OUT_ugy_s
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.KermaRateMax_OUT_ugy_s
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.XRayTubuCurrent
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.XRayTubuCurrent
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.XRAYMAC
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.XRAYMAC
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.XRAY_UI
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.XRAY_UI
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.XRAYMAS
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.XRAYMAS
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.XRayV
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.kVp
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.DoseArea_IN_mGycm2
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseArea_IN_mGycm2
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.DoseArea_OUT_mGycm2
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseArea_OUT_mGycm2
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.ExposureTIme
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PulseCount
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseAllCount
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PULSE_RATE_PPS
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseTypicalAveragePulseRate
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PULSE_WIDTH_0001
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PULSE_WIDTH_0001
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PulseWidthMax
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseAllMaxWidthWidth
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PulseWidthMin
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseAllMinWidthWidth
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PULSE_WIDTH_AVG
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseAllAverageWidth
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PULSE_WIDTH_SD
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PULSE_WIDTH_SD
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PULSE_Period_Avg
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PULSE_Period_Avg
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PULSE_Period_SD
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PULSE_Period_SD
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PulsePeriodMin
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulsePeriodMin
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PulsePeriodMax
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulsePeriodMax
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.MeasurementType
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MeasurementType
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.key
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.key
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.MEAS_TIME_SEK
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.HeadModel
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.HeadModel
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.HeadSerial
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.HeadSerial
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.Tosca
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.Tosca
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.ToscaSerial
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.ToscaSerial
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.SensorTemp
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.SensorTemp
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.[CType]
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.[CType]
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.MSerial
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MSerial
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.MCalDat
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MCalDat
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.MCalBy
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MCalBy
             .Fields.Add(MyProfileItem)
 
         End With
@@ -255,31 +255,31 @@ Public Class ListExportOptions
             .Predefined = True
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.LabelID
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.LabelID
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.DataStart
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DataStart
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.DataEnd
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DataEnd
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.DataCount
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.DataCount
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.SYNCMODE
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.SYNCMODE
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PulseSyncPulse
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseSyncPulse
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = Measurement.ItemTypes.PROTOCOL_VSN
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.PROTOCOL_VSN
             .Fields.Add(MyProfileItem)
 
         End With
@@ -402,7 +402,7 @@ Public Class ListExportOptions
             ' format stays.
             Format.DoseUnitConversion(MeasurementFormat.ConversionUnits.Gray)
         ElseIf Me.RadioButtonFormatUnitRoentgen.IsChecked Then
-            Format.DoseUnitConversion(MeasurementFormat.ConversionUnits.Roentgen)
+            Format.DoseUnitConversion(MeasurementFormat.ConversionUnits.Röntgen)
         End If
 
         'time unit
@@ -428,7 +428,7 @@ Public Class ListExportOptions
         End If
 
         'fix scale all dose values
-        For Each item As KeyValuePair(Of Measurement.ItemTypes, MeasurementItemFormat) In Format.Items
+        For Each item As KeyValuePair(Of RapiDoseFoundation.Measurement.ItemTypes, MeasurementItemFormat) In Format.Items
             ' The later blocks in this loop overwrite the factor set here. Kerma rate maximums
             ' always end up Milli. DAP, DoseIN/DoseOUT and the kerma rates end up Kilo, whatever
             ' scaling was chosen. For example, DoseOUT_uGy with Micro selected is still written
@@ -437,19 +437,19 @@ Public Class ListExportOptions
                 item.Value.ScalingType = MeasurementItemFormat.ScalingTypes.Fix
                 item.Value.FixScalingFactor = Scaling
             End If
-            If (item.Key = Measurement.ItemTypes.KermaRateMax_OUT_ugy_s) Or (item.Key = Measurement.ItemTypes.KermaRateMax_IN_ugy_s) Then
+            If (item.Key = RapiDoseFoundation.Measurement.ItemTypes.KermaRateMax_OUT_ugy_s) Or (item.Key = RapiDoseFoundation.Measurement.ItemTypes.KermaRateMax_IN_ugy_s) Then
                 item.Value.ScalingType = MeasurementItemFormat.ScalingTypes.Fix
                 item.Value.FixScalingFactor = MeasurementItemFormat.FixScalings.Milli
             End If
-            If (item.Key = Measurement.ItemTypes.DAP_nGyM2) Or (item.Key = Measurement.ItemTypes.DoseOUT_uGy) Or (item.Key = Measurement.ItemTypes.DoseIN_uGy) Or (item.Key = Measurement.ItemTypes.KERMA_RATE_IN_mGy) Or (item.Key = Measurement.ItemTypes.KERMA_RATE_OUT_mGy) Then
+            If (item.Key = RapiDoseFoundation.Measurement.ItemTypes.DAP_nGyM2) Or (item.Key = RapiDoseFoundation.Measurement.ItemTypes.DoseOUT_uGy) Or (item.Key = RapiDoseFoundation.Measurement.ItemTypes.DoseIN_uGy) Or (item.Key = RapiDoseFoundation.Measurement.ItemTypes.KERMA_RATE_IN_mGy) Or (item.Key = RapiDoseFoundation.Measurement.ItemTypes.KERMA_RATE_OUT_mGy) Then
                 item.Value.ScalingType = MeasurementItemFormat.ScalingTypes.Fix
                 item.Value.FixScalingFactor = MeasurementItemFormat.FixScalings.Kilo
             End If
-            If item.Key = Measurement.ItemTypes.Date Then
-                item.Value.MyDateFormat = MeasurementItemFormat.DateFormats.YYMMDD_minutes
+            If item.Key = RapiDoseFoundation.Measurement.ItemTypes.StartTime Then
+                item.Value.MyDateFormat = MeasurementItemFormat.DateFormats.ShortDateTime
             End If
 
-            If item.Value.ValueType = MeasurementItemFormat.ValueTypes.Boolean Then
+            If item.Value.ValueType = MeasurementItemFormat.ValueTypes.TextPair Then
                 item.Value.FalseText = "False"
                 item.Value.TrueText = "True"
             End If
@@ -670,16 +670,16 @@ Public Class ListExportOptions
 
             If Me.RadioButtonExportAll.IsChecked Then
                 'look for biggest wave
-                For Each main As Measurement In Me._engine.MyMeasurementSession.Items
+                For Each main As RapiDoseFoundation.Measurement In Me._engine.MyMeasurementSession.Items
                     For Each Wave As Wave In main.Waves
-                        If Wave.Wave.Length > tmp Then tmp = Wave.Wave.Length
+                        If Wave.w.Length > tmp Then tmp = Wave.w.Length
                     Next
                 Next
 
             Else
                 If Me._engine.CurrentMeasurement IsNot Nothing Then
                     For Each Wave As Wave In Me._engine.CurrentMeasurement.Waves
-                        If Wave.Wave.Length > tmp Then tmp = Wave.Wave.Length
+                        If Wave.w.Length > tmp Then tmp = Wave.w.Length
                     Next
                 End If
 

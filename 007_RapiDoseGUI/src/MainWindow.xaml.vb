@@ -153,9 +153,9 @@ Class MainWindow
 
     Private Sub MainWindow_Closed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Closed
         ' These two settings are reset on every exit, so the next start always begins with
-        ' raw-data saving off and medium trigger sensitivity.
+        ' raw-data saving off and normal trigger sensitivity.
         My.Settings.ApplicationSettings("Measurement_SaveRawData").Value = False
-        My.Settings.ApplicationSettings("Measure_TriggerSensitivity").Value = MultiMeterConnector.TriggerSensitivity.Medium.ToString()
+        My.Settings.ApplicationSettings("Measure_TriggerSensitivity").Value = MultiMeterConnector.TriggerSensitivity.Normal.ToString()
         My.Settings.Save()
         If Not _measurementPage Is Nothing AndAlso Not _measurementPage.MeasurementConnector Is Nothing AndAlso Not _measurementPage.MeasurementConnector.Engine Is Nothing Then
             _measurementPage.MeasurementConnector.Engine.Dispose()
@@ -255,7 +255,7 @@ Class MainWindow
         Dim myPath As String = ""
         Try
             myPath = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-            myPath = Path.Combine(myPath, My.Settings.ProgramSettings_PathAutoSave)
+            myPath = System.IO.Path.Combine(myPath, My.Settings.ProgramSettings_PathAutoSave)
             If Directory.Exists(myPath) Then
                 ' Matches every file in the auto-save folder that ends with the session extension.
                 Dim myFiles As String() = Directory.GetFiles(myPath, "*" + My.Settings.ProgramSettings_ExtensionSession)

@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Input
 Imports System.Windows.Media
-Imports Microsoft.Windows.Controls
+Imports System.Windows.Controls
 Imports RapiDoseFoundation
 
 Public Class Measurement_ListView
@@ -139,34 +139,34 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Index} '0
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_kVSet}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.kVp}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_Dur_total}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_int_DoseChannel_Dose}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_int_DoseChannel_DoseRate}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_HVL}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_Filtration}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Filtration}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_MammoFilterMaterial}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MammoFilterMaterial}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_MammoAnodeFilterCombination}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MammoAnodeFilterCombination}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_TubeType}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.TubeType}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_MeasurementFailure}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MeasurementFailure}
         myProfil.Fields.Add(myProfilItem)
         _availableDisplayProfiles.Add(myProfil)
 
@@ -180,10 +180,10 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Index} '0
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_MammoAnodeFilterCombination}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MammoAnodeFilterCombination}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_TubeType}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.TubeType}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_Technique}
@@ -195,16 +195,16 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_DAP_Calc}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_int_DoseChannel_Dose}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_int_DoseChannel_DoseRate}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_Field}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.EmptyLine}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.LineBreak}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_ElectronMode}
@@ -225,31 +225,31 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_MeasuredDoseRate}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.EmptyLine}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.LineBreak}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_kVSet}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.kVp}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_Dur_total}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_HVL}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_Filtration}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Filtration}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_MammoFilterMaterial}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MammoFilterMaterial}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_IntegrationTime}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_Measurement_DateTime}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.StartTime}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.EmptyLine}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.LineBreak}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_GridCombination}
@@ -264,7 +264,7 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_Grid_Calc_Factor}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.EmptyLine}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.LineBreak}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_DoseArea}
@@ -273,25 +273,25 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_DoseLengthProduct}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_kV_Max}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.kVp}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_kV_Min}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_kV_Mean}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.AvekV}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_kV_Ripple}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.EmptyLine}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.LineBreak}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_Dur_Effective}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.TimeTrigger}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_TotalDose}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_RS2}
@@ -422,7 +422,7 @@ Public Class Measurement_ListView
         ' Every column except Index and filter material is at least 120 wide, so those two may
         ' stay narrower than the others.
         If (i.ItemType <> RapiDoseFoundation.Measurement.ItemTypes.Index) And _
-           (i.ItemType <> RapiDoseFoundation.Measurement.ItemTypes.MC_MammoFilterMaterial) Then
+           (i.ItemType <> RapiDoseFoundation.Measurement.ItemTypes.MammoFilterMaterial) Then
             result.MinWidth = 120
         End If
 
@@ -434,12 +434,12 @@ Public Class Measurement_ListView
     ''' type columns. BuildNewListView shows or hides them as a group depending on the data.
     ''' </summary>
     Private Shared Sub FillSpecialColumnLists(ByRef mammoListColumns As List(Of DataGridColumn), ByRef failureListColumns As List(Of DataGridColumn), ByVal i As DisplayProfileItem, ByVal c As DataGridColumn)
-        If (i.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_MeasurementFailure) Then
+        If (i.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MeasurementFailure) Then
             failureListColumns.Add(c)
         End If
 
-        If (i.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_MammoAnodeFilterCombination) Or
-           (i.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_TubeType) Then
+        If (i.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MammoAnodeFilterCombination) Or
+           (i.ItemType = RapiDoseFoundation.Measurement.ItemTypes.TubeType) Then
                 mammoListColumns.Add(c)
         End If
     End Sub
@@ -478,12 +478,12 @@ Public Class Measurement_ListView
 
                     Dim myFormat = ParentMeasurement.MeasurementConnector.MeasurementFormat.GetItemByType(myProfilItem.ItemType)
 
-                    If myProfilItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_Measurement_DateTime Then
+                    If myProfilItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.StartTime Then
                         ' The connector's shared format is cloned before its date format is
                         ' changed. Other users of MeasurementFormat keep their date style, and
                         ' only this table cell uses the extended filename style.
                         myFormat = CType(myFormat.Clone(), MeasurementItemFormat)
-                        myFormat.MyDateFormat = MeasurementItemFormat.DateFormats.RapidoseExtendedFilename
+                        myFormat.MyDateFormat = MeasurementItemFormat.DateFormats.ShortDateTime
                     End If
                     Dim baseItem = MeasurementFormatter.Format(currentMeasurement.GetItemByType(myProfilItem.ItemType), myFormat, currentMeasurement)
                     myListItem.SetItem(baseItem)
@@ -873,25 +873,25 @@ Public Class Measurement_ListView
             Select Case CType(item, FormattedSimpleMeasurementItem).ItemType
                 Case RapiDoseFoundation.Measurement.ItemTypes.Index
                     index = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_kVSet
+                Case RapiDoseFoundation.Measurement.ItemTypes.kVp
                     kVp = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_Dur_total
+                Case RapiDoseFoundation.Measurement.ItemTypes.Duration
                     Duration = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_int_DoseChannel_Dose
+                Case RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose
                     InternalDoseChannelDose = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_int_DoseChannel_DoseRate
+                Case RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate
                     InternalDoseChannelDoseRate = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_HVL
+                Case RapiDoseFoundation.Measurement.ItemTypes.HVL
                     HVL = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_Filtration
+                Case RapiDoseFoundation.Measurement.ItemTypes.Filtration
                     Filtration = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_MammoFilterMaterial
+                Case RapiDoseFoundation.Measurement.ItemTypes.MammoFilterMaterial
                     MammoFilterMaterial = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_MammoAnodeFilterCombination
+                Case RapiDoseFoundation.Measurement.ItemTypes.MammoAnodeFilterCombination
                     MammoAnodeFilterCombination = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_TubeType
+                Case RapiDoseFoundation.Measurement.ItemTypes.TubeType
                     TubeType = item
-                Case RapiDoseFoundation.Measurement.ItemTypes.MC_MeasurementFailure
+                Case RapiDoseFoundation.Measurement.ItemTypes.MeasurementFailure
                     MeasurementFailure = item
             End Select
         End Sub

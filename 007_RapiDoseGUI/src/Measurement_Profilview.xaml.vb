@@ -151,7 +151,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
     Private Sub MenuButtonPause(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim myState As MultiMeterConnector.State = Me.ParentWPFMeasurement.MeasurementConnector.Engine.GetStates
         Try
-            If myState.State = MultiMeterConnector.State.States.Pause Then
+            If myState.State = MultiMeterConnector.State.States.Paused Then
                 DirectCast(_measurementConnector.Engine, MultiMeterEngine).MultiMeter.Measure.ResumeFromPause()
             ElseIf myState.OnlineState = MultiMeterConnector.State.OnlineStates.Online Then
                 DirectCast(_measurementConnector.Engine, MultiMeterEngine).MultiMeter.Measure.Pause()
@@ -221,28 +221,28 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP1)
             LineDP1 = New DisplayProfileItem
             With LineDP1
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HalfValueLayerAluminium
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL
             End With
             .Fields.Add(LineDP1)
             LineDP1 = New DisplayProfileItem
             With LineDP1
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Dose
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose
             End With
             .Fields.Add(LineDP1)
             LineDP1 = New DisplayProfileItem
             With LineDP1
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DosePerPulse
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelPulseAllAverageDose
             End With
             .Fields.Add(LineDP1)
             LineDP1 = New DisplayProfileItem
             With LineDP1
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseRate
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate
             End With
             .Fields.Add(LineDP1)
 
             LineDP1 = New DisplayProfileItem
             With LineDP1
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Notes
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.UserSetComment
             End With
             .Fields.Add(LineDP1)
         End With
@@ -261,27 +261,27 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP2)
             LineDP2 = New DisplayProfileItem
             With LineDP2
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Dose
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose
             End With
             .Fields.Add(LineDP2)
             LineDP2 = New DisplayProfileItem
             With LineDP2
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HalfValueLayerAluminium
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL
             End With
             .Fields.Add(LineDP2)
             LineDP2 = New DisplayProfileItem
             With LineDP2
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DosePerPulse
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelPulseAllAverageDose
             End With
             .Fields.Add(LineDP2)
             LineDP2 = New DisplayProfileItem
             With LineDP2
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseRate
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate
             End With
             .Fields.Add(LineDP2)
             LineDP2 = New DisplayProfileItem
             With LineDP2
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Notes
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.UserSetComment
             End With
             .Fields.Add(LineDP2)
         End With
@@ -300,12 +300,12 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP3)
             LineDP3 = New DisplayProfileItem
             With LineDP3
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DosePerPulse
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelPulseAllAverageDose
             End With
             .Fields.Add(LineDP3)
             LineDP3 = New DisplayProfileItem
             With LineDP3
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulsePerSecondFluoro
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseTypicalAveragePulseRate
             End With
             .Fields.Add(LineDP3)
             LineDP3 = New DisplayProfileItem
@@ -339,17 +339,17 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
             With LineDP4
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HalfValueLayerAluminium
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL
             End With
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
             With LineDP4
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Dose
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose
             End With
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
             With LineDP4
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DosePerPulse
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelPulseAllAverageDose
             End With
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
@@ -364,17 +364,17 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
             With LineDP4
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ExposureTime
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration
             End With
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
             With LineDP4
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseWidthFluoro
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseTypicalAverageWidth
             End With
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
             With LineDP4
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseRate
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate
             End With
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
@@ -394,7 +394,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
             With LineDP4
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Notes
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.UserSetComment
             End With
             .Fields.Add(LineDP4)
             LineDP4 = New DisplayProfileItem
@@ -428,7 +428,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP5)
             LineDP5 = New DisplayProfileItem
             With LineDP5
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HalfValueLayerAluminium
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL
             End With
             .Fields.Add(LineDP5)
             LineDP5 = New DisplayProfileItem
@@ -438,7 +438,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP5)
             LineDP5 = New DisplayProfileItem
             With LineDP5
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Dose
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose
             End With
             .Fields.Add(LineDP5)
             LineDP5 = New DisplayProfileItem
@@ -448,7 +448,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP5)
             LineDP5 = New DisplayProfileItem
             With LineDP5
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.KVAverage
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.AvekV
             End With
             .Fields.Add(LineDP5)
 
@@ -468,27 +468,27 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP6)
             LineDP6 = New DisplayProfileItem
             With LineDP6
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HalfValueLayerAluminium
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL
             End With
             .Fields.Add(LineDP6)
             LineDP6 = New DisplayProfileItem
             With LineDP6
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Dose
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose
             End With
             .Fields.Add(LineDP6)
             LineDP6 = New DisplayProfileItem
             With LineDP6
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DosePerPulse
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelPulseAllAverageDose
             End With
             .Fields.Add(LineDP6)
             LineDP6 = New DisplayProfileItem
             With LineDP6
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseRate
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate
             End With
             .Fields.Add(LineDP6)
             LineDP6 = New DisplayProfileItem
             With LineDP6
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.KVAverage
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.AvekV
             End With
             .Fields.Add(LineDP6)
         End With
@@ -507,27 +507,27 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP7)
             LineDP7 = New DisplayProfileItem
             With LineDP7
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HalfValueLayerAluminium
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL
             End With
             .Fields.Add(LineDP7)
             LineDP7 = New DisplayProfileItem
             With LineDP7
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Dose
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose
             End With
             .Fields.Add(LineDP7)
             LineDP7 = New DisplayProfileItem
             With LineDP7
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DosePerPulse
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelPulseAllAverageDose
             End With
             .Fields.Add(LineDP7)
             LineDP7 = New DisplayProfileItem
             With LineDP7
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseRate
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate
             End With
             .Fields.Add(LineDP7)
             LineDP7 = New DisplayProfileItem
             With LineDP7
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulsePerSecondFluoro
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.PulseTypicalAveragePulseRate
             End With
             .Fields.Add(LineDP7)
         End With
@@ -547,12 +547,12 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP8)
             LineDP8 = New DisplayProfileItem
             With LineDP8
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Dose
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose
             End With
             .Fields.Add(LineDP8)
             LineDP8 = New DisplayProfileItem
             With LineDP8
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HalfValueLayerAluminium
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.HVL
             End With
             .Fields.Add(LineDP8)
             LineDP8 = New DisplayProfileItem
@@ -562,7 +562,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             .Fields.Add(LineDP8)
             LineDP8 = New DisplayProfileItem
             With LineDP8
-                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.DoseRate
+                .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate
             End With
             .Fields.Add(LineDP8)
             LineDP8 = New DisplayProfileItem
@@ -624,11 +624,12 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
         ' Note... find all identical profiels and put them into a list. Loop it and remove all except index... 
         Dim Indexes As New Generic.List(Of Integer)
         For I As Integer = 0 To myList.Count - 1
-            If myList(I).Equals2(myProfile) Then
+            If myList(I).Equals(myProfile) Then
                 Indexes.Add(I)
             End If
         Next
 
+        Indexes.Reverse()
         For Each Index As Integer In Indexes
             If Index <> indexToHold Then
                 myList.RemoveAt(Index)
@@ -690,7 +691,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
                     i = i + 1
                 Next
 
-                MyBase._formattedMeasurement = view.FormattedMeasurement
+                MyBase._formattedMeasurement = _measurementConnector.CurrentFormattedMeasurement
                 ' Skips the rebuild but still goes on to record the profile as shown.
                 GoTo endIt
             End If
@@ -725,7 +726,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
                     .Background = New SolidColorBrush(item.BackColor)
                 End With
 
-                MyBase._formattedMeasurement = view.FormattedMeasurement
+                MyBase._formattedMeasurement = _measurementConnector.CurrentFormattedMeasurement
                 Me.MainProfilGrid.Children.Add(newItem)
 
             Next

@@ -47,7 +47,7 @@ Partial Public Class Measurement_WaveView
         End Set
     End Property
 
-    Private ReadOnly _renderFormat As New Dictionary(Of Measurement.ItemTypes, GraphRenderer.GraphPathFigureFormat)
+    Private ReadOnly _renderFormat As New Dictionary(Of RapiDoseFoundation.Measurement.ItemTypes, GraphRenderer.GraphPathFigureFormat)
 
     Private WithEvents commandMeasurementWaveZoomIn As New CommandBinding(RapidoseCommands.MeasurementWaveZoomIn)
     Private WithEvents commandMeasurementWaveZoomOut As New CommandBinding(RapidoseCommands.MeasurementWaveZoomOut)
@@ -317,7 +317,7 @@ Partial Public Class Measurement_WaveView
         Dim timeDifferenceToCurrentPulseRelatedToView As Double
         Dim indexMin As Integer
 
-        Dim listOfPathFigureCollection As List(Of AbstractRenderable) = _GraphRenderer.DataOfItemTypeSortable(Measurement.ItemTypes.pulselist)
+        Dim listOfPathFigureCollection As List(Of AbstractRenderable) = _GraphRenderer.DataOfItemTypeSortable(RapiDoseFoundation.Measurement.ItemTypes.PulseSection)
         Dim listOfPulsesOverlapping As New List(Of Integer)
 
 
@@ -395,7 +395,7 @@ Partial Public Class Measurement_WaveView
 
 
     Private WithEvents PanViewRectangle As Rectangle
-    Private PanRectangle As Drawing.Rectangle
+    Private PanRectangle As System.Drawing.Rectangle
     Private PanRectangleIsDrawing As Boolean
     Private PanStartPoint As Point
 
@@ -414,13 +414,13 @@ Partial Public Class Measurement_WaveView
             Dim location As GraphRenderer.CrashLocation = _GraphRenderer.Pan(_GraphRenderer.Translate(StartPoint, New Size(WaveCanvas.ActualWidth, WaveCanvas.ActualHeight)))
 
             Select Case location
-                Case GraphRenderer.CrashLocation.Both, GraphRenderer.CrashLocation.BottomAndTop
+                Case GraphRenderer.CrashLocation.CrashTop, GraphRenderer.CrashLocation.CrashBottom
                     _soundPlayer.Stream = My.Resources.BongCenter
                     _soundPlayer.Play()
-                Case GraphRenderer.CrashLocation.Right
+                Case GraphRenderer.CrashLocation.CrashRight
                     _soundPlayer.Stream = My.Resources.BongRight
                     _soundPlayer.Play()
-                Case GraphRenderer.CrashLocation.Left
+                Case GraphRenderer.CrashLocation.CrashLeft
                     _soundPlayer.Stream = My.Resources.BongLeft
                     _soundPlayer.Play()
                 Case Else
@@ -578,11 +578,11 @@ Partial Public Class Measurement_WaveView
         ' The pulse list starts hidden but filled. The dose rate wave starts visible, filled and
         ' without a stroke. Other item types get a format the first time their label is hovered or
         ' clicked.
-        _renderFormat.Add(Measurement.ItemTypes.pulselist, New GraphRenderer.GraphPathFigureFormat(Measurement.ItemTypes.pulselist, MeasurementItem.BaseUnits.second) With {
+        _renderFormat.Add(RapiDoseFoundation.Measurement.ItemTypes.PulseSection, New GraphRenderer.GraphPathFigureFormat(RapiDoseFoundation.Measurement.ItemTypes.PulseSection, MeasurementItem.BaseUnits.second) With {
             .Visible = False,
             .DoFill = True
         }) 'Pulselist
-        _renderFormat.Add(Measurement.ItemTypes.doseratewave, New GraphRenderer.GraphPathFigureFormat(Measurement.ItemTypes.doseratewave, MeasurementItem.BaseUnits.second) With {
+        _renderFormat.Add(RapiDoseFoundation.Measurement.ItemTypes.InternalDoseRateWave, New GraphRenderer.GraphPathFigureFormat(RapiDoseFoundation.Measurement.ItemTypes.InternalDoseRateWave, MeasurementItem.BaseUnits.second) With {
             .Visible = True,
             .DoFill = True,
             .DoStroke = False
@@ -657,7 +657,7 @@ Partial Public Class Measurement_WaveView
             .HorizontalAlignment = HorizontalAlignment.Center,
             .Margin = New Thickness(5, 0, 5, 0),
             .Text = ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.kVp.Result,
-            .ToolTip = MeasurementFormatter.LabelLong(Measurement.ItemTypes.kV)
+            .ToolTip = MeasurementFormatter.LabelLong(RapiDoseFoundation.Measurement.ItemTypes.kVp)
         }
         If Not ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.kVp.IsValid Then
             tBLabel.Text = "n.a."
@@ -674,7 +674,7 @@ Partial Public Class Measurement_WaveView
             .HorizontalAlignment = HorizontalAlignment.Center,
             .Margin = New Thickness(5, 0, 5, 0),
             .Text = ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.Duration.Result,
-            .ToolTip = MeasurementFormatter.LabelLong(Measurement.ItemTypes.timetrigger)
+            .ToolTip = MeasurementFormatter.LabelLong(RapiDoseFoundation.Measurement.ItemTypes.TimeTrigger)
         }
         If Not ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.Duration.IsValid Then
             tBLabel.Text = "n.a."
@@ -694,7 +694,7 @@ Partial Public Class Measurement_WaveView
             .HorizontalAlignment = HorizontalAlignment.Center,
             .Margin = New Thickness(5, 0, 5, 0),
             .Text = ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.InternalDose.Result,
-            .ToolTip = MeasurementFormatter.LabelLong(Measurement.ItemTypes.dose)
+            .ToolTip = MeasurementFormatter.LabelLong(RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose)
         }
         If Not ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.InternalDose.IsValid Then
             tBLabel.Text = "n.a."
@@ -713,7 +713,7 @@ Partial Public Class Measurement_WaveView
             .HorizontalAlignment = HorizontalAlignment.Center,
             .Margin = New Thickness(5, 0, 5, 0),
             .Text = ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.InternalDoseRate.Result,
-            .ToolTip = MeasurementFormatter.LabelLong(Measurement.ItemTypes.doserate)
+            .ToolTip = MeasurementFormatter.LabelLong(RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDoseRate)
         }
         If Not ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.InternalDoseRate.IsValid Then
             tBLabel.Text = "n.a."
@@ -734,7 +734,7 @@ Partial Public Class Measurement_WaveView
                 .HorizontalAlignment = HorizontalAlignment.Center,
                 .Margin = New Thickness(5, 0, 5, 0),
                 .Text = ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.MammoAnodeFilterCombination.Result,
-                .ToolTip = MeasurementFormatter.LabelLong(Measurement.ItemTypes.mammoAnodeFilterString)
+                .ToolTip = MeasurementFormatter.LabelLong(RapiDoseFoundation.Measurement.ItemTypes.MammoAnodeFilterCombination)
             }
             If Not ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.BaseMeasurement.MammoAnodeFilterCombination.IsValid Then
                 tBLabel.Text = "n.a."
@@ -743,7 +743,7 @@ Partial Public Class Measurement_WaveView
         End If
     End Sub
 
-    Private Sub OnCurrentMeasurementNew(ByVal measurement As Measurement)
+    Private Sub OnCurrentMeasurementNew(ByVal measurement As RapiDoseFoundation.Measurement)
     End Sub
 
     ''' <summary>
@@ -776,10 +776,10 @@ Partial Public Class Measurement_WaveView
 
     End Sub
 
-    Private Sub OnCurrentMeasurementFinished(ByVal CurrentMeasurement As Measurement)
+    Private Sub OnCurrentMeasurementFinished(ByVal CurrentMeasurement As RapiDoseFoundation.Measurement)
     End Sub
 
-    Private Sub HandleOfflineRendering(ByVal CurrentMeasurement As Measurement)
+    Private Sub HandleOfflineRendering(ByVal CurrentMeasurement As RapiDoseFoundation.Measurement)
 
         ' Renderables are added in this order: pulses, time trigger sections, waves, then the two
         ' key-value items.
@@ -907,7 +907,7 @@ Partial Public Class Measurement_WaveView
                 ' a label only if there are at least two pulses or its format is visible. Thanks
                 ' to OrElse, the dictionary indexer is reached only for the pulse list, whose
                 ' format is always added in the constructor.
-                If Not myitem.Key = Measurement.ItemTypes.pulselist OrElse _GraphRenderer.DataOfItemType(myitem.Key).Count >= 2 OrElse _renderFormat(myitem.Key).Visible Then
+                If Not myitem.Key = RapiDoseFoundation.Measurement.ItemTypes.PulseSection OrElse _GraphRenderer.DataOfItemType(myitem.Key).Count >= 2 OrElse _renderFormat(myitem.Key).Visible Then
 
 
                     Dim tBldr As Border
@@ -958,7 +958,7 @@ Partial Public Class Measurement_WaveView
     ''' </summary>
     Private Sub LabelClicker(sender As Object, e As EventArgs)
         Dim bdr As Border = TryCast(sender, Border)
-        If sender.tag.GetType() Is GetType(Measurement.ItemTypes) And Not bdr Is Nothing Then
+        If sender.tag.GetType() Is GetType(RapiDoseFoundation.Measurement.ItemTypes) And Not bdr Is Nothing Then
             Dim myFormat As GraphRenderer.GraphPathFigureFormat = _renderFormat.GetByKey(sender.tag)
             If myFormat Is Nothing Then
                 myFormat = New GraphRenderer.GraphPathFigureFormat(sender.tag, MeasurementItem.BaseUnits.second)
@@ -982,7 +982,7 @@ Partial Public Class Measurement_WaveView
         End If
     End Sub
     Private Sub LabelMouseEnter(sender As Object, e As EventArgs)
-        If sender.tag.GetType() Is GetType(Measurement.ItemTypes) Then
+        If sender.tag.GetType() Is GetType(RapiDoseFoundation.Measurement.ItemTypes) Then
             RenderHighlight(sender, 3)
         End If
     End Sub
@@ -1010,7 +1010,7 @@ Partial Public Class Measurement_WaveView
     End Sub
 
     Private Sub LabelMouseLeave(sender As Object, e As EventArgs)
-        If sender.tag.GetType() Is GetType(Measurement.ItemTypes) Then
+        If sender.tag.GetType() Is GetType(RapiDoseFoundation.Measurement.ItemTypes) Then
             Me.RenderHighlight(sender, 1.5)
         End If
     End Sub
@@ -1135,7 +1135,7 @@ Partial Public Class Measurement_WaveView
         End If
     End Sub
 
-    Private Shared Function GetRenderableByItemType(ByVal Renderables As List(Of IGraphRenderable), ByVal ItemType As Measurement.ItemTypes) As IGraphRenderable
+    Private Shared Function GetRenderableByItemType(ByVal Renderables As List(Of IGraphRenderable), ByVal ItemType As RapiDoseFoundation.Measurement.ItemTypes) As IGraphRenderable
         For Each k In Renderables
             If k.ItemType = ItemType Then
                 Return k
@@ -1155,7 +1155,7 @@ Partial Public Class Measurement_WaveView
             _size.Width = WaveCanvas.ActualWidth
             _size.Height = WaveCanvas.ActualHeight
 
-            Dim axisFormat As New GraphRenderer.GraphPathFigureFormat(Measurement.ItemTypes.coordinatesystem, MeasurementItem.BaseUnits.second) With {
+            Dim axisFormat As New GraphRenderer.GraphPathFigureFormat(RapiDoseFoundation.Measurement.ItemTypes.coordinatesystem, MeasurementItem.BaseUnits.second) With {
               .StrokeThickness = 2
             }
             axisFormat.Stroke(MeasurementItem.BaseUnits.second) = New SolidColorBrush(Colors.DarkGray)
@@ -1166,9 +1166,9 @@ Partial Public Class Measurement_WaveView
             axisFormat.StrokeDashArray.Add(1)
             axisFormat.StrokeDashArray.Add(1)
 
-            GraphRenderer.OutputPathFigureCollection(_GraphRenderer.RenderCoordinateSystem(_size, Nothing), Measurement.ItemTypes.coordinatesystem, Me.AxisCanvas, axisFormat, MeasurementItem.BaseUnits.second)
+            GraphRenderer.OutputPathFigureCollection(_GraphRenderer.RenderCoordinateSystem(_size, Nothing), RapiDoseFoundation.Measurement.ItemTypes.coordinatesystem, Me.AxisCanvas, axisFormat, MeasurementItem.BaseUnits.second)
             For Each k In _GraphRenderer.RenderXAxis(_size, Nothing)
-                GraphRenderer.OutputPathFigureCollection(k.Value, Measurement.ItemTypes.coordinatesystem, Me.AxisCanvas, Nothing, k.Key)
+                GraphRenderer.OutputPathFigureCollection(k.Value, RapiDoseFoundation.Measurement.ItemTypes.coordinatesystem, Me.AxisCanvas, Nothing, k.Key)
             Next
         End If
     End Sub
@@ -1233,5 +1233,80 @@ Partial Public Class Measurement_WaveView
     Private Sub commandMeasurementWaveZoomOut_Executed(sender As Object, e As ExecutedRoutedEventArgs) Handles commandMeasurementWaveZoomOut.Executed
         ZoomOut()
     End Sub
+
+#Region "Mouse down and cursor"
+
+    ''' <summary>
+    ''' A left press starts a zoom rectangle at the mouse; it is drawn once the drag exceeds
+    ''' MouseMoveOffset (see WaveUserFeedbackCanvas_MouseMove).
+    ''' </summary>
+    Private Sub WaveUserFeedbackCanvas_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+        If e Is Nothing OrElse e.LeftButton <> MouseButtonState.Pressed Then Exit Sub
+        ZoomRectangleStart = e.GetPosition(WaveUserFeedbackCanvas)
+        ZoomRectangleIsDrawing = False
+        If ZoomViewRectangle Is Nothing Then
+            ZoomViewRectangle = New Rectangle With {
+                .Stroke = Brushes.White,
+                .StrokeThickness = 1,
+                .StrokeDashArray = New DoubleCollection From {4, 2},
+                .Fill = New SolidColorBrush(Color.FromArgb(60, 255, 255, 255))}
+        End If
+        ZoomViewRectangle.Width = 0
+        ZoomViewRectangle.Height = 0
+        ZoomViewRectangle.Visibility = Visibility.Collapsed
+    End Sub
+
+    ''' <summary>
+    ''' A right press starts panning: a frame of the canvas size follows the mouse until the
+    ''' button is released (WaveUserFeedbackCanvas_MouseRightButtonUp).
+    ''' </summary>
+    Private Sub WaveUserFeedbackCanvas_MouseRightButtonDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+        If e Is Nothing OrElse e.RightButton <> MouseButtonState.Pressed OrElse _GraphRenderer Is Nothing Then Exit Sub
+        HideFeedbackCursor()
+        PanStartPoint = e.GetPosition(WaveUserFeedbackCanvas)
+        PanRectangle = New System.Drawing.Rectangle(0, 0, CInt(WaveUserFeedbackCanvas.ActualWidth), CInt(WaveUserFeedbackCanvas.ActualHeight))
+        If PanViewRectangle Is Nothing Then
+            PanViewRectangle = New Rectangle With {.Stroke = Brushes.White, .StrokeThickness = 1, .Fill = New SolidColorBrush(Color.FromArgb(30, 255, 255, 255))}
+        End If
+        PanViewRectangle.Width = WaveUserFeedbackCanvas.ActualWidth
+        PanViewRectangle.Height = WaveUserFeedbackCanvas.ActualHeight
+        Canvas.SetLeft(PanViewRectangle, 0)
+        Canvas.SetTop(PanViewRectangle, 0)
+        If Not WaveUserFeedbackCanvas.Children.Contains(PanViewRectangle) Then WaveUserFeedbackCanvas.Children.Add(PanViewRectangle)
+        PanRectangleIsDrawing = True
+        Mouse.OverrideCursor = Cursors.Hand
+    End Sub
+
+    ''' <summary>
+    ''' Draws the cursor line at the mouse and shows the values at that time in the info window.
+    ''' </summary>
+    Private Sub Feedback_WaveUserFeedbackCanvas_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs)
+        If e Is Nothing OrElse _GraphRenderer Is Nothing OrElse ZoomRectangleIsDrawing OrElse PanRectangleIsDrawing Then Exit Sub
+        If ParentWPFMeasurement.MeasurementConnector.CurrentMeasurement Is Nothing OrElse Not ParentWPFMeasurement.MeasurementConnector.CurrentMeasurement.Completed.Value Then Exit Sub
+        Dim position As Point = e.GetPosition(WaveUserFeedbackCanvas)
+        If CursorLine Is Nothing Then CursorLine = CreateLine()
+        If InfoWindow Is Nothing Then InfoWindow = New WaveViewInfowWindow()
+        If Not WaveUserFeedbackCanvas.Children.Contains(CursorLine) Then WaveUserFeedbackCanvas.Children.Add(CursorLine)
+        If Not WaveUserFeedbackCanvas.Children.Contains(InfoWindow) Then WaveUserFeedbackCanvas.Children.Add(InfoWindow)
+
+        Dim figure As PathFigure = CType(CursorLine.Data, PathGeometry).Figures(0)
+        figure.StartPoint = New Point(position.X, 0)
+        CType(figure.Segments(0), LineSegment).Point = New Point(position.X, WaveUserFeedbackCanvas.ActualHeight)
+
+        Dim time As Double = _GraphRenderer.Translate(position, New Size(WaveCanvas.ActualWidth, WaveCanvas.ActualHeight)).X
+        InfoWindow.Time = time
+        InfoWindow.Labels = _GraphRenderer.CursorLabels(time, ParentWPFMeasurement.MeasurementConnector.MeasurementFormat)
+        ' The window stays on the side of the line that has more room.
+        If position.X > WaveUserFeedbackCanvas.ActualWidth / 2 Then
+            Canvas.SetLeft(InfoWindow, Math.Max(0, position.X - InfoWindow.ActualWidth - 10))
+        Else
+            Canvas.SetLeft(InfoWindow, position.X + 10)
+        End If
+        Canvas.SetTop(InfoWindow, 10)
+        CursorLine.Visibility = Visibility.Visible
+        InfoWindow.Visibility = Visibility.Visible
+    End Sub
+
+#End Region
 
 End Class

@@ -166,7 +166,7 @@ Public Class ProfilViewWaveControl
             ' The renderer and renderable list for the running measurement are created once and
             ' reused on every later update, including for later measurements.
             If _GraphRendererForCurrentRunningMeasurement Is Nothing Then
-                _GraphRendererForCurrentRunningMeasurement = New GraphRenderer(_onlineWavesRenderable, RapiDoseFoundation.MeasurementItem.BaseUnits.BaseUnit, Nothing)
+                _GraphRendererForCurrentRunningMeasurement = New GraphRenderer(_onlineWavesRenderable, RapiDoseFoundation.MeasurementItem.BaseUnits.Gray, Nothing)
             End If
 
             ' Waves are matched by item type, so each type keeps one renderable whose wave is
@@ -196,7 +196,7 @@ Public Class ProfilViewWaveControl
     ''' <summary>
     ''' Returns the first renderable with the given type, or Nothing if there is none.
     ''' </summary>
-    Private Function GetRenderableByItemType(ByVal Renderables As List(Of IGraphRenderable), ByVal ItemType As Measurement.ItemTypes) As IGraphRenderable
+    Private Function GetRenderableByItemType(ByVal Renderables As List(Of IGraphRenderable), ByVal ItemType As RapiDoseFoundation.Measurement.ItemTypes) As IGraphRenderable
         For Each Renderable In Renderables
             If Renderable.ItemType = ItemType Then Return Renderable
         Next
@@ -208,13 +208,13 @@ Public Class ProfilViewWaveControl
     ''' One renderable per wave. A measurement with no waves still gets a renderer, built with an
     ''' empty list.
     ''' </summary>
-    Private Sub HandleOfflineRendering(ByVal CurrentMeasurement As Measurement)
+    Private Sub HandleOfflineRendering(ByVal CurrentMeasurement As RapiDoseFoundation.Measurement)
 
         Dim liste As New List(Of IGraphRenderable)
         For Each item In CurrentMeasurement.Waves
             liste.Add(New WaveRenderable(item))
         Next
-        _renderer = New GraphRenderer(liste, RapiDoseFoundation.MeasurementItem.BaseUnits.BaseUnit, Nothing)
+        _renderer = New GraphRenderer(liste, RapiDoseFoundation.MeasurementItem.BaseUnits.Gray, Nothing)
 
         Render()
     End Sub

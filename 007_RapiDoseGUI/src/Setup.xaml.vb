@@ -66,7 +66,6 @@ Partial Public Class Setup
         SetupItemMeasure_TimeBase.Content.ItemsSource = System.Enum.GetNames(GetType(MeasurementItemFormat.TimeBases))
 
         'EventHandlers for binding:
-        AddHandler TabControlSetup.SelectionChanged, AddressOf TabControlSetup_SelectionChanged
 
         'Load Licenses:
         LoadLicenses()
@@ -247,7 +246,7 @@ Partial Public Class Setup
         Dim sampleRates As Integer() = New Integer(2) {100, 150, 1000}
         groupItems = settingsGroup.Items
         groupItems.Add(AddSAS("Sample Rate (100=10kHz, 150=6.7kHz, 1000=1kHz; Measurement has to be restarted):", _
-                          "Measure_SampleRate", New ComboBox() With {.ItemsSource = sampleRates, .IsEditable = False, .IsReadOnly = False}, "100"))
+                          "Measure_SampleRate", New ComboBox() With {.ItemsSource = sampleRates, .IsEditable = False, .IsReadOnly = False}, 100))
         groupItems.Add(AddSAS("Trigger Sensitivity (low for low dose measurements); Measurement has to be restarted):", _
                           "Measure_TriggerSensitivity", _
                           New ComboBox() With {.ItemsSource = System.Enum.GetValues(GetType(TriggerSensitivity)), .IsEditable = False, .IsReadOnly = False}, TriggerSensitivity.Normal.ToString))
@@ -637,9 +636,9 @@ Partial Public Class Setup
     Private Sub ButtonMoveUp_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         If ListBoxProfiles.SelectedItem Is Nothing Then Exit Sub
         Dim i As Integer = _measurement.MeasurementConnector.DisplayProfileList.IndexOf(CType(ListBoxProfiles.SelectedItem, RapiDoseFoundation.DisplayProfile))
-        ' The bound keeps Move inside the list; the last item stays where it is.
-        If i + 1 < _measurement.MeasurementConnector.DisplayProfileList.Count Then
-            _measurement.MeasurementConnector.DisplayProfileList.Move(i, i + 1)
+        ' The first item stays where it is.
+        If i - 1 >= 0 Then
+            _measurement.MeasurementConnector.DisplayProfileList.Move(i, i - 1)
             SaveProfiles()
         End If
     End Sub
@@ -647,9 +646,9 @@ Partial Public Class Setup
     Private Sub ButtonMoveDown_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         If ListBoxProfiles.SelectedItem Is Nothing Then Exit Sub
         Dim i As Integer = _measurement.MeasurementConnector.DisplayProfileList.IndexOf(CType(ListBoxProfiles.SelectedItem, RapiDoseFoundation.DisplayProfile))
-        ' The first item stays where it is.
-        If i - 1 >= 0 Then
-            _measurement.MeasurementConnector.DisplayProfileList.Move(i, i - 1)
+        ' The bound keeps Move inside the list; the last item stays where it is.
+        If i + 1 < _measurement.MeasurementConnector.DisplayProfileList.Count Then
+            _measurement.MeasurementConnector.DisplayProfileList.Move(i, i + 1)
             SaveProfiles()
         End If
     End Sub
@@ -742,7 +741,7 @@ Partial Public Class Setup
                 Measurement.MultiMeterInitHandler.BeginInvoke(Nothing, Nothing)
             End If
         End If
-        ShowLicenseInfos(CheckBoxSuppressLicenses.IsChecked)
+        ShowLicenseInfos(Not CheckBoxSuppressLicenses.IsChecked)
     End Sub
 
     ''' <summary>
@@ -915,7 +914,7 @@ Partial Public Class Setup
     ''' </summary>
     Private Sub TabItemLicense_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles TabItemLicense.IsVisibleChanged
         If e.NewValue = True Then
-            ShowLicenseInfos(CheckBoxSuppressLicenses.IsChecked)
+            ShowLicenseInfos(Not CheckBoxSuppressLicenses.IsChecked)
         End If
     End Sub
 
@@ -923,11 +922,11 @@ Partial Public Class Setup
     ''' While the page is hidden nothing is rebuilt; the tab's visibility handler catches up.
     ''' </summary>
     Private Sub CheckBoxSuppressLicenses_Checked(sender As Object, e As RoutedEventArgs)
-        If Me.IsVisible Then ShowLicenseInfos(CheckBoxSuppressLicenses.IsChecked)
+        If Me.IsVisible Then ShowLicenseInfos(Not CheckBoxSuppressLicenses.IsChecked)
     End Sub
 
     Private Sub CheckBoxSuppressLicenses_Unchecked(sender As Object, e As RoutedEventArgs)
-        If Me.IsVisible Then ShowLicenseInfos(CheckBoxSuppressLicenses.IsChecked)
+        If Me.IsVisible Then ShowLicenseInfos(Not CheckBoxSuppressLicenses.IsChecked)
     End Sub
 
     Private Sub ButtonDeleteLicense_Click(sender As Object, e As RoutedEventArgs) Handles ButtonDeleteLicense.Click
@@ -942,7 +941,7 @@ Partial Public Class Setup
                 End If
 
                 Measurement.License.DeleteLicense(CType(ListViewLicenses.SelectedItem, LicenseInfos).License)
-                ShowLicenseInfos(CheckBoxSuppressLicenses.IsChecked)
+                ShowLicenseInfos(Not CheckBoxSuppressLicenses.IsChecked)
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -1001,7 +1000,7 @@ Partial Public Class Setup
         LabelSensorsWarningMessage.Visibility = Windows.Visibility.Collapsed
         ' The warning is shown if any current sensor is of IR type.
         For Each sensor As Sensor In _measurement.MeasurementConnector.SensorInfoCurrentSensors
-            If sensor.SensorType = CyriVan.Sensor.SensorTypes.IR Then LabelSensorsWarningMessage.Visibility = Windows.Visibility.Visible
+            If sensor.SensorType = CyriVan.Sensor.SensorTypes.SensorTypeIR Then LabelSensorsWarningMessage.Visibility = Windows.Visibility.Visible
         Next
         _settingsAreDirtySensors = False
     End Sub
@@ -1093,6 +1092,7 @@ Partial Public Class Setup
         If Not _selectedSensor Is Nothing Then
             _measurement.MeasurementConnector.SensorInfoCurrentSensors.Add(_selectedSensor)
         End If
+        _measurement.MeasurementConnector.SensorInfoInvertDoseRatio = CheckBoxInvertDoseRatio.IsChecked
         ' This must come after the values are applied, because ShowSensorInfos resets
         ' _selectedSensor and _selectedCalibration and then reselects from
         ' SensorInfoCurrentSensors.

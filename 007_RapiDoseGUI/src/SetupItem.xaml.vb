@@ -7,7 +7,12 @@ Imports System.Windows.Data
 ''' A labeled settings row. When it loads, its Content control is bound to the "Value" of the
 ''' ApplicationSettings entry named by BindingTag.
 ''' </summary>
+<Markup.ContentProperty("Info")>
 Public Class SetupItem
+    ''' <summary>
+    ''' The row's description, written as the element's child in XAML (Content holds the control).
+    ''' </summary>
+    Public Property Info As Object
     Public Shared ReadOnly ColumnLabelWidthProperty As DependencyProperty = _
         DependencyProperty.Register("ColumnLabelWidth", GetType(Double), GetType(SetupItem), _
         CType(New FrameworkPropertyMetadata _

@@ -29,7 +29,7 @@ Public Class WaveViewInfowWindow
     ''' -----------------------------------------------------------------------------
     '''   20.10.2011	    Created
     ''' -----------------------------------------------------------------------------
-    Private _timeFormat As New MeasurementItemFormat(Nothing, ItemTypes.Time) With {.DecimalDigitCount = 1, .FixScalingFactor = MeasurementItemFormat.FixScalings.FS_milli, .ScalingType = MeasurementItemFormat.ScalingTypes.FixedScaling}
+    Private _timeFormat As New MeasurementItemFormat(Nothing, ItemTypes.Time) With {.DecimalDigitCount = 1, .FixScalingFactor = MeasurementItemFormat.FixScalings.milli, .ScalingType = MeasurementItemFormat.ScalingTypes.Fix}
 
     ''' -----------------------------------------------------------------------------
     ''' <summary>The time.</summary>
