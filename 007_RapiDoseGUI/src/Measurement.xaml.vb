@@ -136,14 +136,22 @@ Public Class Measurement
                     meter.Configuration.SetExternalCoefficientSets(
                         From l In License.KVCoefficientLicenses(serial) Select New kVLicenseData.KVSync(l.KVSyncSet).ToKVCoefficientSet())
                 End If
-                With My.Settings.ApplicationSettings
-                    meter.Measure.SampleInterval = CInt(.Item("Measure_SampleRate").Value)
-                    meter.Measure.TriggerSensitivity = CType([Enum].Parse(GetType(MultiMeterConnector.TriggerSensitivity), .Item("Measure_TriggerSensitivity").Value.ToString), MultiMeterConnector.TriggerSensitivity)
-                End With
+                meter.Measure.SampleInterval = CInt(My.Settings.ApplicationSettings("Measure_SampleRate").Value)
             End If
 
             engine.ConfigureExternalSensors(_measurementConnector.SensorInfoCurrentSensors, _measurementConnector.SensorInfoExternalChannelCalibrations, _measurementConnector.SensorInfoInvertDoseRatio)
-            engine.StartMeasurement()
+            With My.Settings.ApplicationSettings
+                If meterEngine IsNot Nothing AndAlso CBool(.Item("Measurement_SaveRawData").Value) Then
+                    ' The meter records its raw data into the raw data folder, one file a start.
+                    meterEngine.MultiMeter.Measure.Start(True, IO.Path.Combine(CStr(.Item("Measurement_RawDataPath").Value), "RawData_" & Now.ToString("yyyyMMdd_HHmmss") & ".txt"))
+                Else
+                    engine.StartMeasurement()
+                End If
+                ' The trigger sensitivity can only be set while the meter measures.
+                If meterEngine IsNot Nothing AndAlso engine.MeasurementIsActive Then
+                    meterEngine.MultiMeter.Measure.TriggerSensitivity = CType([Enum].Parse(GetType(MultiMeterConnector.TriggerSensitivity), .Item("Measure_TriggerSensitivity").Value.ToString), MultiMeterConnector.TriggerSensitivity)
+                End If
+            End With
         Catch ex As Exception
             Dispatcher.BeginInvoke(New Action(Sub() ErrorMessage.Show(ex, "The meter could not be started or stopped: " & ex.Message)))
         End Try

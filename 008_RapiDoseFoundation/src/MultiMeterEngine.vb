@@ -29,6 +29,9 @@ Public Class MultiMeterEngine
         _measure = _multiMeter.Measure
         _state = _multiMeter.State
         _lastOnlineState = _state.OnlineState
+        ' Looks for the meter once, so the state reads Offline (or no detector) before the first
+        ' connect: the GUI's start button connects only from Offline.
+        _multiMeter.Connection.Detect()
     End Sub
 
     Public ReadOnly Property MultiMeter() As MultiMeterConnector.MultiMeter Implements IMultiMeterEngine.MultiMeter
