@@ -214,9 +214,10 @@ Friend Class MeasurementConverter
             .Active = InResult.Active
             .Changed = InResult.Changed
             Select Case InResult.RangeValidity
-                ' Only a value within range counts as valid; the caller's IsValid can only turn
-                ' validity off, never on.
-                Case CyriVan.MeasurementResult.ResultValueSet.RangeValidities.RangeWithin
+                ' Ranging counts as valid; the caller's IsValid can only turn validity off,
+                ' never on.
+                Case CyriVan.MeasurementResult.ResultValueSet.RangeValidities.RangeWithin, _
+                     CyriVan.MeasurementResult.ResultValueSet.RangeValidities.RangeRanging
                     .IsValid = True
                 Case Else
                     .IsValid = False

@@ -32,7 +32,8 @@ namespace CyriVan
             {
                 RangeUnchecked = 0,
                 RangeWithin = 1,
-                RangeOutOf = 2
+                RangeOutOf = 2,
+                RangeRanging = 3
             };
             public double BaseUnitValue;
             public double DisplayUnitValue;
