@@ -70,8 +70,9 @@ Public Class Measurement
     End Property
 
     ''' <summary>
-    ''' Connects the meter if needed and starts measuring, or stops an active measurement. Called
-    ''' with BeginInvoke, so it runs on a pool thread.
+    ''' Connects the meter if needed and starts measuring, or stops an active measurement and takes
+    ''' the meter offline (the start button then starts it again). Called with BeginInvoke, so it
+    ''' runs on a pool thread.
     ''' </summary>
     Public ReadOnly Property MultiMeterInitHandler As Action
         Get
@@ -111,7 +112,7 @@ Public Class Measurement
         Dim engine As IRapiDoseEngine = _measurementConnector.Engine
         Try
             If engine.MeasurementIsActive Then
-                engine.StopMeasurement()
+                engine.Disconnect()
                 Exit Sub
             End If
             Dim meterEngine As IMultiMeterEngine = TryCast(engine, IMultiMeterEngine)
@@ -238,6 +239,7 @@ Public Class Measurement
         If _measurementConnector.CurrentMeasurement Is Nothing Then Exit Sub
         Dim dialog As New ChangeUserSetData(_measurementConnector.CurrentMeasurement) With {.Owner = _parentWindow}
         dialog.ShowDialog()
+        _measurementConnector.Refresh()
     End Sub
 
 #End Region

@@ -764,7 +764,7 @@ Public Class Measurement_ListView
     ''' Row object for the table. It holds one formatted item per field of the table profile.
     ''' </summary>
     Private Class MeasurementenListItem
-        Public Property index As FormattedMeasurementItem
+        Public Property Index As FormattedMeasurementItem
             Get
                 Return Me._index
             End Get

@@ -1244,13 +1244,14 @@ Partial Public Class Measurement_WaveView
         If e Is Nothing OrElse e.LeftButton <> MouseButtonState.Pressed Then Exit Sub
         ZoomRectangleStart = e.GetPosition(WaveUserFeedbackCanvas)
         ZoomRectangleIsDrawing = False
-        If ZoomViewRectangle Is Nothing Then
-            ZoomViewRectangle = New Rectangle With {
-                .Stroke = Brushes.White,
-                .StrokeThickness = 1,
-                .StrokeDashArray = New DoubleCollection From {4, 2},
-                .Fill = New SolidColorBrush(Color.FromArgb(60, 255, 255, 255))}
-        End If
+        ' A new rectangle for every press: one taken off the canvas keeps its old ActualWidth,
+        ' which the pulse navigation on release reads.
+        If ZoomViewRectangle IsNot Nothing Then WaveUserFeedbackCanvas.Children.Remove(ZoomViewRectangle)
+        ZoomViewRectangle = New Rectangle With {
+            .Stroke = Brushes.White,
+            .StrokeThickness = 1,
+            .StrokeDashArray = New DoubleCollection From {4, 2},
+            .Fill = New SolidColorBrush(Color.FromArgb(60, 255, 255, 255))}
         ZoomViewRectangle.Width = 0
         ZoomViewRectangle.Height = 0
         ZoomViewRectangle.Visibility = Visibility.Collapsed

@@ -66,6 +66,8 @@ Partial Public Class Setup
         SetupItemMeasure_TimeBase.Content.ItemsSource = System.Enum.GetNames(GetType(MeasurementItemFormat.TimeBases))
 
         'EventHandlers for binding:
+        ' A change of the invert option alone is applied too when the Detector tab is left.
+        AddHandler CheckBoxInvertDoseRatio.Click, Sub(s, e) _settingsAreDirtySensors = True
 
         'Load Licenses:
         LoadLicenses()
@@ -249,7 +251,7 @@ Partial Public Class Setup
                           "Measure_SampleRate", New ComboBox() With {.ItemsSource = sampleRates, .IsEditable = False, .IsReadOnly = False}, 100))
         groupItems.Add(AddSAS("Trigger Sensitivity (low for low dose measurements); Measurement has to be restarted):", _
                           "Measure_TriggerSensitivity", _
-                          New ComboBox() With {.ItemsSource = System.Enum.GetValues(GetType(TriggerSensitivity)), .IsEditable = False, .IsReadOnly = False}, TriggerSensitivity.Normal.ToString))
+                          New ComboBox() With {.ItemsSource = System.Enum.GetNames(GetType(TriggerSensitivity)), .IsEditable = False, .IsReadOnly = False}, TriggerSensitivity.Normal.ToString))
         groupItems.Add(AddSAS("Hide wave in measure view if window is small", _
                           "Measure_HideWave", New CheckBox(), False))
         groupItems.Add(AddSAS("Use Unit Conversion:", _
