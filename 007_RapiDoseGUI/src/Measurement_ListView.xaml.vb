@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Input
 Imports System.Windows.Media
-Imports System.Windows.Controls
+Imports Microsoft.Windows.Controls
 Imports RapiDoseFoundation
 
 Public Class Measurement_ListView
