@@ -15,8 +15,9 @@ Class Application
         Try
             window = New MainWindow()
         Catch ex As Exception
-            ' Setup's licence loading has shown its message already; the program ends here.
+            ' Setup's licence loading has shown its message already; any other start error is shown here.
             Splash.Destroy()
+            If ex.Message <> "An error occoured while checking the license." Then ErrorMessage.Show(ex, ex.ToString())
             Shutdown(1)
             Return
         End Try

@@ -204,7 +204,7 @@ Public Class ListExportOptions
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem
-            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration
+            MyProfileItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.MEAS_TIME_SEK
             .Fields.Add(MyProfileItem)
 
             MyProfileItem = New DisplayProfileItem

@@ -57,7 +57,7 @@ Public Class ListViewDetail1
         For Each item As FormattedSimpleMeasurementItem In MeasurementFormatter.Format(baseMeasurement, format, profile)
             Dim row As New StackPanel() With {.Orientation = Orientation.Horizontal, .MinWidth = 260, .Margin = New Thickness(0, 0, 10, 0)}
             row.Children.Add(New TextBlock() With {.Text = item.LabelLong, .MinWidth = 150})
-            row.Children.Add(New TextBlock() With {.Text = item.ValidResult & " " & item.Unit, .FontWeight = FontWeights.Bold})
+            row.Children.Add(New TextBlock() With {.Text = item.ValidResult, .FontWeight = FontWeights.Bold})
             panel.Children.Add(row)
         Next
         Child = panel

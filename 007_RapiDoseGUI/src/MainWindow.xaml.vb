@@ -160,6 +160,8 @@ Class MainWindow
         If Not _measurementPage Is Nothing AndAlso Not _measurementPage.MeasurementConnector Is Nothing AndAlso Not _measurementPage.MeasurementConnector.Engine Is Nothing Then
             _measurementPage.MeasurementConnector.Engine.Dispose()
         End If
+        ' Disposing the licences saves the deleted licences and the known meters.
+        If Not Measurement.License Is Nothing Then Measurement.License.Dispose()
         ' Killing the process ends everything at once, so settings must be saved and the engine
         ' disposed before this line.
         System.Diagnostics.Process.GetCurrentProcess.Kill()

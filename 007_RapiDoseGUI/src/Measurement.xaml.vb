@@ -89,7 +89,6 @@ Public Class Measurement
         End Get
         Set(ByVal value As ViewsEnum)
             If Not _views.ContainsKey(value) Then Exit Property
-            Dim changed As Boolean = (value <> _view)
             _view = value
             Dim current As Measurement_AbstractView = _views(value)
             For Each panel As Panel In {MenuLeftTop, MenuLeftBottom, MenuRightTop, MenuRightBottom}
@@ -100,7 +99,7 @@ Public Class Measurement
             For Each item As UIElement In current.MenuItemsRightTop : MenuRightTop.Children.Add(item) : Next
             For Each item As UIElement In current.MenuItemsRightBottom : MenuRightBottom.Children.Add(item) : Next
             ViewHost.Content = current
-            If changed Then RaiseEvent ViewChanged(Me, value)
+            RaiseEvent ViewChanged(Me, value)
         End Set
     End Property
 
@@ -172,7 +171,7 @@ Public Class Measurement
         If CBool(My.Settings.ApplicationSettings("Measure_UseSound").Value) Then Beep(1200)
         If TextToSpeech IsNot Nothing AndAlso _measurementConnector.CurrentFormattedMeasurement IsNot Nothing Then
             With _measurementConnector.CurrentFormattedMeasurement
-                TextToSpeech.Speak(.kVp.Result & " " & .kVp.Unit & ", " & .InternalDose.Result & " " & .InternalDose.Unit)
+                TextToSpeech.Speak(.kVp.Result & ", " & .InternalDose.Result)
             End With
         End If
         If CBool(My.Settings.ApplicationSettings("Program_AutoSave").Value) Then AutoSave()
@@ -314,11 +313,18 @@ Public Class Measurement
 
     Private Sub OpenSession(ByVal fileName As String)
         _sessionIsOpening = True
-        MeasurementSession.Open(fileName, Dispatcher)
+        MeasurementSession.Open(IO.Path.GetFullPath(fileName), Dispatcher)
     End Sub
 
     Private Sub MeasurementSession_NewMeasurementSessionOpened(ByVal sender As Object, ByVal e As SessionOpenedEventArgs)
         _sessionIsOpening = False
+        If e.Session.FileName = "" Then
+            ' The file failed to open (its error is shown): the session stays, the queued files load anew.
+            Dim queued As New List(Of String)(_filesToAppendAfterOpen)
+            _filesToAppendAfterOpen.Clear()
+            For Each fileName As String In queued : LoadMeasurementSession(fileName) : Next
+            Exit Sub
+        End If
         If RememberAutoSaveFile(e.Session, e.Session.FileName) Then e.Session.FileName = ""
         _measurementConnector.MyMeasurementSession = e.Session
         For Each fileName As String In _filesToAppendAfterOpen

@@ -228,7 +228,7 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.LineBreak}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.kVp}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_kVSet}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration}
@@ -243,7 +243,7 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MammoFilterMaterial}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.Duration}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_IntegrationTime}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.StartTime}
@@ -288,10 +288,10 @@ Public Class Measurement_ListView
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.LineBreak}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.TimeTrigger}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_Dur_Effective}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
-                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.InternalDoseChannelDose}
+                    .ItemType = RapiDoseFoundation.Measurement.ItemTypes.MC_TotalDose}
         myProfil.Fields.Add(myProfilItem)
         myProfilItem = New DisplayProfileItem() With { _
                     .ItemType = RapiDoseFoundation.Measurement.ItemTypes.ME_RS2}
@@ -764,7 +764,7 @@ Public Class Measurement_ListView
     ''' Row object for the table. It holds one formatted item per field of the table profile.
     ''' </summary>
     Private Class MeasurementenListItem
-        Public Property Index As FormattedMeasurementItem
+        Public Property index As FormattedMeasurementItem
             Get
                 Return Me._index
             End Get

@@ -366,8 +366,9 @@ Public Class EngineConnector
     End Sub
 
     Private Sub _engine_NewMeasurement(ByVal MyMeasurement As Measurement) Handles _engine.NewMeasurement
-        ' Numbered by its place in the session, so the list, wave view and export can tell it apart.
-        MyMeasurement.Index.Init(_myMeasurementSession.Items.Count + 1, MeasurementItem.BaseUnits.None, 0, False, True, True)
+        ' Numbered one above the highest number in the session, so the list, wave view and export
+        ' can tell it apart, also after a delete.
+        MyMeasurement.Index.Init(_myMeasurementSession.Items.Select(Function(m) CInt(m.Index.Value)).DefaultIfEmpty(0).Max() + 1, MeasurementItem.BaseUnits.None, 0, False, True, True)
         _myMeasurementSession.Items.Add(MyMeasurement)
 
         ' Raised after the add, so listeners already find the measurement in the session.

@@ -162,10 +162,15 @@ Public Class Measurement
         LastSpectrometerWriteAcquisitionTime
         LastSpectrometerWriteMode
         LifeTimeKermaItem
+        MC_Dur_Effective
+        MC_IntegrationTime
+        MC_TotalDose
+        MC_kVSet
         MC_kV_Min
         MC_kV_Ripple
         MCalBy
         MCalDat
+        MEAS_TIME_SEK
         ME_BeamFilter_Calc
         ME_CT_Length_Calc
         ME_DAP_Calc

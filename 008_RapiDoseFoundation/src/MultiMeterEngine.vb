@@ -75,6 +75,8 @@ Public Class MultiMeterEngine
             .ExternalChannels.Clear()
             .ExternalChannelCalibration.Clear()
             For Each sen In Sensors
+                ' The null sensor means "no external sensor": it gets no channel.
+                If sen = MultiMeterConnector.Sensor.GetNullSensor() Then Continue For
                 .ExternalChannels.Add(sen)
                 .ExternalChannelCalibration.Add(If(Calibrations.ContainsKey(sen.Serial), Calibrations(sen.Serial), sen.CurrentCalibration))
             Next

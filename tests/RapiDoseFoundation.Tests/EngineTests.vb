@@ -59,6 +59,8 @@ Public Class EngineTests
         Listen(engine)
         Assert.True(engine.Connect())
         Assert.Contains(engine.MultiMeter.Configuration.Sensors, Function(s) s.Name <> "")
+        ' The GUI's order: EngineConnector's sensor list holds the null sensor ("no external sensor").
+        engine.ConfigureExternalSensors(New List(Of MultiMeterConnector.Sensor) From {MultiMeterConnector.Sensor.GetNullSensor()}, New Dictionary(Of String, MultiMeterConnector.Sensor.Calibration), False)
         engine.StartMeasurement()
         Assert.True(engine.MeasurementIsActive)
         PumpUntil(Function() _finished.Count > 0, 20)

@@ -508,7 +508,7 @@ Namespace My
     Friend Module MySettingsProperty
         
         <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
-        Friend ReadOnly Property Settings() As My.MySettings
+        Public ReadOnly Property Settings() As My.MySettings
             Get
                 Return My.MySettings.Default
             End Get
