@@ -231,7 +231,7 @@ Public Class Connection : Implements System.IDisposable
         ' Nothing is done while not online or while a dose session is running. False tells the
         ' caller that nothing changed.
         If _parent.CurrentSession IsNot Nothing Then
-            If _parent.CurrentSession.SessionState <> DoseSession.SessionStates.SessionInit Then
+            If _parent.CurrentSession.SessionState <> DoseSession.SessionStates.SessionStop Then
                 Return False
             End If
         End If

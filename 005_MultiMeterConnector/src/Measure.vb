@@ -691,7 +691,6 @@ Public Class Measure
         ' watchdog has been stopped.
         Thread.Sleep(200)
         StopWatchDogThread()
-        _parent.CurrentSession = Nothing
         If _parent.State IsNot Nothing Then
             _parent.State.SetState(State.OnlineStates.Online, State.ErrorLevels.OK, State.States.ConnectionEstablished)
         End If

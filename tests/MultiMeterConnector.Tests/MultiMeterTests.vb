@@ -211,6 +211,16 @@ exposure start=4 duration=0.3 kV=81 filtration=3 rate3=0.02")
     End Sub
 
     <Fact>
+    Public Sub DisconnectAfterAReplay()
+        File.WriteAllText(_script, "exposure start=0.3 duration=0.2 kV=70 rate3=0.01")
+        Using mm = Connected()
+            Run(mm, 1, Function() mm.Measure.Start(True, _raw))
+            mm.Measure.ConvertRawDataToDoseSession(_raw)
+            Assert.True(mm.Connection.Disconnect())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WithoutDeviceOnlyTheSimulatedConnectionGoesOnline()
         Environment.SetEnvironmentVariable("MAGICMAX_DEVICE", "0")
         Using mm As New MultiMeter()
