@@ -138,6 +138,7 @@ namespace MagicMaxEngine
         bool running;
         Script script;
         List<uint[]> replay;
+        double[] recordedBackground;   // counts per sample, from the recording's background line on replay
         int replayPos;
         StreamWriter recorder;
         DateTime startTime;
@@ -235,6 +236,7 @@ namespace MagicMaxEngine
                     foreach (string line in File.ReadLines(file))
                     {
                         if (data) replay.Add(Array.ConvertAll(line.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries), uint.Parse));
+                        else if (line.StartsWith("background ")) recordedBackground = Array.ConvertAll(line.Substring(11).Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries), b => double.Parse(b, CultureInfo.InvariantCulture));
                         else data = line.Trim() == "data";
                     }
                     if (replay.Exists(l => l.Length != values)) throw new InvalidDataException("channel count of the recording does not fit the session");
@@ -355,6 +357,7 @@ namespace MagicMaxEngine
         double Background(int ch)
         {
             CMagicMax* mm = S->MagicMax;
+            if (recordedBackground != null) return S->Profile.UseBackgroundCompensation ? recordedBackground[ch] : 0;
             return mm != null && mm->BackCompDone && S->Profile.UseBackgroundCompensation ? mm->Background[ch] * dt : 0;
         }
 
@@ -426,7 +429,7 @@ namespace MagicMaxEngine
             cur.M->FilterID = S->KVSet.FilterID;
             cur.M->TubeID = S->KVSet.TubeID;
             cur.M->kVParametersID = S->KVSet.ID;
-            cur.R->BackgroundCompensated = S->MagicMax != null && S->MagicMax->BackCompDone && S->Profile.UseBackgroundCompensation;
+            cur.R->BackgroundCompensated = (recordedBackground != null ? Array.Exists(recordedBackground, b => b != 0) : S->MagicMax != null && S->MagicMax->BackCompDone) && S->Profile.UseBackgroundCompensation;
             for (int ch = 0; ch < channels; ch++) cur.M->HighLevelBackgroundRatePerSample[ch] = Background(ch);
             list->Items[list->Count] = cur.R;
             list->Count++;

@@ -198,13 +198,17 @@ exposure start=4 duration=0.3 kV=81 filtration=3 rate3=0.02")
     End Sub
 
     <Fact>
-    Public Sub RawRecordingReplaysWithTheChosenkVSet()
-        File.WriteAllText(_script, "exposure start=0.3 duration=0.2 kV=70 rate3=0.01")
+    Public Sub RawRecordingReplaysInAFreshConnectorWithItsBackgroundAndTheChosenkVSet()
+        File.WriteAllText(_script, "exposure start=0.3 duration=0.2 kV=70 rate3=0.01
+background ch3=20000")
         Using mm = Connected()
             Run(mm, 1, Function() mm.Measure.Start(True, _raw))
+        End Using
+        Using mm = Connected()
             mm.Measure.kVCoefficientSet = mm.Configuration.Detector.kVCoefficientSets(1)
             Dim done = Run(mm, 1, Function() mm.Measure.DebugMeasureStream(_raw))
             Near(0.002, done(0).InternalDoseChannel.Dose.Value)
+            Assert.True(done(0).BackgroundCompensated)
             Near(70.5, done(0).AvekV.Value)
             Assert.Equal("RF High", done(0).kVCoefficientsSetName)
         End Using
