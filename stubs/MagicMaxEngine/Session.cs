@@ -577,23 +577,26 @@ namespace MagicMaxEngine
             double filtered = raw->FilterSectionCount > 0 ? (raw->FilterSections[0].StopIndex - raw->FilterSections[0].StartIndex + 1) * dt : samples * dt;
             SetValue(&r->FilteredkV, filtered, "s", samples, true);
             int window = Math.Max(1, (int)(0.1 / dt));
+            CSessionProfile* p = &S->Profile;
+            CKVParameters* kv = &S->KVSet;
+            bool validkV = m.KCount > 0 && kv->Gain > 0 && p->UsePostKV;
+            bool corrected = validkV && S->DoseCorrectionActive && kv->DoseCorrectionLevel != 0;
+            r->IsCorrected = corrected;
+            r->CorrectionFactor = raw->DoseCorrectionFactor = corrected ? kv->DoseCorrectionFactor : 1;
             for (int ch = 0; ch < channels; ch++)
             {
-                double dose = Dose(ch, m.Start, m.Stop);
+                double dose = Dose(ch, m.Start, m.Stop) * (ch == trigger ? r->CorrectionFactor : 1);
                 SetValue(&r->ChannelSets[3 * ch], dose, units[ch], (int)Math.Round(dose / S->ConversionFactor[ch]), true);
                 SetValue(&r->ChannelSets[3 * ch + 1], dose / filtered, units[ch] + "/s", 0, true);
                 int from = Math.Max(m.Start, m.Current - window + 1);
                 double display = final ? dose / filtered : Dose(ch, from, m.Current) / ((m.Current - from + 1) * dt);
                 SetValue(&r->ChannelSets[3 * ch + 2], display, units[ch] + "/s", 0, true);
             }
-            CSessionProfile* p = &S->Profile;
             if (p->UseQuotient && p->DivisorChIndex < channels && p->DividentChIndex < channels)
             {
                 double divisor = Dose(p->DivisorChIndex, m.Start, m.Stop);
                 SetValue(&r->DoseRatio, divisor != 0 ? Dose(p->DividentChIndex, m.Start, m.Stop) / divisor : 0, "", 0, divisor != 0);
             }
-            CKVParameters* kv = &S->KVSet;
-            bool validkV = m.KCount > 0 && kv->Gain > 0 && p->UsePostKV;
             Func<double, double> poly = x => kv->kVPolynomFactorA + kv->kVPolynomFactorB * x + kv->kVPolynomFactorC * x * x;
             double avekV = validkV ? poly(m.SumK / m.KCount) : 0, kVp = validkV ? poly(m.MaxK) : 0, ppv = validkV ? poly(m.SumK2 / m.SumK) : 0;
             double filtration = validkV && m.SumMiddle > 0 ? 10 * (m.SumBottom / m.SumMiddle - 1) : 0;
@@ -612,9 +615,6 @@ namespace MagicMaxEngine
             raw->kVWaveLength = samples;
             raw->ValidVoltageWave = m.KCount > 0;
             raw->VoltageWaveLength = samples;
-            bool corrected = validkV && S->DoseCorrectionActive && kv->DoseCorrectionLevel != 0;
-            r->IsCorrected = corrected;
-            r->CorrectionFactor = raw->DoseCorrectionFactor = corrected ? kv->DoseCorrectionFactor : 1;
             r->ManualDoseCorrectionFactor = 1;
             r->IsMammoMeasurement = kv->ModalityType == 1;
             double main = Dose(trigger, m.Start, m.Stop) * r->CorrectionFactor;
