@@ -41,7 +41,7 @@ namespace SetupCustomAction.MSjogren.Samples.ShellLink.VB
                 w.Write(File.Exists(Path) ? (int)new FileInfo(Path).Length : 0);
                 w.Write(IconIndex);
                 w.Write(WindowStyle == ProcessWindowStyle.Maximized ? 3 : WindowStyle == ProcessWindowStyle.Minimized ? 7 : 1);
-                w.Write(new byte[10]); // hot key and reserved
+                w.Write(new byte[12]); // hot key and reserved
 
                 byte[] basePath = Encoding.Default.GetBytes(Path + "\0");
                 const int volumeIdSize = 0x11;
