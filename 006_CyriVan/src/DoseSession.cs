@@ -140,8 +140,7 @@ namespace CyriVan
     /// </summary>
     public unsafe TimePostFilters TimePostFilter
     {
-      // The native value is cast without validation. There is no setter, so the filter can only be
-      // read here.
+      // The native value is cast without validation.
       get { return (TimePostFilters)pNative->TimePostFilter; }
       set { pNative->TimePostFilter = (uint)value; }
     }

@@ -1,6 +1,6 @@
 // Stand-in for the meter's native engine (MagicMaxEngine): the unmanaged structs the CyriVan
 // wrapper reads, with the fields it uses at the offsets its pointer arithmetic relies on.
-// The device and its driver are not rebuilt; Engine.cs simulates one meter behind these structs.
+// The device and its driver are not rebuilt; Device.cs and Session.cs simulate one meter behind these structs.
 using System;
 using System.IO;
 using System.Runtime.InteropServices;
@@ -9,7 +9,7 @@ namespace MagicMaxEngine
 {
     internal unsafe struct TFlashStorage { public int SectionCount; public int SectionID; public int SectionVersion; public int SectionSize; public byte* SectionData; }
 
-    /// <summary>Device handle; the commands are in Engine.cs.</summary>
+    /// <summary>Device handle; the commands are in Device.cs.</summary>
     internal unsafe partial struct CMagicMax
     {
         public int ConStates;
@@ -400,7 +400,7 @@ namespace MagicMaxEngine
         public uint* m_pData;
     }
 
-    /// <summary>Dose session; the simulation and its commands are in Engine.cs.</summary>
+    /// <summary>Dose session; the simulation and its commands are in Session.cs.</summary>
     internal unsafe partial struct CDoseSession
     {
         public int SessionState, TriggerMode, MeasRingTimeSpan, LoopState, RestartCount, TriggerLevel, OverrideTriggerLevel;
