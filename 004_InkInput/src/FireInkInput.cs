@@ -156,8 +156,8 @@ namespace InkInput {
     public void RemoveAttachedTextBox(TextBox tb) {
       InkPanelAssociation assoc = this[tb];
       if (assoc != null) {
-        // The association keeps its focus handlers, so the box still shows and hides the panel
-        // after removal unless AutoShow is set to false first.
+        // AutoShow is cleared first so the box stops showing and hiding the panel after removal.
+        assoc.AutoShow = false;
         _attachedTextBoxs.Remove(assoc);
       }
     }
