@@ -303,10 +303,11 @@ namespace CyriVan
 							                    tmpY=(double) ds_i.ReadValue((uint) s,ioff+1) *  SubChannelValue;
                                                 
                                                 ris=s;
-                                                // When the position falls exactly on a sample no
-                                                // interpolation is done, which also avoids reading
-                                                // sample s+1 at the end of the window.
-                                                if ( px == ris ) // exactly same position
+                                                // When the position falls exactly on a sample, or at
+                                                // or past the last sample of the window, no
+                                                // interpolation is done, so sample s+1 is never read
+                                                // beyond the window.
+                                                if ( px == ris || s >= StopIndex ) // exactly same position or end of window
                                                 {
                                                     ris = (double) tmpY;
                                                 }
@@ -333,9 +334,9 @@ namespace CyriVan
 
 							                    wave.SetValue(i,McEntry,Mult);
 
-							                    // The next baseline is the uninterpolated sample at
-							                    // s, not the interpolated value just used.
-							                    dblSesItemValue = (double) tmpY;
+							                    // The next baseline is the interpolated value just
+							                    // used.
+							                    dblSesItemValue = (double) ris;
 						                    }
 						                    McEntry++;
 					                    }

@@ -105,6 +105,10 @@ public class CyriVanTests : IDisposable
         var w = new WaveForm(1, 10, 1, "Gy/s");
         Assert.True(RawWaveConverter.Convert(ref w, m, session, profile, new[] { 3 }));
         Assert.Equal(0.01, w.get_ChannelMax(0), 3);
+        // Twice as many entries as samples interpolates; each entry still holds the steady rate.
+        int start = (int)m.StartIndex, stop = (int)m.StopIndex;
+        Assert.True(RawWaveConverter.Convert(ref w, m, session, profile, new[] { 3 }, 2 * (stop - start + 1), start, stop, false));
+        Assert.Equal(0.01, w.get_ChannelMax(0), 3);
         Assert.True(kVWaveConverter.Convert(ref w, m, session, profile));
         Assert.Equal((uint)m.kVWaveLength, w.WaveEntryCount);
         Assert.Equal(70, w.get_ChannelMax(0), 1);
