@@ -80,6 +80,7 @@ namespace CyriVan {
           CSessionProfiles *native = pProfiles;
           if (native != null)
             CSessionProfiles.Destroy(native);
+          pProfiles = null;
         }
       } else {
         ReleaseNative();
