@@ -278,7 +278,14 @@ namespace CyriVan
 				        // floor(position+step).
 				        if (ds < 1)
 				        {
-					        ptemp=GetIntermediateWaveValue(measurement,(double) StartIndex+MaxPos,pos);
+					        if (pos+1 >= width)
+					        {
+					            ptemp=measurement.get_VoltageWave(pos);
+					        }
+					        else
+					        {
+					            ptemp=GetIntermediateWaveValue(measurement,(double) StartIndex+MaxPos,pos);
+					        }
 				        }
 				        else
                         {
