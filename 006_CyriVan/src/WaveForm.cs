@@ -329,11 +329,11 @@ namespace CyriVan
 
             for (int channelIndex = 0; channelIndex < _ChannelCount; channelIndex++)
             {
-                start = 0;
+                start = StartIndex;
                 int wpos = 0;
-                // Windows start at 0 and advance by resample_delta until they pass dist - 1 or
-                // NewWidth values are written.
-                while (start < dist - 1)
+                // Windows start at StartIndex and advance by resample_delta until they pass
+                // StartIndex + dist - 1 or NewWidth values are written.
+                while (start < StartIndex + dist - 1)
                 {
                     stop = start + resample_delta;
                     istart = (int)System.Math.Floor(start);
@@ -362,7 +362,7 @@ namespace CyriVan
                         // Whole samples between the two partial ends are added at weight 1. The
                         // result is the area under the window, not the average, so values scale
                         // with resample_delta.
-                        for (int i = 0; i < delta; i++)
+                        for (int i = 0; i < delta - 1; i++)
                             mean = mean + _Wave[channelIndex][(int)System.Math.Floor(start + 1) + i];
                     }
 
@@ -393,6 +393,10 @@ namespace CyriVan
             tmpUInt = _WaveEntryCount;
             if (tmpUInt > 0)
             {
+                _ChannelMin[channelIndex] = -1;
+                _ChannelMax[channelIndex] = -1;
+                _ScaleMax = -1;
+                _ScaleInterval = -1;
                 for (uint i = 0; i < _WaveEntryCount; ++i)
                     SetValue(channelIndex, i, _Wave[channelIndex][i] * scaleFactor);
                 RecalcScaleMaxMin();
@@ -575,7 +579,7 @@ namespace CyriVan
             for (int c = 0; c < _ChannelCount; c++)
             {
                 // A list shorter than the channel count gets new arrays appended, one per channel.
-                if (MyList.Count < _ChannelCount)
+                if (MyList.Count <= c)
                 {
                     MyPoints = new Point[_WaveEntryCount];
                     MyList.Add(MyPoints);
@@ -737,7 +741,10 @@ namespace CyriVan
 
 			// Pixels per unit across the span from tmpMin to tmpMax; value tmpMin maps to the
 			// bottom edge.
-			destHeight=(double)MaxHeight/((double)tmpMax-tmpMin);
+			if(((double)tmpMax-tmpMin)<=0)
+				destHeight=0;
+			else
+				destHeight=(double)MaxHeight/((double)tmpMax-tmpMin);
 
 			if(MyPoints.Length!=(int)wwl)
 				MyPoints=new Point[wwl];

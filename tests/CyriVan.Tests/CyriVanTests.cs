@@ -152,6 +152,17 @@ public class CyriVanTests : IDisposable
     }
 
     [Fact]
+    public void ResampleTakesTheAreaOfEachWindowFromTheStartIndex()
+    {
+        var w = new WaveForm(1, 8, 0.1, "V");
+        w.WaveEntryCount = 6;
+        for (uint i = 0; i < 6; i++) w.SetValue(0, i, i + 1);
+        WaveForm r = w.Resample(1, 5, 2);
+        // Windows of 2.5 samples from index 1: 2 + 3 + 0.5 * 4 and 0.5 * 4 + 5 + 6.
+        Assert.Equal(new[] { 7.0, 13 }, new[] { r.GetValue(0, 0), r.GetValue(0, 1) });
+    }
+
+    [Fact]
     public void DrawPointsFollowTheScaleAndClampOutside()
     {
         var w = new WaveForm(1, 3, 0.1, "V") { Smoothing = 1 };
