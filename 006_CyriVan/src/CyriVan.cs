@@ -120,16 +120,16 @@ namespace CyriVan
         {
             this.OwnCreate = true;
             bool flag = false;
-            // 240 bytes are allocated, then built in place by bdo. If bdo throws, flag stays false
-            // and the finally block frees the raw block; on success the block is kept. A null
-            // allocation leaves pSensor null.
-            CSensor* emsg = (CSensor*)Module1.@new(240u);
+            // 240 bytes are allocated, then built in place by CSensor_Construct. If it throws, flag
+            // stays false and the finally block frees the raw block; on success the block is kept.
+            // A null allocation leaves pSensor null.
+            CSensor* block = (CSensor*)Module1.@new(240u);
             CSensor* csensorPtrValue;
             try
             {
-                if (emsg != null)
+                if (block != null)
                 {
-                    csensorPtrValue = Module1.bdo(emsg);
+                    csensorPtrValue = Module1.CSensor_Construct(block);
                 }
                 else
                 {
@@ -141,7 +141,7 @@ namespace CyriVan
             {
                 if (!flag)
                 {
-                    Module1.delete((void*)emsg);
+                    Module1.delete(block);
                 }
             }
             this.pSensor = csensorPtrValue;
@@ -158,20 +158,18 @@ namespace CyriVan
         }
 
         /// <summary>
-        /// Frees only an owned object, running bdp before delete. The pointer is always cleared, so
-        /// a repeated call finds null and frees nothing.
+        /// Frees only an owned object, running CSensor_Destruct before delete. The pointer is always
+        /// cleared, so a repeated call finds null and frees nothing.
         /// </summary>
         private unsafe void ReleaseNative()
         {
             if (this.OwnCreate)
             {
-                CSensor* emsg;
-                CSensor* esg = this.pSensor;
-                if (esg != null)
+                CSensor* native = this.pSensor;
+                if (native != null)
                 {
-                    emsg = esg;
-                    Module1.bdp(emsg);
-                    Module1.delete((void*)emsg);
+                    Module1.CSensor_Destruct(native);
+                    Module1.delete(native);
                 }
             }
             this.pSensor = null;
@@ -184,13 +182,11 @@ namespace CyriVan
         {
             if (this.OwnCreate)
             {
-                CSensor* emsg;
-                CSensor* esg = this.pSensor;
-                if (esg != null)
+                CSensor* native = this.pSensor;
+                if (native != null)
                 {
-                    emsg = esg;
-                    Module1.bdp(emsg);
-                    Module1.delete((void*)emsg);
+                    Module1.CSensor_Destruct(native);
+                    Module1.delete(native);
                 }
             }
             this.pSensor = null;
@@ -705,19 +701,17 @@ namespace CyriVan
         // Methods
         protected virtual unsafe void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
-            // Both branches end the same way: an owned object gets bdp and then delete, a borrowed
-            // one is left alone, and pSensor is cleared.
+            // Both branches end the same way: an owned object gets CSensor_Destruct and then delete,
+            // a borrowed one is left alone, and pSensor is cleared.
             if (disposing)
             {
                 if (this.OwnCreate)
                 {
-                    CSensor* emsg;
-                    CSensor* esg = this.pSensor;
-                    if (esg != null)
+                    CSensor* native = this.pSensor;
+                    if (native != null)
                     {
-                        emsg = esg;
-                        Module1.bdp(emsg);
-                        Module1.delete((void*)emsg);
+                        Module1.CSensor_Destruct(native);
+                        Module1.delete(native);
                     }
                 }
                 this.pSensor = null;
@@ -790,15 +784,15 @@ namespace CyriVan
         {
             this.OwnCreate = true;
             bool flag = false;
-            // Same guarded 240-byte allocation as in Sensor: the block is freed here only if bam
-            // throws.
-            CModuleInfo* emsg = (CModuleInfo*)Module1.@new(240u);
+            // Same guarded 240-byte allocation as in Sensor: the block is freed here only if
+            // CModuleInfo_Construct throws.
+            CModuleInfo* block = (CModuleInfo*)Module1.@new(240u);
             CModuleInfo* cModuleInfoPtrValue;
             try
             {
-                if (emsg != null)
+                if (block != null)
                 {
-                    cModuleInfoPtrValue = Module1.bam(emsg);
+                    cModuleInfoPtrValue = Module1.CModuleInfo_Construct(block);
                 }
                 else
                 {
@@ -810,18 +804,19 @@ namespace CyriVan
             {
                 if (!flag)
                 {
-                    Module1.delete((void*)emsg);
+                    Module1.delete(block);
                 }
             }
             this.pModule = cModuleInfoPtrValue;
         }
 
         /// <summary>
-        /// The wrapper around the object returned by bbm is marked as not owning it.
+        /// The wrapper around the object returned by CModuleInfo_CloneWithoutSensors is marked as not
+        /// owning it.
         /// </summary>
         public unsafe ModuleInfo CloneWithoutSensors()
         {
-            ModuleInfo info = new ModuleInfo(Module1.bbm(this.pModule));
+            ModuleInfo info = new ModuleInfo(Module1.CModuleInfo_CloneWithoutSensors(this.pModule));
             info.OwnCreate = false;
             return info;
         }
@@ -917,7 +912,7 @@ namespace CyriVan
 
         public unsafe void DeleteAllSensors()
         {
-            Module1.bba(this.pModule);
+            Module1.CModuleInfo_DeleteAllSensors(this.pModule);
         }
 
         /// <summary>
@@ -966,14 +961,14 @@ namespace CyriVan
         // Methods
         protected virtual unsafe void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
-            // Explicit disposal calls bil; the finalizer path calls bik.
+            // Explicit disposal calls Free; the finalizer path calls DisposeUnmanaged.
             if (disposing)
             {
-                this.bil();
+                this.Free();
             }
             else
             {
-                this.bik();
+                this.DisposeUnmanaged();
             }
         }
 

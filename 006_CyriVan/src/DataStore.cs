@@ -37,12 +37,12 @@ namespace CyriVan
         }
         public unsafe void ReleaseBuffer()
         {
-            // The data block held by m_pData is passed to bgu before the store itself is deleted,
-            // because the store is the only holder of that pointer.
+            // The data block held by m_pData is passed to CDataStore_DeleteData before the store
+            // itself is deleted, because the store is the only holder of that pointer.
             CDataStore* store = pDataStore;
             if (store != null)
             {
-                Module1.bgu(store->m_pData);
+                Module1.CDataStore_DeleteData(store->m_pData);
                 Module1.delete(store);
             }
             

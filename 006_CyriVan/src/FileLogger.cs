@@ -28,27 +28,27 @@ namespace CyriVan
         [return: MarshalAs(UnmanagedType.U1)]
         public static bool CloseLog()
         {
-    	    return Module1.ard();
+    	    return Module1.LogClose();
         }
         public static void SetDetailLevel(uint _DetailLevel)
         {
-    	    Module1.om = _DetailLevel;
+    	    Module1.LogDetailLevel = _DetailLevel;
         }
         public static void SetEntryTypeMask(uint _EntryTypeMask)
         {
-    	    Module1.oo = _EntryTypeMask;
+    	    Module1.LogEntryTypeMask = _EntryTypeMask;
         }
         public static void SetEnabled([MarshalAs(UnmanagedType.U1)]bool _Enabled)
         {
-    	    Module1.ol = _Enabled;
+    	    Module1.LogEnabled = _Enabled;
         }
         public static uint GetEntryCount()
         {
-    	    return Module1.ok;
+    	    return Module1.LogEntryCount;
         }
         public static void SetDebugOutput([MarshalAs(UnmanagedType.U1)]bool EnableDebug)
         {
-    	    Module1.oj = EnableDebug;
+    	    Module1.LogDebugOutput = EnableDebug;
         }
     }
 }

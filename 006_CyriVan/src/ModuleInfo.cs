@@ -47,24 +47,24 @@ namespace CyriVan
         }
 
         // Explicit disposal: an owned module is destroyed with its sensors.
-        private unsafe void bil()
+        private unsafe void Free()
         {
             if (this.OwnCreate)
             {
-                CModuleInfo* emsg = this.pModule;
-                if (emsg != null)
+                CModuleInfo* native = this.pModule;
+                if (native != null)
                 {
-                    Module1.ban(emsg);
-                    Module1.delete((void*)emsg);
+                    Module1.CModuleInfo_Destruct(native);
+                    Module1.delete(native);
                 }
             }
             this.pModule = null;
         }
 
         // Finalizer path, same steps.
-        private void bik()
+        private void DisposeUnmanaged()
         {
-            this.bil();
+            this.Free();
         }
     }
 }

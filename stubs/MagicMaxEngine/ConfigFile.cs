@@ -79,7 +79,7 @@ namespace MagicMaxEngine
             store->CRC = Crc16(data);
 
             Section m = Find(sections, "module");
-            CModuleInfo* mi = Module1.bam((CModuleInfo*)Module1.@new((uint)sizeof(CModuleInfo)));
+            CModuleInfo* mi = Module1.CModuleInfo_Construct((CModuleInfo*)Module1.@new((uint)sizeof(CModuleInfo)));
             mi->Version = m.I("version");
             mi->ConfigID = m.I("configid");
             mi->ModuleType = m.I("type");
@@ -99,7 +99,7 @@ namespace MagicMaxEngine
             List<Section> sensors = sections.FindAll(s => s.Name == "sensor");
             mi->Sensors = Native.AllocArray<CSensor>(sensors.Count);
             mi->SensorCount = mi->SensorsOnModule = sensors.Count;
-            for (int i = 0; i < sensors.Count; i++) ReadSensor(sensors[i], Module1.bdo(&mi->Sensors[i]));
+            for (int i = 0; i < sensors.Count; i++) ReadSensor(sensors[i], Module1.CSensor_Construct(&mi->Sensors[i]));
             store->pModule = mi;
 
             List<Section> kvs = sections.FindAll(s => s.Name == "kv");

@@ -9,11 +9,11 @@ namespace MagicMaxEngine
     internal static unsafe class Module1
     {
         // Logger globals: entry count, debug output, enabled, detail level, entry type mask.
-        public static uint ok;
-        public static bool oj;
-        public static bool ol;
-        public static uint om;
-        public static uint oo = 0xFFFFFFFF;
+        public static uint LogEntryCount;
+        public static bool LogDebugOutput;
+        public static bool LogEnabled;
+        public static uint LogDetailLevel;
+        public static uint LogEntryTypeMask = 0xFFFFFFFF;
         static string logFile;
         static long logMaxBytes;
         static readonly object logLock = new object();
@@ -32,24 +32,24 @@ namespace MagicMaxEngine
         }
 
         // CSensor constructor / destructor
-        public static CSensor* bdo(CSensor* p)
+        public static CSensor* CSensor_Construct(CSensor* p)
         {
             p->Ext = Native.Alloc<CSensorData>();
             return p;
         }
 
-        public static void bdp(CSensor* p)
+        public static void CSensor_Destruct(CSensor* p)
         {
             delete(p->Ext);
             p->Ext = null;
         }
 
         // CModuleInfo constructor / destructor / clone without sensors / delete all sensors
-        public static CModuleInfo* bam(CModuleInfo* p) { return p; }
+        public static CModuleInfo* CModuleInfo_Construct(CModuleInfo* p) { return p; }
 
-        public static void ban(CModuleInfo* p) { bba(p); }
+        public static void CModuleInfo_Destruct(CModuleInfo* p) { CModuleInfo_DeleteAllSensors(p); }
 
-        public static CModuleInfo* bbm(CModuleInfo* p)
+        public static CModuleInfo* CModuleInfo_CloneWithoutSensors(CModuleInfo* p)
         {
             CModuleInfo* c = (CModuleInfo*)@new((uint)sizeof(CModuleInfo));
             *c = *p;
@@ -58,9 +58,9 @@ namespace MagicMaxEngine
             return c;
         }
 
-        public static void bba(CModuleInfo* p)
+        public static void CModuleInfo_DeleteAllSensors(CModuleInfo* p)
         {
-            for (int i = 0; i < p->SensorCount; i++) bdp(&p->Sensors[i]);
+            for (int i = 0; i < p->SensorCount; i++) CSensor_Destruct(&p->Sensors[i]);
             delete(p->Sensors);
             p->Sensors = null;
             p->SensorCount = 0;
@@ -73,7 +73,7 @@ namespace MagicMaxEngine
             for (int i = 0; i < src->SensorCount; i++)
             {
                 dst->Sensors[i] = src->Sensors[i];
-                bdo(&dst->Sensors[i]);
+                CSensor_Construct(&dst->Sensors[i]);
                 *dst->Sensors[i].Ext = *src->Sensors[i].Ext;
             }
             dst->SensorCount = src->SensorCount;
@@ -84,7 +84,7 @@ namespace MagicMaxEngine
         public static void bgs(ATL.aw* c) { *c = default(ATL.aw); }
 
         // data store block
-        public static void bgu(uint* data) { delete(data); }
+        public static void CDataStore_DeleteData(uint* data) { delete(data); }
 
         // logger
         public static bool LogInit(string file, uint detailLevel, uint maxSizeMB, bool append)
@@ -92,9 +92,9 @@ namespace MagicMaxEngine
             lock (logLock)
             {
                 logFile = file;
-                om = detailLevel;
+                LogDetailLevel = detailLevel;
                 logMaxBytes = (long)maxSizeMB * 1024 * 1024;
-                ok = 0;
+                LogEntryCount = 0;
                 if (!append) File.WriteAllText(file, "");
                 return true;
             }
@@ -104,16 +104,16 @@ namespace MagicMaxEngine
         {
             lock (logLock)
             {
-                if (!ol || logFile == null || (type & oo) == 0 || detail > om) return;
+                if (!LogEnabled || logFile == null || (type & LogEntryTypeMask) == 0 || detail > LogDetailLevel) return;
                 if (logMaxBytes > 0 && File.Exists(logFile) && new FileInfo(logFile).Length > logMaxBytes) File.WriteAllText(logFile, "");
                 string line = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + "\t" + type + "\t" + detail + "\t" + source + "\t" + text;
                 File.AppendAllText(logFile, line + Environment.NewLine);
-                if (oj) System.Diagnostics.Debug.WriteLine(line);
-                ok++;
+                if (LogDebugOutput) System.Diagnostics.Debug.WriteLine(line);
+                LogEntryCount++;
             }
         }
 
-        public static bool ard()
+        public static bool LogClose()
         {
             lock (logLock) { bool wasOpen = logFile != null; logFile = null; return wasOpen; }
         }

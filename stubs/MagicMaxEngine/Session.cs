@@ -242,7 +242,7 @@ namespace MagicMaxEngine
                     if (replay.Exists(l => l.Length != values)) throw new InvalidDataException("channel count of the recording does not fit the session");
                     if (replay.Count > S->DataStore_result->m_MaxPoints)
                     {
-                        Module1.bgu(S->DataStore_result->m_pData);
+                        Module1.CDataStore_DeleteData(S->DataStore_result->m_pData);
                         Native.Free(S->DataStore_result);
                         S->DataStore_result = NewStore(replay.Count);
                     }
@@ -680,7 +680,7 @@ namespace MagicMaxEngine
                 S->Results->Destroy();
                 Native.Free(S->Results->Items);
                 Native.Free(S->Results);
-                Module1.bgu(S->DataStore_result->m_pData);
+                Module1.CDataStore_DeleteData(S->DataStore_result->m_pData);
                 Native.Free(S->DataStore_result);
                 foreach (IntPtr p in retired) Native.Free((void*)p);
                 retired.Clear();

@@ -203,7 +203,7 @@ namespace MagicMaxEngine
         public static CConfigurationStore* Create() { return Native.Alloc<CConfigurationStore>(); }
         public static void Destroy(CConfigurationStore* p)
         {
-            if (p->pModule != null) { Module1.ban(p->pModule); Module1.delete(p->pModule); }
+            if (p->pModule != null) { Module1.CModuleInfo_Destruct(p->pModule); Module1.delete(p->pModule); }
             if (p->pKVParams != null) CKVParameterList.Destroy(p->pKVParams);
             if (p->pLinParams != null) CLinParameters.Destroy(p->pLinParams);
             if (p->pProfiles != null) CSessionProfiles.Destroy(p->pProfiles);
@@ -212,9 +212,9 @@ namespace MagicMaxEngine
         public static char* GetCurrentFilename(CConfigurationStore* p) { return p->FileName; }
         public static void SetModuleInfo(CConfigurationStore* p, CModuleInfo* module)
         {
-            CModuleInfo* copy = Module1.bbm(module);
+            CModuleInfo* copy = Module1.CModuleInfo_CloneWithoutSensors(module);
             Module1.CopySensors(copy, module);
-            if (p->pModule != null) { Module1.ban(p->pModule); Module1.delete(p->pModule); }
+            if (p->pModule != null) { Module1.CModuleInfo_Destruct(p->pModule); Module1.delete(p->pModule); }
             p->pModule = copy;
         }
         public static void SetSessionProfile(CConfigurationStore* p, CSessionProfiles* profiles)
