@@ -48,8 +48,7 @@ namespace CyriVan {
         CModuleInfo *native = pStore->pModule;
         if (native == null)
           return null;
-        ModuleInfo moduleInfo = new ModuleInfo(native);
-        return moduleInfo;
+        return new ModuleInfo(native);
       } set {
         // Passes the native pointer of value, so a null value throws NullReferenceException before
         // any native call.
@@ -64,8 +63,7 @@ namespace CyriVan {
         CKVParameterList *native = pStore->pKVParams;
         if (native == null)
           return null;
-        KVParameterList kvParameterList = new KVParameterList(native);
-        return kvParameterList;
+        return new KVParameterList(native);
       }
     }
     public unsafe LinParameters ConfigLinParameters {
@@ -73,8 +71,7 @@ namespace CyriVan {
         CLinParameters *native = pStore->pLinParams;
         if (native == null)
           return null;
-        LinParameters linParameters = new LinParameters(native);
-        return linParameters;
+        return new LinParameters(native);
       }
     }
     /// <summary>
@@ -85,8 +82,7 @@ namespace CyriVan {
         CSessionProfiles *native = pStore->pProfiles;
         if (native == null)
           return null;
-        SessionProfiles sessionProfiles = new SessionProfiles(native);
-        return sessionProfiles;
+        return new SessionProfiles(native);
       } set {
         // A null value throws NullReferenceException when pProfiles is read.
         CConfigurationStore.SetSessionProfile(pStore, value.pProfiles);

@@ -393,13 +393,13 @@ namespace CyriVan
             this.RayQualitiesCount = *(int*)(((byte*)SrcSensor.pSensor) + 0x70);
             this.RayQualityIndex = *(int*)(((byte*)SrcSensor.pSensor) + 0x6c);
             this.StandardRayQualityIndex = *(int*)(((byte*)SrcSensor.pSensor) + 0x68);
-            int nnd = 0;
-            while (nnd < *(int*)(((byte*)this.pSensor) + 0x70))
+            int index = 0;
+            while (index < *(int*)(((byte*)this.pSensor) + 0x70))
             {
                 // For each ray quality, both the factor and the indexed value are copied.
-                this.SetFactor(nnd, SrcSensor.GetFactor(nnd));
-                this[nnd] = SrcSensor[nnd];
-                nnd++;
+                this.SetFactor(index, SrcSensor.GetFactor(index));
+                this[index] = SrcSensor[index];
+                index++;
             }
             this.LimitMeas = *(double*)(((byte*)SrcSensor.pSensor) + 120);
             this.LimitPulse = SrcSensor.LimitPulse;

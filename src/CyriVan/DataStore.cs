@@ -46,7 +46,7 @@ namespace CyriVan
                 Module1.delete(store);
             }
             
-            // Clearing the pointer makes a second ReleaseBuffer call skip the null check instead
+            // Clearing the pointer makes a second ReleaseBuffer call fail the null check instead
             // of freeing the same store twice.
             pDataStore = null;
         }

@@ -42,7 +42,7 @@ namespace CyriVan
           // Destroy runs before delete so the native object releases its resources while its
           // memory is still valid.
           Module1.CDoseSession_Destroy(pDose);
-          Module1.delete((void*)pDose);
+          Module1.delete(pDose);
         }
       }
       // The pointer is nulled on every path, so a second call finds null and frees nothing.
@@ -151,9 +151,7 @@ namespace CyriVan
     {
       get
       {
-        float result;
-        result = pNative->MaxMeasurementEndPendingTime;
-        return result;
+        return pNative->MaxMeasurementEndPendingTime;
       }
       set { pNative->MaxMeasurementEndPendingTime = value; }
     }
@@ -532,7 +530,7 @@ namespace CyriVan
           if (CDose != null)
           {
             Module1.CDoseSession_Destroy(CDose);
-            Module1.delete((void*)CDose);
+            Module1.delete(CDose);
           }
         }
         pNative = null;

@@ -62,7 +62,7 @@ namespace CyriVan
         {
             if (OwnCreate)
             {
-                if ((IntPtr*)pNative != null)
+                if (pNative != null)
                 {
                     // Only blocks from AllocHGlobal may go to FreeHGlobal, which is why the free
                     // is gated on OwnCreate.
@@ -79,7 +79,7 @@ namespace CyriVan
         {
             if (OwnCreate)
             {
-                if ((IntPtr*)pNative != null)
+                if (pNative != null)
                 {
                     Marshal.FreeHGlobal((IntPtr)pNative);
                 }
@@ -97,7 +97,7 @@ namespace CyriVan
             {
                 if (OwnCreate)
                 {
-                    if ((IntPtr*)pNative != null)
+                    if (pNative != null)
                     {
                         Marshal.FreeHGlobal((IntPtr)pNative);
                     }

@@ -9,7 +9,7 @@ namespace CyriVan {
     internal bool OwnCreate;
     internal unsafe CKVParameterList *pNative;
     /// <summary>
-    /// Borrows the native list. Unlike the other wrappers, this one accepts a null pointer.
+    /// Borrows the native list; a null pointer is accepted.
     /// </summary>
     internal unsafe KVParameterList(CKVParameterList *_pNative) {
       OwnCreate = false;

@@ -7,8 +7,8 @@ using System.Security;
 namespace CyriVan {
   public partial class KVParameters: IDisposable {
     /// <summary>
-    /// The only constructor shown leaves OwnCreate false, so these parameters borrow their native
-    /// object.
+    /// The constructor leaves OwnCreate false, so these parameters borrow their native object;
+    /// CreateStandardSet returns an owned set.
     /// </summary>
     internal bool OwnCreate;
     internal unsafe CKVParameters *pNative;

@@ -48,7 +48,8 @@ namespace CyriVan
         #endregion
         #region --- constructor/destructor ---
         /// <summary>
-        /// Set once by the constructor. Every member dereferences it without a null check.
+        /// Set by the constructor and cleared by Free; members other than Free dereference it
+        /// without a null check.
         /// </summary>
         internal unsafe CMagicMax* pNativeMagicMax;
 

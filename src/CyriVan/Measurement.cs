@@ -397,7 +397,7 @@ namespace CyriVan
             {
                 // Only channels 0 to 7 are accepted. For example, 8 or -1 throws a plain
                 // Exception.
-                if (channelIndex >= 0 && channelIndex < 8)
+                if (channelIndex >= 0 && channelIndex < CSessionProfile.MaxChannels)
                     return (double)pNative->HighLevelBackgroundRatePerSample[channelIndex];
                 else throw new Exception("parameter error");
             }

@@ -68,7 +68,7 @@ namespace CyriVan
                 // buffers must be null-terminated.
                 MyEncap.StrDisplayValue = new string(MySet->StrDisplayValue);
                 MyEncap.StrDisplayUnit = new string(MySet->StrDisplayUnit);
-                // Plain cast. Values outside 0 to 2 keep no RangeValidities name.
+                // Plain cast. Values outside 0 to 3 keep no RangeValidities name.
                 MyEncap.RangeValidity = (RangeValidities)MySet->RangeValidity;
                 return MyEncap;
             }
@@ -158,7 +158,7 @@ namespace CyriVan
             {
                 // FreeHGlobal is reached only when OwnCreate is true, which the constructor shown
                 // never sets.
-                if ((IntPtr*)pNative != null)
+                if (pNative != null)
                 {
                     Marshal.FreeHGlobal((IntPtr)pNative);
                 }
@@ -173,7 +173,7 @@ namespace CyriVan
         {
             if (OwnCreate)
             {
-                if ((IntPtr*)pNative != null)
+                if (pNative != null)
                 {
                     Marshal.FreeHGlobal((IntPtr)pNative);
                 }
@@ -419,7 +419,7 @@ namespace CyriVan
                 // The disposing branch repeats Free inline. Both branches end with pNative null.
                 if (OwnCreate)
                 {
-                    if ((IntPtr*)pNative != null)
+                    if (pNative != null)
                     {
                         Marshal.FreeHGlobal((IntPtr)pNative);
                     }

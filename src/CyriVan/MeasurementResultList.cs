@@ -41,7 +41,7 @@ namespace CyriVan
         {
             if (OwnCreate)
             {
-                if ((IntPtr*)pNative != null)
+                if (pNative != null)
                 {
                     // Destroy has to run while the memory is still allocated. Swapping these two
                     // lines would call into freed memory.
@@ -57,7 +57,7 @@ namespace CyriVan
         {
             if (OwnCreate)
             {
-                if ((IntPtr*)pNative != null)
+                if (pNative != null)
                 {
                     pNative->Destroy();
                     Marshal.FreeHGlobal((IntPtr)pNative);
@@ -94,7 +94,7 @@ namespace CyriVan
             {
                 if (OwnCreate)
                 {
-                    if ((IntPtr*)pNative != null)
+                    if (pNative != null)
                     {
                         // Same order as Free: Destroy first, then FreeHGlobal, then the pointer is
                         // cleared.

@@ -145,7 +145,7 @@ namespace CyriVan
             if (OwnCreate && pNative != null)
             {
                 pNative->DeleteAll();
-                Module1.delete((void*)pNative);
+                Module1.delete(pNative);
             }
             pNative = null;
         }

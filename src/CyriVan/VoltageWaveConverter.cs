@@ -86,12 +86,12 @@ namespace CyriVan
 
                 /* check to be sure, that there is some voltage data */
 
-                byte jnb;
+                byte voltageWaveFlag;
 
                  // A zero flag at byte offset 656 means no voltage curve exists; the integer at
                  // offset 660 holds the number of voltage samples.
-                 jnb=(byte) *((byte*) cmeasx+656);
-                 if (jnb==0)
+                 voltageWaveFlag=*((byte*) cmeasx+656);
+                 if (voltageWaveFlag==0)
                  {
                      throw new VoltageWaveConverterException("no kv wave attached to this measurement");
                  }
@@ -178,10 +178,10 @@ namespace CyriVan
 
                 /* check to be sure, that there is some voltage data */
 
-                byte jnb;
+                byte voltageWaveFlag;
 
-                 jnb=(byte) *((byte*) cmeasx+656);
-                 if (jnb==0)
+                 voltageWaveFlag=*((byte*) cmeasx+656);
+                 if (voltageWaveFlag==0)
                  {
                      throw new VoltageWaveConverterException("no Voltage wave attached to this measurement");
                  }

@@ -77,8 +77,8 @@ namespace CyriVan
 
 		public UInt32 MaxWaveEntryCount{
 			get{return _MaxWaveEntryCount;}
-			// Reallocating drops all samples and resets the count and min, max and scale values to
-			// -1.
+			// Reallocating drops all samples, resets the count to 0 and the min, max and scale
+			// values to -1.
 			set{
 				if(value==0)
 					throw new WaveFormException("memory size error");
@@ -380,8 +380,6 @@ namespace CyriVan
 
         public void ScaleChannel(int channelIndex, double scaleFactor)
         {
-            uint tmpUInt;
-
             if ((channelIndex < 0) || (channelIndex >= _ChannelCount))
                 throw new WaveFormException("channel index error");
 
@@ -390,8 +388,7 @@ namespace CyriVan
                 || (scaleFactor <= 0))
                 throw new WaveFormException("scale factor error");
             
-            tmpUInt = _WaveEntryCount;
-            if (tmpUInt > 0)
+            if (_WaveEntryCount > 0)
             {
                 _ChannelMin[channelIndex] = -1;
                 _ChannelMax[channelIndex] = -1;
@@ -405,10 +402,7 @@ namespace CyriVan
 
         public void RecalcScaleMaxMin()
         {
-            uint tmpUInt;
-
-            tmpUInt = _WaveEntryCount;
-            if (tmpUInt > 0)
+            if (_WaveEntryCount > 0)
             {
                 int i;
                 double Interval;
@@ -416,16 +410,16 @@ namespace CyriVan
                 for (i = 0; i < ChannelCount; ++i)
                 {
                     Interval = 0;
-                    double dummy = _ChannelMax[i];
+                    double channelMax = _ChannelMax[i];
                     double tmpScaleMax = 0;
 
-                    if (dummy > 0)
+                    if (channelMax > 0)
                     {
                         // The scale interval is a power of ten, doubled when the mantissa of the
                         // channel max is above 5. Example: max 730 gives log 2.863 and mantissa
                         // 7.3, so interval 200 and scale max 800; max 320 gives interval 100 and
                         // scale max 400.
-                        double Log = System.Math.Log10(dummy);
+                        double Log = System.Math.Log10(channelMax);
                         int flog = (int)System.Math.Floor(Log);
                         double fln = Log - flog;
                         // An exact power of ten is moved one decade down with mantissa 10, so max
@@ -443,7 +437,7 @@ namespace CyriVan
                         else
                             Interval = System.Math.Pow(10, flog);
 
-                        tmpScaleMax = System.Math.Ceiling(dummy / Interval) * Interval;
+                        tmpScaleMax = System.Math.Ceiling(channelMax / Interval) * Interval;
                     }
 
                     // This setter also raises the overall ScaleMax, which only grows until Reset.
@@ -481,7 +475,7 @@ namespace CyriVan
 				MyPoints=new Point[_WaveEntryCount];
 
             wwl = _WaveEntryCount;
-            // Unlike the scale check at 471, a non-positive OwnScaleMax gives a flat line and
+            // Unlike the scale check below, a non-positive OwnScaleMax gives a flat line and
             // false here, even in AutoScale mode.
             if ((_ChannelCount <= 0) || (wwl == 0) || (OwnScaleMax <= 0))
             {
