@@ -150,7 +150,7 @@ Public Class Connection : Implements System.IDisposable
                     Exit Try 'Critical
                 ' After the flash read, low-level errors raise exceptions, so failures in the
                 ' copy steps end in the Catch below.
-                Case 0
+                Case MagicMax.LowLevelErrors.NoLowLevelError
                     'Check CRC of Main App and Bootloader
                     If Not CheckMagicMaxCrcs() Then
                         mmState = State.States.CriticalCRCFailure
@@ -428,7 +428,7 @@ Public Class Connection : Implements System.IDisposable
         ' 0 stands for no low-level error, which is the only value Connect accepts. A failed
         ' read throws instead of returning, so Connect reports it as
         ' CriticalCanNotInitConnection.
-        Dim eLLE As MagicMax.LowLevelErrors = 0
+        Dim eLLE As MagicMax.LowLevelErrors = MagicMax.LowLevelErrors.NoLowLevelError
 
         'Now try to read ErrorState
         If Not _magicMax.CmdReadErrorState(eLLE) Then Throw New MultiMeter.MultiMeterException("Can not read low level error status!")

@@ -136,7 +136,7 @@ Public Class MultiMeter
         CyriVan.FileLogger.InitLog(Filename, 0, 100, False)
         ' This entry is written right after InitLog, so each log begins with a start-up entry
         ' stamped in UTC. The time is turned into text using the current culture.
-        CyriVan.FileLogger.Write2Log(CType(8, CyriVan.FileLogger.EntryTypes), 0, "START UP", "Rapidose " & Now.ToUniversalTime & "(UTC)")
+        CyriVan.FileLogger.Write2Log(CyriVan.FileLogger.EntryTypes.UILayer, 0, "START UP", "Rapidose " & Now.ToUniversalTime & "(UTC)")
     End Sub
 
     ''' <summary>

@@ -67,21 +67,21 @@ Public Class Sensor
     Public ReadOnly Property BaseUnitString() As String
         Get
             Select Case _baseUnit
-                Case CType(1, CyriVan.Sensor.SensorBaseUnits)
+                Case CyriVan.Sensor.SensorBaseUnits.UnitCharge
                     Return "C"
-                Case CType(0, CyriVan.Sensor.SensorBaseUnits)
+                Case CyriVan.Sensor.SensorBaseUnits.UnitCount
                     Return "n"
-                Case CType(7, CyriVan.Sensor.SensorBaseUnits)
+                Case CyriVan.Sensor.SensorBaseUnits.UnitDAP
                     Return "Gy/m²"
-                Case CType(2, CyriVan.Sensor.SensorBaseUnits)
+                Case CyriVan.Sensor.SensorBaseUnits.UnitDose
                     Return "Gy"
-                Case CType(6, CyriVan.Sensor.SensorBaseUnits)
+                Case CyriVan.Sensor.SensorBaseUnits.UnitLuminance
                     Return "cd/m²"
-                Case CType(4, CyriVan.Sensor.SensorBaseUnits)
+                Case CyriVan.Sensor.SensorBaseUnits.UnitMetric
                     Return "m"
-                Case CType(3, CyriVan.Sensor.SensorBaseUnits)
+                Case CyriVan.Sensor.SensorBaseUnits.UnitVoltage
                     Return "V"
-                Case CType(5, CyriVan.Sensor.SensorBaseUnits)
+                Case CyriVan.Sensor.SensorBaseUnits.UnitWeight
                     Return "g"
                 Case Else
                     Return ""
@@ -304,7 +304,7 @@ Public Class Sensor
             ' another sensor equals it only when all three match, as a clone of it does.
             s.InternalID = Long.MinValue
             s.Name = "No external Sensor"
-            s.SensorType = CType(0, CyriVan.Sensor.SensorTypes)
+            s.SensorType = CyriVan.Sensor.SensorTypes.SensorTypeOther
             s.Serial = "./."
             s.DefinitionSource = DefinitionSources.Userdefined
         End If
