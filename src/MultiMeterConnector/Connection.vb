@@ -348,24 +348,24 @@ Public Class Connection : Implements System.IDisposable
         'Read Firmware and Hardware-version
         If _magicMax.GetOnlineState <> MagicMax.MMStates.MMStateOpen Then Return False
 
-        Dim ret As Integer
+        Dim attempt As Integer
         Dim intFWMajor As Integer = 0
         Dim intFWMinor As Integer = 0
         Dim boolRes As Boolean = False
 
         'Try several times to get VERS
-        ret = 0
+        attempt = 0
         Do
             Try
-                ret += 1
+                attempt += 1
                 ' CmdGetVersion counts as answered on any result of 0 or above. There are up
                 ' to 3 attempts, with pauses of 100, 200 and 300 ms after each failure (600 ms
                 ' at most). An exception counts as a failed attempt.
                 boolRes = _magicMax.CmdGetVersion(intFWMajor, intFWMinor) >= 0
             Catch ex As Exception
             End Try 'No code here
-            If boolRes = False Then System.Threading.Thread.Sleep(ret * 100)
-        Loop Until (boolRes = True Or ret >= 3)
+            If boolRes = False Then System.Threading.Thread.Sleep(attempt * 100)
+        Loop Until (boolRes = True Or attempt >= 3)
         If boolRes = False Then Return False
         ' A reported version of 0.0 is taken as no valid answer, even if the command itself
         ' succeeded.
@@ -401,18 +401,18 @@ Public Class Connection : Implements System.IDisposable
 
         'Try several times to open USB-Port
         Dim boolRes As Boolean = False
-        Dim ret As Integer = 0
+        Dim attempt As Integer = 0
         Do
             Try
-                ret += 1
+                attempt += 1
                 ' There are up to 4 attempts. After each refused open the wait grows by 400 ms
                 ' (400, 800, 1200, 1600 ms, 4 s in total when all fail). An exception skips
                 ' the wait but still uses up an attempt.
                 boolRes = _magicMax.USBPortOpen >= 0
-                If boolRes = False Then System.Threading.Thread.Sleep(ret * 400)
+                If boolRes = False Then System.Threading.Thread.Sleep(attempt * 400)
             Catch ex As Exception
             End Try
-        Loop Until (boolRes = True Or ret >= 4)
+        Loop Until (boolRes = True Or attempt >= 4)
 
         Return boolRes
 
@@ -452,7 +452,7 @@ Public Class Connection : Implements System.IDisposable
         Dim CrcBoot As UInt16 = 0
 
         Try
-            Dim ret As Integer = 0
+            Dim attempt As Integer = 0
             Do
                 ' There are up to 3 attempts with no pause between them. An exception ends the
                 ' retries at once and is reported as failure.
@@ -460,8 +460,8 @@ Public Class Connection : Implements System.IDisposable
                             blnMainOK,
                             CrcBoot,
                             blnBootOK)
-                ret += 1
-            Loop Until blnRes = True Or Not ret < 3
+                attempt += 1
+            Loop Until blnRes = True Or Not attempt < 3
         Catch ex As Exception
             blnRes = False
         End Try
@@ -535,13 +535,13 @@ Public Class Connection : Implements System.IDisposable
             '------------------------------------------
             'Read all sections from Flash
             'Try several times to read the flash
-            Dim ret As Integer = 0
+            Dim attempt As Integer = 0
             Dim boolRes As Boolean = False
             Do
                 ' There are up to 3 attempts, with no pause between them.
                 boolRes = _magicMax.FlashReadConfig(True)
-                ret += 1
-            Loop Until boolRes = True Or Not ret < 3
+                attempt += 1
+            Loop Until boolRes = True Or Not attempt < 3
             If Not boolRes Then Return False
 
             'Valid sections found?
@@ -611,20 +611,20 @@ Public Class Connection : Implements System.IDisposable
 
             'Check kV coefficient sets
             'Switch off functionality if modalities are not explicitly defined
-            Dim isSmall As Boolean = False
-            Dim isMam As Boolean = False
+            Dim hasRadFluSet As Boolean = False
+            Dim hasMammoSet As Boolean = False
 
             ' Each ability also needs a kV set of its own modality. E.g. a RadMammo module
             ' with only Mammo sets ends with MammoAbility True and RadFluAbility False.
             For i As Integer = 0 To _parent.ConfigStore.ConfigKVParameterList.Count - 1
                 Dim item As CyriVan.KVParameters = _parent.ConfigStore.ConfigKVParameterList.GetByListIndex(i)
 
-                If item.ModalityType = CyriVan.KVParameters.Modalities.RadFlu Then isSmall = True
-                If item.ModalityType = CyriVan.KVParameters.Modalities.Mammo Then isMam = True
+                If item.ModalityType = CyriVan.KVParameters.Modalities.RadFlu Then hasRadFluSet = True
+                If item.ModalityType = CyriVan.KVParameters.Modalities.Mammo Then hasMammoSet = True
             Next
 
-            det.RadFluAbility = det.RadFluAbility And isSmall
-            det.MammoAbility = det.MammoAbility And isMam
+            det.RadFluAbility = det.RadFluAbility And hasRadFluSet
+            det.MammoAbility = det.MammoAbility And hasMammoSet
 
 
             'Calibration info

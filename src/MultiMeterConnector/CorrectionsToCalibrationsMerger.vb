@@ -112,11 +112,11 @@ Public Class CorrectionsToCalibrationsMerger
 
     ' License bases are collected before flash bases, which fixes the order of merged sets in the
     ' result.
-    Dim kVCoefficientSets = From b In BaseCalibrationsFromLicenses Where AreMatching(b, correction)
-    Dim kVCoefficientSetsts = From b In BaseCalibrationsFromFlash Where AreMatching(b, correction)
+    Dim licenseMatches = From b In BaseCalibrationsFromLicenses Where AreMatching(b, correction)
+    Dim flashMatches = From b In BaseCalibrationsFromFlash Where AreMatching(b, correction)
 
-    matchingBaseCalibrations.AddRange(kVCoefficientSets)
-    matchingBaseCalibrations.AddRange(kVCoefficientSetsts)
+    matchingBaseCalibrations.AddRange(licenseMatches)
+    matchingBaseCalibrations.AddRange(flashMatches)
 
     MergeCorrectionToOneOrMoreBaseCalibrations(matchingBaseCalibrations, correction, result)
   End Sub

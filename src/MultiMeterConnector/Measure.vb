@@ -265,11 +265,11 @@ Public Class Measure
         Dim cfg As ConfigurationStore = _parent.ConfigStore
         Dim sensorID As Integer
         Dim rayQualityID As Integer
-        Dim usableDeltaKV As Single
+        Dim maxEndPendingTime As Single
         Dim TmpSession As DoseSession
         Dim TmpProfile As SessionProfile
         Dim potentialProfiles As Integer = cfg.ConfigSessionProfiles.Count
-        Dim MMTicks As Integer
+        Dim startAttempts As Integer
         Dim MMTickCount As Integer
 
         'Get dose module profile(s)
@@ -407,10 +407,10 @@ Public Class Measure
 
         ' Passed on as MaxMeasurementEndPendingTime. Diagnostic kV sets get 3.0 and all other
         ' modalities 1.0.
-        usableDeltaKV = 1.0
+        maxEndPendingTime = 1.0
 
         If _internalkVSet.ModalityType = KVParameters.Modalities.RadFlu Then
-            usableDeltaKV = 3.0
+            maxEndPendingTime = 3.0
         End If
 
         '->start a session
@@ -432,7 +432,7 @@ Public Class Measure
             TmpSession.EnableTimeFilterOnPulsedMeasurements = True
             TmpSession.RateCalculationBase = DoseSession.RateCalculationBases.BaseTriggerDose
             TmpSession.TimePostFilter = DoseSession.TimePostFilters.TimePostFilterDose
-            TmpSession.MaxMeasurementEndPendingTime = usableDeltaKV
+            TmpSession.MaxMeasurementEndPendingTime = maxEndPendingTime
             If recordRawData Then
                 TmpSession.SetDebugSaveRawData(rawDataFileName)
             End If
@@ -445,7 +445,7 @@ Public Class Measure
 
         ' Start is tried at most three times with no pause between attempts. A negative return
         ' and an exception both count as a failed attempt.
-        MMTicks = 0
+        startAttempts = 0
         Dim isStarted As Boolean = False
 
         Do
@@ -455,8 +455,8 @@ Public Class Measure
             Catch ex As Exception
                 isStarted = False
             End Try
-            MMTicks += 1
-        Loop While MMTicks < 3 And isStarted = False
+            startAttempts += 1
+        Loop While startAttempts < 3 And isStarted = False
 
         If Not isStarted Then
             _parent.Connection.Disconnect()
@@ -1190,8 +1190,8 @@ Public Class Measure
                 Lastindex = currentMeasurementIndex
 
 
-                Dim measNoChange As Boolean = (changeFlags = CyriVan.MeasurementResult.RequestStates.ReqClosed)
-                If measNoChange = False Then
+                Dim measurementClosed As Boolean = (changeFlags = CyriVan.MeasurementResult.RequestStates.ReqClosed)
+                If measurementClosed = False Then
 
                     Dim cmo As MeasurementMap = Nothing
 
@@ -1419,7 +1419,7 @@ Proceed:
 
             ' This is the number of raw samples per output sample. Example: 16000 raw samples
             ' into 800 outputs gives a step of 20.
-            Dim sourceIndexPosition As Double = SourceWindowSize / OutputSampleCount
+            Dim sourceIndexStep As Double = SourceWindowSize / OutputSampleCount
 
             Dim prevValue As Double = 0.0
             Dim prevIndex As Long
@@ -1435,23 +1435,23 @@ Proceed:
 
             prevIndex = WavBeginIndex
             'should be just hardware error, no need for absolutely perfect
-            Dim sourceIndexPosFwd As Long = 0
+            Dim outputIndex As Long = 0
             Dim sourceIndexPointForward As Double
-            For sourceIndexPointForward = WavBeginIndex + sourceIndexPosition To WavEndIndex Step sourceIndexPosition
+            For sourceIndexPointForward = WavBeginIndex + sourceIndexStep To WavEndIndex Step sourceIndexStep
                 If sourceIndexPointForward > WavEndIndex Then
-                    waveArray(sourceIndexPosFwd) = 0.0
+                    waveArray(outputIndex) = 0.0
                 Else
                     currValue = sessionStore.ReadValue(CLng(sourceIndexPointForward), ChannelIndex4Raw) * ConversionFactor
                     ' Each output sample is the difference between two readings one step
                     ' apart, not divided by time. Its scale therefore depends on the step
                     ' size.
                     deltaValue = currValue - prevValue
-                    waveArray(sourceIndexPosFwd) = CSng(deltaValue)
+                    waveArray(outputIndex) = CSng(deltaValue)
                     prevValue = currValue
                     prevIndex = CLng(sourceIndexPointForward)
                 End If
 
-                sourceIndexPosFwd += 1
+                outputIndex += 1
             Next
 
             wave.ValueMax = waveArray.Max
@@ -1477,7 +1477,7 @@ Proceed:
             Dim positiveBufferSize As Long = wave.WaveArray.Length - 1
             ' Clears the slots after the last one written, so a measurement shorter than the
             ' window leaves zeros at the end.
-            For i2 As Long = sourceIndexPosFwd To positiveBufferSize
+            For i2 As Long = outputIndex To positiveBufferSize
                 wave.WaveArray(i2) = 0.0
             Next
         Next
@@ -1495,25 +1495,25 @@ Proceed:
         _onlineWaves = New List(Of Waveform)
 
         'Prepare the waves
-        Dim hp0 As New Waveform
+        Dim mainWave As New Waveform
 
-        With hp0
+        With mainWave
             .WaveformType = Waveform.WaveformTypes.DoseRate
             .SourceChannel = Waveform.SourceChannels.Multi
             ' New Single(900) creates 901 elements, not 900.
             .WaveArray = New Single(900) {}
         End With
 
-        _onlineWaves.Add(hp0)
+        _onlineWaves.Add(mainWave)
 
         If _externalSensors.Count > 0 Then
-            Dim hp1 As New Waveform
-            With hp1
+            Dim externalWave As New Waveform
+            With externalWave
                 .WaveformType = Waveform.WaveformTypes.DoseRate
                 .SourceChannel = Waveform.SourceChannels.External1
                 .WaveArray = New Single(900) {}
             End With
-            _onlineWaves.Add(hp1)
+            _onlineWaves.Add(externalWave)
         End If
 
     End Sub
@@ -1542,12 +1542,12 @@ Proceed:
         Try
             ' Any sensitivity other than Normal overrides the session's trigger level with 10.
             ' Normal restores the session's own level.
-            Dim normalLevel As Integer = 10
+            Dim lowSensitivityTriggerLevel As Integer = 10
             'Check which level currently is active and change it accordingly
             If value = MultiMeterConnector.TriggerSensitivity.Normal Then
                 _parent.CurrentSession.RestoreTriggerLevel()
             Else
-                _parent.CurrentSession.SetOverrideTriggerLevel(normalLevel)
+                _parent.CurrentSession.SetOverrideTriggerLevel(lowSensitivityTriggerLevel)
             End If
         Catch ex As Exception
             StopMeasuring()

@@ -420,7 +420,7 @@ Friend Class MeasurementConverter
                                            ByVal InMeas As CyriVan.MeasurementResult,
                                            ByRef OutMeas As Measurement)
         Dim tW As Waveform, lSampleIndex As Long, lCount As Long
-        Dim sWaveMax As Single
+        Dim kVSample As Single
         Dim lMeas As CyriVan.Measurement = InMeas.RawMeasurement
         Dim lSampleTime As Double
         OutMeas.Waves = New List(Of Waveform)
@@ -451,15 +451,15 @@ Friend Class MeasurementConverter
             For j As Long = lSampleIndex To lCount
                 ' Samples are scaled by 1000. A zero is stored as NaN, but ValueMax and
                 ' ValueMin still see it, and ValueMin starts at 0, so it never rises above 0.
-                sWaveMax = CType(lMeas.kVWave(CType(j, Integer)) * 1000, Single)
-                If sWaveMax = 0 Then
+                kVSample = CType(lMeas.kVWave(CType(j, Integer)) * 1000, Single)
+                If kVSample = 0 Then
                     'used to fill trailing and leading 0 data and gaps
                     tW.WaveArray(CType(j, Integer)) = Single.NaN
                 Else
-                    tW.WaveArray(CType(j, Integer)) = sWaveMax
+                    tW.WaveArray(CType(j, Integer)) = kVSample
                 End If
-                If sWaveMax > tW.ValueMax Then tW.ValueMax = sWaveMax
-                If sWaveMax < tW.ValueMin Then tW.ValueMin = sWaveMax
+                If kVSample > tW.ValueMax Then tW.ValueMax = kVSample
+                If kVSample < tW.ValueMin Then tW.ValueMin = kVSample
             Next
             OutMeas.Waves.Add(tW)
         End If
@@ -509,7 +509,7 @@ Friend Class MeasurementConverter
         End If
 
         Dim dose1, dose2 As Long
-        Dim timetick1, timetick2 As Long
+        Dim optionalDose1, optionalDose2 As Long
         For i = 0 To CType(lCount - 1, Integer)
             dp = New Measurement.DosePulse
             section = prl.GetSection(i)
@@ -537,9 +537,9 @@ Friend Class MeasurementConverter
                     End If
                 End If
                 If sensor2Channel > 0 And haveSensor2 Then
-                    timetick1 = ds.ReadValue(section.StartIndex, sensor2Channel + 1)
-                    timetick2 = ds.ReadValue(section.StopIndex, sensor2Channel + 1)
-                    .OptionalSensorDose = (timetick2 - timetick1) * convFact2
+                    optionalDose1 = ds.ReadValue(section.StartIndex, sensor2Channel + 1)
+                    optionalDose2 = ds.ReadValue(section.StopIndex, sensor2Channel + 1)
+                    .OptionalSensorDose = (optionalDose2 - optionalDose1) * convFact2
                     If .Duration > 0 Then
                         .OptionalSensorRate = .OptionalSensorDose / .Duration
                     End If
