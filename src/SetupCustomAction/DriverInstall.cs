@@ -36,22 +36,22 @@ namespace SetupCustomAction
         public static void StartInstall(InstallContext context)
         {
             Assembly assembly = Assembly.GetAssembly(typeof(DriverInstall));
-            string localDirectory = Path.GetDirectoryName(assembly.Location);
-            if (Directory.Exists(localDirectory))
+            string setupPath = Path.GetDirectoryName(assembly.Location);
+            if (Directory.Exists(setupPath))
             {
                 // The driver setups are expected in a "USBDriver" folder beside this assembly.
-                localDirectory = Path.Combine(localDirectory, "USBDriver");
+                setupPath = Path.Combine(setupPath, "USBDriver");
 
                 // A 32-bit process on 64-bit Windows reports x86 with PROCESSOR_ARCHITEW6432 set
                 // to AMD64, so it must still get the 64-bit driver.
                 if (DriverInstall.GetProcessorArchitecture() == ProcessorArchitecture.AMD64 ||
                     DriverInstall.GetProcessorArchitecture() == ProcessorArchitecture.x86onAMD64)
                 {
-                    localDirectory = Path.Combine(localDirectory, "SetupDriver64.exe");
+                    setupPath = Path.Combine(setupPath, "SetupDriver64.exe");
                 }
                 else if (DriverInstall.GetProcessorArchitecture() == ProcessorArchitecture.x86)
                 {
-                    localDirectory = Path.Combine(localDirectory, "SetupDriver.exe");
+                    setupPath = Path.Combine(setupPath, "SetupDriver.exe");
                 }
                 else
                 {
@@ -61,9 +61,9 @@ namespace SetupCustomAction
                     Interaction.MsgBox(string.Format("Unknown System: {0}; Driver cannot be installed.", DriverInstall.GetProcessorArchitecture()), MsgBoxStyle.OkOnly, null);
                 }
 
-                if (File.Exists(localDirectory))
+                if (File.Exists(setupPath))
                 {
-                    Process process = System.Diagnostics.Process.Start(localDirectory, "/LM /SE /SW");
+                    Process process = System.Diagnostics.Process.Start(setupPath, "/LM /SE /SW");
                     // Polls every 500 ms rather than waiting on the process. The exit code is
                     // never read, so a failed driver setup goes unnoticed.
                     while (!process.HasExited)
@@ -73,13 +73,13 @@ namespace SetupCustomAction
                 }
                 else
                 {
-                    Interaction.MsgBox("Path " + localDirectory + " doesnot exist; Driver cannot be installed.", MsgBoxStyle.OkOnly, null);
+                    Interaction.MsgBox("Path " + setupPath + " doesnot exist; Driver cannot be installed.", MsgBoxStyle.OkOnly, null);
                 }
 
             }
             else
             {
-                Interaction.MsgBox("Path " + localDirectory + " doesnot exist; Driver cannot be installed.", MsgBoxStyle.OkOnly, null);
+                Interaction.MsgBox("Path " + setupPath + " doesnot exist; Driver cannot be installed.", MsgBoxStyle.OkOnly, null);
             }
         }
 

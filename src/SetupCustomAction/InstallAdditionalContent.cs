@@ -169,11 +169,11 @@ namespace SetupCustomAction
         {
             XNamespace ns = XNamespace.Get("http://xml.obdedex.de/installer");
             XName veryNames = ns.GetName("VerySpecialFolder");
-            XName nName = ns.GetName("SpecialFolder");
+            XName specialNames = ns.GetName("SpecialFolder");
 
             // Only exactly one of each element counts as present. Duplicates are treated as if the
             // element were absent.
-            if (configTargetXml.Elements(veryNames).Count() == 1 && configTargetXml.Elements(nName).Count() == 1)
+            if (configTargetXml.Elements(veryNames).Count() == 1 && configTargetXml.Elements(specialNames).Count() == 1)
             {
                 throw new InstallerException("The syntax of the config file is corrupt. 'SpecialFolder' and 'VerySpecialFolder' exist in the same scope.");
             }
@@ -189,13 +189,13 @@ namespace SetupCustomAction
         {
             XNamespace ns = XNamespace.Get("http://xml.obdedex.de/installer");
             XName veryNames = ns.GetName("VerySpecialFolder");
-            XName nName = ns.GetName("SpecialFolder");
+            XName specialNames = ns.GetName("SpecialFolder");
 
-            if (configTargetXml.Elements(veryNames).Count() == 1 && configTargetXml.Elements(nName).Count() == 1)
+            if (configTargetXml.Elements(veryNames).Count() == 1 && configTargetXml.Elements(specialNames).Count() == 1)
             {
                 throw new InstallerException("The syntax of the config file is corrupt. 'SpecialFolder' and 'VerySpecialFolder' exist in the same scope.");
             }
-            else if (configTargetXml.Elements(nName).Count() == 1)
+            else if (configTargetXml.Elements(specialNames).Count() == 1)
             {
                 return true;
             }
