@@ -90,10 +90,9 @@ namespace SetupCustomAction
             {
                 try
                 {
-                    XNamespace ns2 = XNamespace.Get("http://xml.obdedex.de/installer");
-                    sourcePath = ConvertConfigComplexPathToPath((from el in element.Elements(ns2.GetName("Source")) select el).ElementAtOrDefault(0), Folders);
-                    targetPath = ConvertConfigComplexPathToPath((from el in element.Elements(ns2.GetName("Target")) select el).ElementAtOrDefault(0), Folders);
-                    iconPath = ConvertConfigComplexPathToPath((from el in element.Elements(ns2.GetName("IconPath")) select el).ElementAtOrDefault(0), Folders);
+                    sourcePath = ConvertConfigComplexPathToPath((from el in element.Elements(ns.GetName("Source")) select el).ElementAtOrDefault(0), Folders);
+                    targetPath = ConvertConfigComplexPathToPath((from el in element.Elements(ns.GetName("Target")) select el).ElementAtOrDefault(0), Folders);
+                    iconPath = ConvertConfigComplexPathToPath((from el in element.Elements(ns.GetName("IconPath")) select el).ElementAtOrDefault(0), Folders);
                     XNamespace ns3 = XNamespace.Get("");
                     description = (string)element.Attribute(ns3.GetName("description"));
                     this.CreateShortcut(sourcePath, targetPath, iconPath, description);
