@@ -310,8 +310,6 @@ Public Class Connection : Implements System.IDisposable
     End Sub
 
     Private Sub CopyConfigurationFromNative()
-        Dim mmState = State.States.ConnectionEstablished
-
         ' The Boolean results are turned into exceptions, so SimulateConnectionGeneric handles
         ' every failure in one Catch.
         If Not CopyDetectorInfos() Then Throw New ConfigurationException("Detector Error")

@@ -1422,7 +1422,6 @@ Proceed:
             Dim sourceIndexStep As Double = SourceWindowSize / OutputSampleCount
 
             Dim prevValue As Double = 0.0
-            Dim prevIndex As Long
             Dim currValue As Double
             Dim deltaValue As Double
 
@@ -1433,7 +1432,6 @@ Proceed:
                 Throw ex
             End Try
 
-            prevIndex = WavBeginIndex
             'should be just hardware error, no need for absolutely perfect
             Dim outputIndex As Long = 0
             Dim sourceIndexPointForward As Double
@@ -1448,7 +1446,6 @@ Proceed:
                     deltaValue = currValue - prevValue
                     waveArray(outputIndex) = CSng(deltaValue)
                     prevValue = currValue
-                    prevIndex = CLng(sourceIndexPointForward)
                 End If
 
                 outputIndex += 1
