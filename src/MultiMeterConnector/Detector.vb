@@ -105,10 +105,10 @@ Public Class Detector
     End Property
     Public Property [Type]() As DetectorTypes
         Get
-            Return CType(_Type, DetectorTypes)
+            Return _Type
         End Get
         Friend Set(ByVal value As DetectorTypes)
-            _Type = CType(value, DetectorTypes)
+            _Type = value
         End Set
     End Property
     Public Property Serial() As String

@@ -900,7 +900,7 @@ Friend Class MeasurementConverter
         msrEnd = InMeas.RawMeasurement.StopIndex
         'the trigger start does not need to be equal to measure start
         'actually the time filter can extend into the prefeed
-        trigTime = CType(section.StartIndex - msrStart, Long) * sampleIntervalSec
+        trigTime = (section.StartIndex - msrStart) * sampleIntervalSec
 
         'the trigger end does not need to be equal to measure start
         'actually the time filter can extend past the end bu into the tail
@@ -910,7 +910,7 @@ Friend Class MeasurementConverter
         'fit-result to start-of-filter section in indexes 
         'and from end-of-filter-section to end of fit result,
         Dim trigStop As Double
-        trigStop = CType(section.StopIndex - msrStart, Long) * sampleIntervalSec
+        trigStop = (section.StopIndex - msrStart) * sampleIntervalSec
 
         'convert trig start/stop
         ConvertTimeDetail(trigTime, OutMeas.TimeTriggerStart)
@@ -923,7 +923,7 @@ Friend Class MeasurementConverter
         tts = New Measurement.DosePulse
         With tts
             .WaveStartIndex = 0 'start of measure
-            .WaveStopIndex = CType(section.StartIndex - msrStart, Long) 'start of filtered section
+            .WaveStopIndex = (section.StartIndex - msrStart) 'start of filtered section
             .IsTypical = False 'dummy to satisfy calculation code (PresentationDataExtractor)
             .StartTime = 0
             .EndTime = trigTime
@@ -939,11 +939,11 @@ Friend Class MeasurementConverter
         '2nd section: measurement ie active
         tts = New Measurement.DosePulse
         With tts
-            .WaveStartIndex = CType(section.StopIndex - msrStart, Long)
-            .WaveStopIndex = CType(InMeas.RawMeasurement.StopIndex - msrStart, Long) 'stop of measure
+            .WaveStartIndex = (section.StopIndex - msrStart)
+            .WaveStopIndex = (InMeas.RawMeasurement.StopIndex - msrStart) 'stop of measure
             .IsTypical = False 'dummy to satisfy calculation code (PresentationDataExtractor)
             .StartTime = trigStop
-            .EndTime = CType(msrEnd - msrStart, Long) * sampleIntervalSec
+            .EndTime = (msrEnd - msrStart) * sampleIntervalSec
             .Duration = .EndTime - .StartTime
             .MainSensorDose = Double.NaN
             .MainSensorRate = Double.NaN
@@ -989,7 +989,7 @@ Friend Class MeasurementConverter
         trigTime = 0
         Dim trigStop As Double
 
-        trigStop = CType(msrEnd - msrStart, Long) * sampleIntervalSec
+        trigStop = (msrEnd - msrStart) * sampleIntervalSec
         'ok for a pseudo filter set to fit start/top
         ConvertTimeDetail(trigTime, OutMeas.TimeTriggerStart)
         ConvertTimeDetail(trigStop, OutMeas.TimeTriggerEnd)
@@ -1017,11 +1017,11 @@ Friend Class MeasurementConverter
         '2nd section: measurement ie active
         tts = New Measurement.DosePulse
         With tts
-            .WaveStartIndex = CType(msrEnd - msrStart, Long)
-            .WaveStopIndex = CType(msrEnd - msrStart, Long) 'stop of measure
+            .WaveStartIndex = (msrEnd - msrStart)
+            .WaveStopIndex = (msrEnd - msrStart) 'stop of measure
             .IsTypical = False 'dummy to satisfy calculation code (PresentationDataExtractor)
             .StartTime = trigStop
-            .EndTime = CType(msrEnd - msrStart, Long) * sampleIntervalSec
+            .EndTime = (msrEnd - msrStart) * sampleIntervalSec
             .Duration = .EndTime - .StartTime
             .MainSensorDose = Double.NaN
             .MainSensorRate = Double.NaN

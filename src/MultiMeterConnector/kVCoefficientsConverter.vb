@@ -83,8 +83,7 @@ Public Class kVCoefficientsConverter
   ''' </summary>
   Public Shared Sub Convert(sourcekVSet As kVCoefficientSet, ByRef destkVSet As CyriVan.KVParameters)
 
-    Dim fromSet As kVCoefficientSet = sourcekVSet
-    If fromSet Is Nothing Then
+    If sourcekVSet Is Nothing Then
       Return
     End If
 
@@ -94,51 +93,51 @@ Public Class kVCoefficientsConverter
     End If
 
     With toSet
-      .AnodeID = CType(fromSet.Anode, Integer)
-      .Description = fromSet.Description
-      .FilterID = CType(fromSet.Filter, Integer)
-      .IconID = fromSet.IconID
-      .itermax = CInt(fromSet.IterMax)
-      .EichFlag = fromSet.LegalMeasurement
-      .ModalityType = fromSet.ModalityType
-      .Name = fromSet.Name
-      .StandardSet = fromSet.StandardSet
-      .thV = fromSet.thV
-      .thxf = fromSet.thxf
-      .V1sw = fromSet.V1sw
-      .Vmax = fromSet.Vmax
-      .Vmin = fromSet.Vmin
-      .Vstart = fromSet.Vstart
-      .Vsw = fromSet.Vsw
-      .xfr = fromSet.xfr
-      .xfs = fromSet.xfs
-      .xmax = fromSet.xmax
-      .xmin = fromSet.xmin
-      .xsw = fromSet.xsw
-      .TubeID = fromSet.TubeID
-      .kVPolynomFactorA = fromSet.kVPolynomFactorA
-      .kVPolynomFactorB = fromSet.kVPolynomFactorB
-      .kVPolynomFactorC = fromSet.kVPolynomFactorC
-      .DoseCorrectionFactor = fromSet.DoseCorrectionFactor
-      .DoseCorrectionLevel = CType(fromSet.DoseCorrectionLevel, CyriVan.KVParameters.DoseCorrectionLevels)
+      .AnodeID = CType(sourcekVSet.Anode, Integer)
+      .Description = sourcekVSet.Description
+      .FilterID = CType(sourcekVSet.Filter, Integer)
+      .IconID = sourcekVSet.IconID
+      .itermax = CInt(sourcekVSet.IterMax)
+      .EichFlag = sourcekVSet.LegalMeasurement
+      .ModalityType = sourcekVSet.ModalityType
+      .Name = sourcekVSet.Name
+      .StandardSet = sourcekVSet.StandardSet
+      .thV = sourcekVSet.thV
+      .thxf = sourcekVSet.thxf
+      .V1sw = sourcekVSet.V1sw
+      .Vmax = sourcekVSet.Vmax
+      .Vmin = sourcekVSet.Vmin
+      .Vstart = sourcekVSet.Vstart
+      .Vsw = sourcekVSet.Vsw
+      .xfr = sourcekVSet.xfr
+      .xfs = sourcekVSet.xfs
+      .xmax = sourcekVSet.xmax
+      .xmin = sourcekVSet.xmin
+      .xsw = sourcekVSet.xsw
+      .TubeID = sourcekVSet.TubeID
+      .kVPolynomFactorA = sourcekVSet.kVPolynomFactorA
+      .kVPolynomFactorB = sourcekVSet.kVPolynomFactorB
+      .kVPolynomFactorC = sourcekVSet.kVPolynomFactorC
+      .DoseCorrectionFactor = sourcekVSet.DoseCorrectionFactor
+      .DoseCorrectionLevel = CType(sourcekVSet.DoseCorrectionLevel, CyriVan.KVParameters.DoseCorrectionLevels)
       ' Casting an Integer to an enum does no range check, so an undefined level passes through
       ' unchanged.
-      .TriggerLevel = CType(fromSet.TriggerLevel, CyriVan.KVParameters.TriggerLevels)
+      .TriggerLevel = CType(sourcekVSet.TriggerLevel, CyriVan.KVParameters.TriggerLevels)
 
-      .HvlCorrectionCoefficientA = fromSet.HvlCorrectionFactorA
-      .HvlCorrectionCoefficientB = fromSet.HvlCorrectionFactorB
-      .HvlCorrectionCoefficientC = fromSet.HvlCorrectionFactorC
+      .HvlCorrectionCoefficientA = sourcekVSet.HvlCorrectionFactorA
+      .HvlCorrectionCoefficientB = sourcekVSet.HvlCorrectionFactorB
+      .HvlCorrectionCoefficientC = sourcekVSet.HvlCorrectionFactorC
 
-      .Coefficient(CoeffTypes.a1) = fromSet.a1
-      .Coefficient(CoeffTypes.a2) = fromSet.a2
-      .Coefficient(CoeffTypes.a3) = fromSet.a3
-      .Coefficient(CoeffTypes.ad) = fromSet.ad
+      .Coefficient(CoeffTypes.a1) = sourcekVSet.a1
+      .Coefficient(CoeffTypes.a2) = sourcekVSet.a2
+      .Coefficient(CoeffTypes.a3) = sourcekVSet.a3
+      .Coefficient(CoeffTypes.ad) = sourcekVSet.ad
 
-      .Coefficient(CoeffTypes.b1) = fromSet.b1
-      .Coefficient(CoeffTypes.b2) = fromSet.b2
+      .Coefficient(CoeffTypes.b1) = sourcekVSet.b1
+      .Coefficient(CoeffTypes.b2) = sourcekVSet.b2
 
-      .Coefficient(CoeffTypes.dd) = fromSet.dd
-      .Coefficient(CoeffTypes.e) = fromSet.e
+      .Coefficient(CoeffTypes.dd) = sourcekVSet.dd
+      .Coefficient(CoeffTypes.e) = sourcekVSet.e
     End With
   End Sub
 End Class
