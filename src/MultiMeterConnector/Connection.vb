@@ -135,7 +135,7 @@ Public Class Connection : Implements System.IDisposable
             _magicMax.CmdResetErrorState()
 
 
-            ' Check for Version >= 1.03
+            ' Check for firmware major version >= 3
             If Not CheckMagicMaxVersion() Then
                 mmState = State.States.CriticalWrongFirmwareVersion
                 Exit Try 'Critical
@@ -340,7 +340,7 @@ Public Class Connection : Implements System.IDisposable
     ''' <summary>
     ''' Check the installed firmwareversion
     ''' </summary>
-    ''' <returns>TRUE if firmware is at latest Version</returns>
+    ''' <returns>True if the firmware major version is 3 or higher</returns>
     ''' <remarks></remarks>
     Private Function CheckMagicMaxVersion() As Boolean
         'Read Firmware and Hardware-version
@@ -369,7 +369,7 @@ Public Class Connection : Implements System.IDisposable
         ' succeeded.
         If intFWMajor = 0 And intFWMinor = 0 Then Return False
 
-        'Check versions different from actual 1.03
+        'Reject firmware major versions below 3
         '-----------------------------------------
         'Old "2.xx.xx.28364" Versions are not compatible with Firmware < 1., but report a 2.xx version
         'Try to detect this. 

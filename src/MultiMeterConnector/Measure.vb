@@ -465,7 +465,7 @@ Public Class Measure
         End If
 
 
-        ' This polls every 50 ms for up to 3.5 s until the session loop leaves None. On a
+        ' This polls every 50 ms for up to 3.5 s until the session loop leaves LoopInactive. On a
         ' timeout the start still proceeds.
         Dim t0 As Integer = Environment.TickCount
 
@@ -1233,7 +1233,7 @@ Public Class Measure
                         RaiseEvent MeasurementFinished(Me, _currentMeasurement)
                     End If
 
-                    ' Update is raised only for changes reported as Updated and only until
+                    ' Update is raised only for changes reported as ReqCurrent and only until
                     ' Finished has been raised.
                     If changeFlags = CyriVan.MeasurementResult.RequestStates.ReqCurrent And cmo.EventClosedFired = False Then
                         RaiseEvent MeasurementUpdate(Me, _currentMeasurement)
