@@ -173,21 +173,20 @@ Partial Public Class Measurement_WaveView
         If (_GraphRenderer IsNot Nothing) Then
             Dim size = New Size(WaveCanvas.ActualWidth, WaveCanvas.ActualHeight)
 
-            Dim ystart As Double
-            Dim ystop As Double
-            Dim xstart As Double
-            Dim xstop As Double
+            Dim rectHeight As Double
+            Dim rectWidth As Double
+            Dim rectLeft As Double
+            Dim rectTop As Double
 
-            ' The variable names stand as they are. ystart holds the rectangle's height, ystop its
-            ' width, xstart its left edge and xstop its top edge. p1 is the rectangle's top-left
-            ' corner and p2 its bottom-right corner, both in canvas pixels.
-            ystart = ZoomViewRectangle.ActualHeight
-            ystop = ZoomViewRectangle.ActualWidth
-            xstart = Canvas.GetLeft(ZoomViewRectangle)
-            xstop = Canvas.GetTop(ZoomViewRectangle)
+            ' p1 is the rectangle's top-left corner and p2 its bottom-right corner, translated from
+            ' canvas pixels into time and value.
+            rectHeight = ZoomViewRectangle.ActualHeight
+            rectWidth = ZoomViewRectangle.ActualWidth
+            rectLeft = Canvas.GetLeft(ZoomViewRectangle)
+            rectTop = Canvas.GetTop(ZoomViewRectangle)
 
-            Dim p1 = _GraphRenderer.Translate(New Point(xstart, xstop), size)
-            Dim p2 = _GraphRenderer.Translate(New Point(xstart + ystop, xstop + ystart), size)
+            Dim p1 = _GraphRenderer.Translate(New Point(rectLeft, rectTop), size)
+            Dim p2 = _GraphRenderer.Translate(New Point(rectLeft + rectWidth, rectTop + rectHeight), size)
             ' The arguments are the left corner's time, the right corner's time, then the bottom
             ' corner's Y followed by the top corner's Y.
             _GraphRenderer.Window = New GraphRenderer.ViewWindow(p1.X, p2.X, p2.Y, p1.Y)
