@@ -2,7 +2,7 @@
 ''' Several members share the value &amp;H0 (mfUnchecked, mfString, mfByCommand), so a HasFlag
 ''' test on them is always True.
 ''' </summary>
-<Flags()> Public Enum Items As Integer
+<Flags()> Public Enum ItemFlags As Integer
     ''' The check mark of the menu item is not shown. This is the default.
     mfUnchecked = &H0
     ''' The menu item is a text string. This is the default.

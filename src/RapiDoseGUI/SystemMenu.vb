@@ -165,7 +165,7 @@ Public Class SystemMenu
     Public Function InsertSeparator(ByVal Pos As Integer) As Boolean
         ' A separator takes no ID or text, so 0 and an empty string fill those slots. mfByPosition
         ' is included so Pos is read as a position, as in the other InsertMenu overload.
-        Return InsertMenu(Pos, (Items.mfByPosition Or Items.mfSeparator), 0, "")
+        Return InsertMenu(Pos, (ItemFlags.mfByPosition Or ItemFlags.mfSeparator), 0, "")
     End Function
 
     ''' <summary>
@@ -182,7 +182,7 @@ Public Class SystemMenu
 
         ' ID is not checked here. Run it through VerifyItemID first so it stays out of the range
         ' Windows uses for its own system commands.
-        Return InsertMenu(Pos, Items.mfByPosition, ID, Item)
+        Return InsertMenu(Pos, ItemFlags.mfByPosition, ID, Item)
 
     End Function
 
@@ -191,12 +191,12 @@ Public Class SystemMenu
     ''' </summary>
     ''' <param name="Pos">the position</param>
     ''' <param name="Flags"> the flags used. Notice, that a sub element must not be a seperator</param>
-    ''' <param name="ID">the id for a menu item. (invalid for Items.mfPopup)</param>
+    ''' <param name="ID">the id for a menu item. (invalid for ItemFlags.mfPopup)</param>
     ''' <param name="Item">The item's name to be displayed</param>
     ''' <returns> true if the call was successfull, otherwise false</returns>
     ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
     Public Function InsertMenu(ByVal Pos As Integer, _
-                               ByVal Flags As Items, _
+                               ByVal Flags As ItemFlags, _
                                ByVal ID As Integer, _
                                ByVal Item As String) As Boolean
         ' InsertMenuW returns zero on failure. Because SetLastError is set,
@@ -212,7 +212,7 @@ Public Class SystemMenu
     Public Function AppendSeparator() As Boolean
         ' This calls the three-argument overload with ID 0 and empty text, since a separator shows
         ' no text.
-        Return AppendMenu(0, "", Items.mfSeparator)
+        Return AppendMenu(0, "", ItemFlags.mfSeparator)
     End Function
 
     ''' <summary>
@@ -226,7 +226,7 @@ Public Class SystemMenu
                            ByVal Item As String) As Boolean
         ' ID is not checked here either. Call VerifyItemID first so a WM_SYSCOMMAND for this item
         ' can be told apart from the system commands.
-        Return AppendMenu(ID, Item, Items.mfUnchecked)
+        Return AppendMenu(ID, Item, ItemFlags.mfUnchecked)
     End Function
 
     ''' <summary>
@@ -239,7 +239,7 @@ Public Class SystemMenu
     ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
     Public Function AppendMenu(ByVal ID As Integer, _
                            ByVal Item As String, _
-                           ByVal Flags As Items) As Boolean
+                           ByVal Flags As ItemFlags) As Boolean
         ' Each call adds to the end of the menu copy, so repeated calls on the same window keep
         ' stacking items until ResetSystemMenu restores the default menu.
         Return apiAppendMenu(m_SysMenu, Flags, ID, Item) <> 0
