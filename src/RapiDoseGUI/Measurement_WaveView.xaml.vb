@@ -316,17 +316,16 @@ Partial Public Class Measurement_WaveView
         Dim timeDifferenceToCurrentPulseRelatedToView As Double
         Dim indexMin As Integer
 
-        Dim listOfPathFigureCollection As List(Of AbstractRenderable) = _GraphRenderer.DataOfItemTypeSortable(RapiDoseFoundation.Measurement.ItemTypes.PulseSection)
-        Dim listOfPulsesOverlapping As New List(Of Integer)
+        Dim pulses As List(Of AbstractRenderable) = _GraphRenderer.DataOfItemTypeSortable(RapiDoseFoundation.Measurement.ItemTypes.PulseSection)
 
 
         ' With zero or one pulse the ByRef outputs are left untouched. Callers pass Nothing, so
         ' GoToPulse then does nothing.
-        If listOfPathFigureCollection.Count <= 1 Then
+        If pulses.Count <= 1 Then
             Exit Sub
         End If
 
-        SortAndDistinctAbstractRenderable(listOfPathFigureCollection)
+        SortAndDistinctAbstractRenderable(pulses)
 
         ' Integer.MinValue marks "no pulse starts inside the window". In that case prev and next
         ' come from the loop alone.
@@ -334,16 +333,16 @@ Partial Public Class Measurement_WaveView
 
         timeDifferenceToCurrentPulseRelatedToView = Double.PositiveInfinity
 
-        For n = 0 To listOfPathFigureCollection.Count - 1
+        For n = 0 To pulses.Count - 1
 
             With _GraphRenderer.Window
-                If listOfPathFigureCollection.Item(n).MinTime < .StartTime Then
-                    prevPulse = listOfPathFigureCollection.Item(n)
-                ElseIf listOfPathFigureCollection.Item(n).MinTime > .EndTime Then
-                    nextPulse = listOfPathFigureCollection.Item(n)
+                If pulses.Item(n).MinTime < .StartTime Then
+                    prevPulse = pulses.Item(n)
+                ElseIf pulses.Item(n).MinTime > .EndTime Then
+                    nextPulse = pulses.Item(n)
                     Exit For
                 Else
-                    timeDifferenceToView = Math.Abs(_GraphRenderer.Window.StartTime + _GraphRenderer.Window.Duration / 2 - (listOfPathFigureCollection.Item(n)).MinTime)
+                    timeDifferenceToView = Math.Abs(_GraphRenderer.Window.StartTime + _GraphRenderer.Window.Duration / 2 - (pulses.Item(n)).MinTime)
 
                     If timeDifferenceToView < timeDifferenceToCurrentPulseRelatedToView Then
                         timeDifferenceToCurrentPulseRelatedToView = timeDifferenceToView
@@ -356,13 +355,13 @@ Partial Public Class Measurement_WaveView
         ' When a pulse is in view, its list neighbours replace whatever the loop found. Navigation
         ' then steps exactly one pulse from the centred pulse.
         If indexMin <> Integer.MinValue Then
-            currPulse = listOfPathFigureCollection.Item(indexMin)
-            If listOfPathFigureCollection.Count - 1 >= indexMin + 1 Then
-                nextPulse = listOfPathFigureCollection.Item(indexMin + 1)
+            currPulse = pulses.Item(indexMin)
+            If pulses.Count - 1 >= indexMin + 1 Then
+                nextPulse = pulses.Item(indexMin + 1)
             End If
 
             If indexMin >= 1 Then
-                prevPulse = listOfPathFigureCollection.Item(indexMin - 1)
+                prevPulse = pulses.Item(indexMin - 1)
             End If
         End If
     End Sub
