@@ -94,7 +94,6 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
         MammoInfo.SetParent(Me)
 
         'Startstop...
-        Dim SC As New UIElement
         _buttonStartStop = New SubMenuButton
         _buttonStartStop.Name = "ButtonStartStop"
         _buttonStartStop.Label = "Start"
@@ -105,14 +104,14 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
         AddHandler _buttonStartStop.Click, AddressOf MenuButtonPause
 
         'Zoom
-        SC = New SubMenuButton
-        DirectCast(SC, SubMenuButton).Name = "ButtonZoom"
-        DirectCast(SC, SubMenuButton).Label = "Big View"
-        DirectCast(SC, SubMenuButton).Icon = New System.Uri("pack://application:,,/Images/ActionIconValueZoom.png")
-        DirectCast(SC, SubMenuButton).IsEnabled = True
-        DirectCast(SC, SubMenuButton).ToolTip = "Switch to big view"
-        MyBase.MenuItemsLeftBottom.Add(SC)
-        AddHandler DirectCast(SC, SubMenuButton).Click, AddressOf MenuButtonZoom
+        Dim zoomButton As New SubMenuButton
+        zoomButton.Name = "ButtonZoom"
+        zoomButton.Label = "Big View"
+        zoomButton.Icon = New System.Uri("pack://application:,,/Images/ActionIconValueZoom.png")
+        zoomButton.IsEnabled = True
+        zoomButton.ToolTip = "Switch to big view"
+        MyBase.MenuItemsLeftBottom.Add(zoomButton)
+        AddHandler zoomButton.Click, AddressOf MenuButtonZoom
 
         'Screenshots
         MyBase.MenuItemsRightBottom.Add(MyBase.SubMenuButtonScreenCapture)
