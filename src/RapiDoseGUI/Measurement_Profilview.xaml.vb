@@ -603,18 +603,12 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
             MyList.Add(MyProfile)
         Else
             'There is an object like that....
-            Dim x As Integer = MyList.IndexOf(MyProfile)
-            Dim tmp As Boolean
-            If MyList(x).DefaultProfile Then
-                tmp = True
-            Else
-                tmp = False
-            End If
-            ' Drops further entries that Equals2 the built-in profile, other than the one at index
-            ' x.
-            Call RemoveAllOther(MyList, MyProfile, x)
-            MyList(x) = MyProfile
-            MyList(x).DefaultProfile = tmp
+            Dim index As Integer = MyList.IndexOf(MyProfile)
+            Dim wasDefault As Boolean = MyList(index).DefaultProfile
+            ' Drops further entries equal to the built-in profile, other than the one at index.
+            Call RemoveAllOther(MyList, MyProfile, index)
+            MyList(index) = MyProfile
+            MyList(index).DefaultProfile = wasDefault
             ' Device gets overwritten with their likes....
         End If
     End Sub
