@@ -6,16 +6,16 @@ Partial Public Class Memory
     Inherits System.Windows.Window
 
     Private WithEvents _timer As Timer
-    Private s As New StringBuilder()
+    Private _report As New StringBuilder()
 
-    Private Delegate Sub MyDelegate(s As StringBuilder)
-    Private _myDelegate As MyDelegate
-    Private Sub DoMyWork(s As StringBuilder)
-        TextBlockMemory.Text = s.ToString()
+    Private Delegate Sub ShowReportDelegate(s As StringBuilder)
+    Private _showReport As ShowReportDelegate
+    Private Sub ShowReport(report As StringBuilder)
+        TextBlockMemory.Text = report.ToString()
     End Sub
     Public Sub New()
         MyBase.New()
-        _myDelegate = New MyDelegate(AddressOf DoMyWork)
+        _showReport = New ShowReportDelegate(AddressOf ShowReport)
 
         InitializeComponent()
         _timer = New Timer
@@ -27,26 +27,26 @@ Partial Public Class Memory
     End Sub
     Private Sub _timer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles _timer.Elapsed
         ' The builder is reused, so it is emptied before each refresh.
-        s.Remove(0, s.Length)
+        _report.Remove(0, _report.Length)
 
         ' VB "/" gives a Double, so fractions survive: 8589934592 bytes / 1024 / 1024 = 8192.0000
         ' MB.
-        s.AppendLine("Total Memory Available (physical): " & ((My.Computer.Info.AvailablePhysicalMemory / 1024) / 1024).ToString("F4") + " MB")
-        s.AppendLine("Total Memory Available (virtual): " & ((My.Computer.Info.AvailableVirtualMemory / 1024) / 1024).ToString("F4") & " MB")
-        s.AppendLine("Total Memory (pysical): " & ((My.Computer.Info.TotalPhysicalMemory / 1024) / 1024).ToString("F4") & " MB")
-        s.AppendLine("Total Memory (virtual): " & ((My.Computer.Info.TotalVirtualMemory / 1024) / 1024).ToString("F4") & " MB")
-        s.AppendLine("Memory Working Set: " & ((My.Application.Info.WorkingSet / 1024) / 1024).ToString("F4") & " MB")
-        s.AppendLine("Total Memory (GC): " & ((System.GC.GetTotalMemory(False) / 1024) / 1024).ToString("F4") & " MB")
-        s.AppendLine("Current Culture: " & System.Globalization.CultureInfo.CurrentCulture.EnglishName)
-        s.AppendLine("Installed Culture: " & My.Computer.Info.InstalledUICulture.EnglishName)
-        s.AppendLine("OS: " & My.Computer.Info.OSFullName)
-        s.AppendLine("Platform: " & My.Computer.Info.OSPlatform)
-        s.AppendLine("Version: " & My.Computer.Info.OSVersion)
-        s.AppendLine("")
-        s.AppendLine("Update Interval: " & _timer.Interval & " ms")
+        _report.AppendLine("Total Memory Available (physical): " & ((My.Computer.Info.AvailablePhysicalMemory / 1024) / 1024).ToString("F4") + " MB")
+        _report.AppendLine("Total Memory Available (virtual): " & ((My.Computer.Info.AvailableVirtualMemory / 1024) / 1024).ToString("F4") & " MB")
+        _report.AppendLine("Total Memory (pysical): " & ((My.Computer.Info.TotalPhysicalMemory / 1024) / 1024).ToString("F4") & " MB")
+        _report.AppendLine("Total Memory (virtual): " & ((My.Computer.Info.TotalVirtualMemory / 1024) / 1024).ToString("F4") & " MB")
+        _report.AppendLine("Memory Working Set: " & ((My.Application.Info.WorkingSet / 1024) / 1024).ToString("F4") & " MB")
+        _report.AppendLine("Total Memory (GC): " & ((System.GC.GetTotalMemory(False) / 1024) / 1024).ToString("F4") & " MB")
+        _report.AppendLine("Current Culture: " & System.Globalization.CultureInfo.CurrentCulture.EnglishName)
+        _report.AppendLine("Installed Culture: " & My.Computer.Info.InstalledUICulture.EnglishName)
+        _report.AppendLine("OS: " & My.Computer.Info.OSFullName)
+        _report.AppendLine("Platform: " & My.Computer.Info.OSPlatform)
+        _report.AppendLine("Version: " & My.Computer.Info.OSVersion)
+        _report.AppendLine("")
+        _report.AppendLine("Update Interval: " & _timer.Interval & " ms")
         ' Elapsed runs on a thread-pool thread, so the text is handed to the window's dispatcher;
         ' only the UI thread may set the TextBlock.
-        Me.Dispatcher.Invoke(_myDelegate, DispatcherPriority.Normal, New Object() {s})
+        Me.Dispatcher.Invoke(_showReport, DispatcherPriority.Normal, New Object() {_report})
     End Sub
 
     Private Sub Memory_Closed(sender As Object, e As System.EventArgs) Handles Me.Closed
