@@ -322,7 +322,7 @@ Partial Public Class Setup
     ''' Add settings item for ApplicationSettings with default value
     ''' </summary>
     ''' <param name="labelText">Label or Heading for the setting</param>
-    ''' <param name="settingsKey">Key for DictionaryedSettings</param>
+    ''' <param name="settingsKey">Key in My.Settings.ApplicationSettings</param>
     ''' <param name="settingControl">Control for the bounded setting</param>
     ''' <param name="defaultvalue">Default Value for the setting</param>
     Private Function AddSAS(ByVal labelText As String, ByVal settingsKey As String, ByVal settingControl As FrameworkElement, Optional ByVal defaultvalue As Object = Nothing) As UIElement
