@@ -82,7 +82,7 @@ Public Class Measurement_ListView
         ' The profiles already exist when the switcher receives this view.
         DetailSwitcher.SetParent(Me)
 
-        Dim myButton As UIElement = New UIElement()
+        Dim myButton As SubMenuButton
         myButton = New SubMenuButton() With { _
                     .Name = "ButtonDelete", _
                     .Label = "Delete", _
@@ -91,8 +91,7 @@ Public Class Measurement_ListView
                     .Background = New SolidColorBrush(Color.FromArgb(&H64, &HFF, &H0, &H0)), _
                     .ToolTip = "Delete current measurement"}
         MenuItemsLeftTop.Add(myButton)
-        ' The variable is typed UIElement, so the cast is needed to reach Click.
-        AddHandler CType(myButton, SubMenuButton).Click, AddressOf Me.MenuButtonDelete
+        AddHandler myButton.Click, AddressOf Me.MenuButtonDelete
         myButton = New SubMenuButton() With { _
                     .Name = "ButtonExport", _
                     .Label = "Export", _
@@ -101,7 +100,7 @@ Public Class Measurement_ListView
                     .Background = New SolidColorBrush(Color.FromArgb(&H64, &H0, &HFF, &HFF)), _
                     .ToolTip = "Export current or all measurements to clipboard or file"}
         MenuItemsRightBottom.Add(myButton)
-        AddHandler CType(myButton, SubMenuButton).Click, AddressOf Me.MenuButtonExport
+        AddHandler myButton.Click, AddressOf Me.MenuButtonExport
 
         ' Selection is marked before UpdateUi, because UpdateUi brings the already-selected card
         ' into view as it adds it.
