@@ -316,7 +316,7 @@ Public Class SystemMenu
     Public Shared Function VerifyItemID(ByVal ID As Integer) As Boolean
         ' Valid IDs run from 1 to &HEFFF. Windows keeps &HF000 and above for its own system
         ' commands, and 0 is refused.
-        If ID >= &HF000 OrElse ID <= CInt(0) Then
+        If ID >= &HF000 OrElse ID <= 0 Then
             Return False
         End If
         Return True
