@@ -26,10 +26,10 @@ Public Class ListExportOptions
     Private _internalProfileFirstItems As DisplayProfile
     Private _internalProfileLastItems As DisplayProfile
     ''' <summary>
-    ''' This is checked with CBool in SetWarnImage. It stays False while the constructor loads the
-    ''' saved settings, so the Checked events fired then don't pop up the wave warning box.
+    ''' It stays False while the constructor loads the saved settings, so the Checked events fired
+    ''' then don't pop up the wave warning box.
     ''' </summary>
-    Private _isLoaded As Object = False
+    Private _isLoaded As Boolean = False
 
 #End Region
 
