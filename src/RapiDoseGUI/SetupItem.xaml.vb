@@ -15,33 +15,33 @@ Public Class SetupItem
     Public Property Info As Object
     Public Shared ReadOnly ColumnLabelWidthProperty As DependencyProperty = _
         DependencyProperty.Register("ColumnLabelWidth", GetType(Double), GetType(SetupItem), _
-        CType(New FrameworkPropertyMetadata _
+        New FrameworkPropertyMetadata _
             (System.Double.PositiveInfinity, _
              FrameworkPropertyMetadataOptions.AffectsMeasure Or _
-             FrameworkPropertyMetadataOptions.AffectsArrange), PropertyMetadata))
+             FrameworkPropertyMetadataOptions.AffectsArrange))
     Public Shared ReadOnly LabelProperty As DependencyProperty = DependencyProperty.Register("Label", GetType(String), GetType(SetupItem))
     Public Shared ReadOnly InfoTextProperty As DependencyProperty = _
         DependencyProperty.Register("InfoText", GetType(String), GetType(SetupItem), _
-        CType(New FrameworkPropertyMetadata _
+        New FrameworkPropertyMetadata _
             ("", _
              FrameworkPropertyMetadataOptions.AffectsMeasure Or _
-             FrameworkPropertyMetadataOptions.AffectsArrange), PropertyMetadata))
+             FrameworkPropertyMetadataOptions.AffectsArrange))
     Public Shared ReadOnly ControlLabelProperty As DependencyProperty = _
             DependencyProperty.Register("ControlLabel", GetType(String), GetType(SetupItem), _
-        CType(New FrameworkPropertyMetadata _
+        New FrameworkPropertyMetadata _
             ("", _
              FrameworkPropertyMetadataOptions.AffectsMeasure Or _
-             FrameworkPropertyMetadataOptions.AffectsArrange), PropertyMetadata))
+             FrameworkPropertyMetadataOptions.AffectsArrange))
     ''' <summary>
     ''' Defaults to Visible. Only the InfoText setter updates it, so values set from XAML need the
     ''' re-assignment in SetupItem_Loaded.
     ''' </summary>
     Public Shared ReadOnly InfoTextVisibilityProperty As DependencyProperty =
         DependencyProperty.Register("InfoTextVisibility", GetType(System.Windows.Visibility), GetType(SetupItem), _
-            CType(New FrameworkPropertyMetadata _
+            New FrameworkPropertyMetadata _
                 (Visibility.Visible, _
                     FrameworkPropertyMetadataOptions.AffectsMeasure Or _
-                    FrameworkPropertyMetadataOptions.AffectsArrange), PropertyMetadata))
+                    FrameworkPropertyMetadataOptions.AffectsArrange))
 
     Public Property ColumnLabelWidth() As Double
         Get

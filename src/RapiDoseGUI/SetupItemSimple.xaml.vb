@@ -10,33 +10,33 @@ Imports System.Windows.Data
 Public Class SetupItemSimple
     Public Shared ReadOnly ColumnLabelWidthProperty As DependencyProperty = _
         DependencyProperty.Register("ColumnLabelWidth", GetType(Double), GetType(SetupItemSimple), _
-        CType(New FrameworkPropertyMetadata _
+        New FrameworkPropertyMetadata _
             (System.Double.PositiveInfinity, _
              FrameworkPropertyMetadataOptions.AffectsMeasure Or _
-             FrameworkPropertyMetadataOptions.AffectsArrange), PropertyMetadata))
+             FrameworkPropertyMetadataOptions.AffectsArrange))
     Public Shared ReadOnly LabelProperty As DependencyProperty = DependencyProperty.Register("Label", GetType(String), GetType(SetupItemSimple))
     Public Shared ReadOnly InfoTextProperty As DependencyProperty = _
         DependencyProperty.Register("InfoText", GetType(String), GetType(SetupItemSimple), _
-        CType(New FrameworkPropertyMetadata _
+        New FrameworkPropertyMetadata _
             ("", _
              FrameworkPropertyMetadataOptions.AffectsMeasure Or _
-             FrameworkPropertyMetadataOptions.AffectsArrange), PropertyMetadata))
+             FrameworkPropertyMetadataOptions.AffectsArrange))
     Public Shared ReadOnly ControlLabelProperty As DependencyProperty = _
             DependencyProperty.Register("ControlLabel", GetType(String), GetType(SetupItemSimple), _
-        CType(New FrameworkPropertyMetadata _
+        New FrameworkPropertyMetadata _
             ("", _
              FrameworkPropertyMetadataOptions.AffectsMeasure Or _
-             FrameworkPropertyMetadataOptions.AffectsArrange), PropertyMetadata))
+             FrameworkPropertyMetadataOptions.AffectsArrange))
     ''' <summary>
     ''' Starts as Visible. Only the InfoText setter changes it, which is why SetupItem_Loaded
     ''' assigns InfoText again.
     ''' </summary>
     Public Shared ReadOnly InfoTextVisibilityProperty As DependencyProperty =
         DependencyProperty.Register("InfoTextVisibility", GetType(Visibility), GetType(SetupItemSimple), _
-            CType(New FrameworkPropertyMetadata _
+            New FrameworkPropertyMetadata _
                 (Visibility.Visible, _
                     FrameworkPropertyMetadataOptions.AffectsMeasure Or _
-                    FrameworkPropertyMetadataOptions.AffectsArrange), PropertyMetadata))
+                    FrameworkPropertyMetadataOptions.AffectsArrange))
 
     Public Property ColumnLabelWidth() As Double
         Get
