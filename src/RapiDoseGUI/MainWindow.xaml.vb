@@ -446,17 +446,17 @@ Class MainWindow
         ' from view 3, (3 + 1) Mod 4 = 0, which is then mapped to 1. A view value of 0 is never
         ' produced.
         Dim CurrentViewValue As Integer = ((_measurementPage.View + 1) Mod (1 + GetViewModuloValue()))
-        If CurrentViewValue = 0 Then CurrentViewValue = 1 ' 0 is not handled by modulo function. 0-2=1 but 0-3=-3 mod (1+3)=1 but -3 mod 4 = -3
+        If CurrentViewValue = 0 Then CurrentViewValue = Measurement.ViewsEnum.ProfileView ' 0 is not handled by modulo function. 0-2=1 but 0-3=-3 mod (1+3)=1 but -3 mod 4 = -3
         _measurementPage.View = CType(CurrentViewValue, Measurement.ViewsEnum)
         MainContentFrame.Content = _measurementPage
     End Sub
 
     Private Sub commandSwitchCurrentViewPrevious_Execute(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs) Handles commandSwitchCurrentViewPrevious.Executed
         ' Steps back one view. If the largest value is 3: from view 1, (1 - 1) Mod 4 = 0, which is
-        ' then mapped to 3. The wrap target 3 is fixed here and does not come from
+        ' then mapped to 3. The wrap target ListView is fixed here and does not come from
         ' GetViewModuloValue.
         Dim CurrentViewValue As Integer = ((_measurementPage.View - 1) Mod (1 + GetViewModuloValue()))
-        If CurrentViewValue = 0 Then CurrentViewValue = 3 ' 0 is not handled by modulo function. 0-2=1 but 0-3=-3 mod (1+3)=1 but -3 mod 4 = -3
+        If CurrentViewValue = 0 Then CurrentViewValue = Measurement.ViewsEnum.ListView ' 0 is not handled by modulo function. 0-2=1 but 0-3=-3 mod (1+3)=1 but -3 mod 4 = -3
         _measurementPage.View = CType(CurrentViewValue, Measurement.ViewsEnum)
         MainContentFrame.Content = _measurementPage
     End Sub
