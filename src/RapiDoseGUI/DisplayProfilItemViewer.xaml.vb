@@ -281,8 +281,7 @@ Partial Public Class DisplayProfilItemViewer
         End If
         ' The typeface must stay Calibri as in the XAML, or the measured size differs from
         ' what is drawn.
-        Dim text_f As New FormattedText(Text, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Calibri"), FontSize, Brushes.Black)
-        Return text_f
+        Return New FormattedText(Text, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Calibri"), FontSize, Brushes.Black)
     End Function
 
     Private Shared _oldParentSize As New Size

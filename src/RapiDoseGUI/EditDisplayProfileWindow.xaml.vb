@@ -117,8 +117,7 @@ Public Class EditDisplayProfileWindow
             b = Convert.ToByte(hexString.Substring(5, 2), 16)
         End If
 
-        Dim col As Color = Color.FromArgb(a, r, g, b)
-        Return New SolidColorBrush(col)
+        Return New SolidColorBrush(Color.FromArgb(a, r, g, b))
     End Function
 
     Dim _oldRowCount, _oldColumnCount As Integer
