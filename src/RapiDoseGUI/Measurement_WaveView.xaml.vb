@@ -787,7 +787,6 @@ Partial Public Class Measurement_WaveView
             myList.Add(New RapiDoseFoundation.PulseSectionRenderable(_pulse))
         Next _pulse
 
-        'PWLFR_1a
         'Here we create the renderables...
         For Each _section In CurrentMeasurement.TimeTriggerSections
             myList.Add(New RapiDoseFoundation.TimeTriggerSectionRenderable(_section))
