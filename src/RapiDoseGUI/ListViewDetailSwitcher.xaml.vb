@@ -47,7 +47,7 @@ Public Class ListViewDetailSwitcher
     End Sub
 
     ''' <summary>
-    ''' calculates the next index of AvailableDisplayProfile of Parent.
+    ''' calculates the next index of AvailableDisplayProfiles of Parent.
     ''' </summary>
     ''' <param name="offset">-1 when arrow_left pressed, 1 when arrow_right pressed, 0 if onlyCurrentprofile should be displayed</param>
     ''' <remarks>calculates the next displayprofileindex</remarks>
@@ -72,9 +72,9 @@ Public Class ListViewDetailSwitcher
 #End Region
 
     ''' <summary>
-    ''' Constructor. The parent gets set in SetParents
+    ''' Constructor. The parent gets set in SetParent
     ''' </summary>
-    ''' <remarks>Constructor. The parent gets set in SetParents</remarks>
+    ''' <remarks>Constructor. The parent gets set in SetParent</remarks>
     Public Sub New()
 
         ' Dieser Aufruf ist für den Designer erforderlich.

@@ -203,14 +203,13 @@ Class MainWindow
 
     Private Sub MainWindow_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
-        'hack for other resolution than 1024x768 or smaller than 800x600
+        'hack for other resolution than 1024x768 or small work areas
         Dim workArea As Rect = SystemParameters.WorkArea
         ' On a work area no taller than 480 or no wider than 600, the window starts maximized.
         If workArea.Height <= 480 = True Or SystemParameters.WorkArea.Width <= 600 = True Then
             WindowState = WindowState.Maximized
         End If
 
-        ' Is the top of the window in 768 resolution?
         Dim w32Point As New System.Drawing.Point(CInt(Me.Left), CInt(Me.Top))
         Dim r As System.Drawing.Rectangle = _
             Forms.Screen.FromPoint(w32Point).WorkingArea

@@ -480,7 +480,7 @@ Public Class Measurement_ListView
                     If myProfilItem.ItemType = RapiDoseFoundation.Measurement.ItemTypes.StartTime Then
                         ' The connector's shared format is cloned before its date format is
                         ' changed. Other users of MeasurementFormat keep their date style, and
-                        ' only this table cell uses the extended filename style.
+                        ' only this table cell uses the short date and time style.
                         myFormat = CType(myFormat.Clone(), MeasurementItemFormat)
                         myFormat.MyDateFormat = MeasurementItemFormat.DateFormats.ShortDateTime
                     End If

@@ -128,7 +128,7 @@ Partial Public Class Measurement_WaveView
         End If
 
         If ZoomRectangleIsDrawing And e.LeftButton = MouseButtonState.Pressed Then
-            'Check for ZoomRectangleCanvasIsPresent
+            'The zoom rectangle may not exist yet
             If ZoomViewRectangle IsNot Nothing Then
                 ZoomViewRectangle.Visibility = Visibility.Visible
             End If

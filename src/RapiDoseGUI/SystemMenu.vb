@@ -161,7 +161,7 @@ Public Class SystemMenu
     ''' </summary>
     ''' <param name="Pos">the posittion to insert, must be within the menu bounds</param>
     ''' <returns>true it the function was successfull otherwise false</returns>
-    ''' <remarks> to call Item.ResetSystemMenu is recommended pn unload</remarks>
+    ''' <remarks> to call SystemMenu.ResetSystemMenu is recommended pn unload</remarks>
     Public Function InsertSeparator(ByVal Pos As Integer) As Boolean
         ' A separator takes no ID or text, so 0 and an empty string fill those slots. mfByPosition
         ' is included so Pos is read as a position, as in the other InsertMenu overload.
@@ -175,7 +175,7 @@ Public Class SystemMenu
     ''' <param name="ID">the Id of the item, must be positive greater 0 and less 0xF000</param>
     ''' <param name="Item">the string to be displayed</param>
     ''' <returns>true if the call was successfull , otherwise false</returns>
-    ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
+    ''' <remarks>to call SystemMenu.ResetSystemMenu is recommended pn unload</remarks>
     Public Function InsertMenu(ByVal Pos As Integer, _
                            ByVal ID As Integer, _
                            ByVal Item As String) As Boolean
@@ -194,7 +194,7 @@ Public Class SystemMenu
     ''' <param name="ID">the id for a menu item. (invalid for ItemFlags.mfPopup)</param>
     ''' <param name="Item">The item's name to be displayed</param>
     ''' <returns> true if the call was successfull, otherwise false</returns>
-    ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
+    ''' <remarks>to call SystemMenu.ResetSystemMenu is recommended pn unload</remarks>
     Public Function InsertMenu(ByVal Pos As Integer, _
                                ByVal Flags As ItemFlags, _
                                ByVal ID As Integer, _
@@ -208,7 +208,7 @@ Public Class SystemMenu
     ''' Appends a seperator to the menu
     ''' </summary>
     ''' <returns>true if the call was successfull, otherwise false</returns>
-    ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
+    ''' <remarks>to call SystemMenu.ResetSystemMenu is recommended pn unload</remarks>
     Public Function AppendSeparator() As Boolean
         ' This calls the three-argument overload with ID 0 and empty text, since a separator shows
         ' no text.
@@ -221,7 +221,7 @@ Public Class SystemMenu
     ''' <param name="ID">the ID of the new item</param>
     ''' <param name="Item">the item to be displayed</param>
     ''' <returns>true if successfull, false otherwise</returns>
-    ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
+    ''' <remarks>to call SystemMenu.ResetSystemMenu is recommended pn unload</remarks>
     Public Function AppendMenu(ByVal ID As Integer, _
                            ByVal Item As String) As Boolean
         ' ID is not checked here either. Call VerifyItemID first so a WM_SYSCOMMAND for this item
@@ -236,7 +236,7 @@ Public Class SystemMenu
     ''' <param name="Item">the Name to be displayed</param>
     ''' <param name="Flags">the flags to be used. Notice, that a sub element must not be a seperator</param>
     ''' <returns>true if successfull, false otherwise</returns>
-    ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
+    ''' <remarks>to call SystemMenu.ResetSystemMenu is recommended pn unload</remarks>
     Public Function AppendMenu(ByVal ID As Integer, _
                            ByVal Item As String, _
                            ByVal Flags As ItemFlags) As Boolean
@@ -252,7 +252,7 @@ Public Class SystemMenu
     ''' </summary>
     ''' <param name="Frm">the form to load the menu from</param>
     ''' <returns>a new instance of class SystemMenu</returns>
-    ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
+    ''' <remarks>to call SystemMenu.ResetSystemMenu is recommended pn unload</remarks>
     Public Shared Function FromForm(ByVal Frm As Windows.Forms.Form) As SystemMenu
         Dim M As New SystemMenu
         ' Reading Frm.Handle creates the form's window handle if it has none yet. The handle goes
@@ -275,7 +275,7 @@ Public Class SystemMenu
     ''' </summary>
     ''' <param name="Window">The</param>
     ''' <returns></returns>
-    ''' <remarks>to call Item.ResetSystemMenu is recommended pn unload</remarks>
+    ''' <remarks>to call SystemMenu.ResetSystemMenu is recommended pn unload</remarks>
     Public Shared Function FromWindow(ByVal Window As Windows.Window) As SystemMenu
 
         Dim M = New SystemMenu
@@ -312,7 +312,7 @@ Public Class SystemMenu
     ''' </summary>
     ''' <param name="ID">Id to verify</param>
     ''' <returns>true if the given parameter is within the range of ID, otherwise false</returns>
-    ''' <remarks>There is no need to call Item function. This call is only for convenience.</remarks>
+    ''' <remarks>There is no need to call this function. This call is only for convenience.</remarks>
     Public Shared Function VerifyItemID(ByVal ID As Integer) As Boolean
         ' Valid IDs run from 1 to &HEFFF. Windows keeps &HF000 and above for its own system
         ' commands, and 0 is refused.
