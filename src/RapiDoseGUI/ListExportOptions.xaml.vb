@@ -687,7 +687,7 @@ Public Class ListExportOptions
             'check for biggest wave
             If tmp > 64500 Then
                 Me.ImageWaveWarning.Visibility = Windows.Visibility.Visible
-                If CBool(Me._isLoaded) Then MsgBox(Me.ImageWaveWarning.ToolTip, vbExclamation Or vbOKOnly, "Warning")
+                If Me._isLoaded Then MsgBox(Me.ImageWaveWarning.ToolTip, vbExclamation Or vbOKOnly, "Warning")
             Else
                 Me.ImageWaveWarning.Visibility = Windows.Visibility.Hidden
             End If
