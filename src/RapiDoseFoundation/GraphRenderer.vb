@@ -110,7 +110,7 @@ Public Class GraphRenderer
             ' Any failure, including the case where no view window exists yet, gives "-" as the
             ' label.
             Try
-                Return MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, _viewWindow.EndTime, MeasurementItem.BaseUnits.Second, Measurement.ErrorValueSet.ErrorValueSets.NoError, False, True, True), Format)
+                Return MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, _viewWindow.EndTime, MeasurementItem.BaseUnits.Second, 0, False, True, True), Format)
             Catch ex As Exception
                 Dim localresult As New FormattedMeasurementItem
                 localresult.ItemType = Measurement.ItemTypes.None
@@ -130,7 +130,7 @@ Public Class GraphRenderer
                 Format.ScalingType = MeasurementItemFormat.ScalingTypes.Fix
             End If
             Try
-                Return MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, _viewWindow.StartTime, MeasurementItem.BaseUnits.Second, Measurement.ErrorValueSet.ErrorValueSets.NoError, False, True, True), Format)
+                Return MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, _viewWindow.StartTime, MeasurementItem.BaseUnits.Second, 0, False, True, True), Format)
             Catch ex As Exception
                 Dim localresult As New FormattedMeasurementItem
                 localresult.ItemType = Measurement.ItemTypes.None
@@ -177,7 +177,7 @@ Public Class GraphRenderer
         For Each GroupKVP As KeyValuePair(Of MeasurementItem.BaseUnits, UnitGroup) In _unitGroups
             If GroupKVP.Value IsNot Nothing Then
                 If GroupKVP.Value.ViewWindow IsNot Nothing Then
-                    scaleLabels.Add(MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, GroupKVP.Value.ViewWindow.ValueMax, GroupKVP.Value.BaseUnit, Measurement.ErrorValueSet.ErrorValueSets.NoError, False, True, True), FormatsForUnitGroups(GroupKVP.Key)))
+                    scaleLabels.Add(MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, GroupKVP.Value.ViewWindow.ValueMax, GroupKVP.Value.BaseUnit, 0, False, True, True), FormatsForUnitGroups(GroupKVP.Key)))
                 End If
             End If
         Next
@@ -189,7 +189,7 @@ Public Class GraphRenderer
         For Each GroupKVP As KeyValuePair(Of MeasurementItem.BaseUnits, UnitGroup) In _unitGroups
             If GroupKVP.Value IsNot Nothing Then
                 If GroupKVP.Value.ViewWindow IsNot Nothing Then
-                    scaleLabels.Add(MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, GroupKVP.Value.ViewWindow.ValueMin, GroupKVP.Value.BaseUnit, Measurement.ErrorValueSet.ErrorValueSets.NoError, False, True, True), FormatsForUnitGroups(GroupKVP.Key)))
+                    scaleLabels.Add(MeasurementFormatter.Format(New MeasurementItem(Measurement.ItemTypes.None, GroupKVP.Value.ViewWindow.ValueMin, GroupKVP.Value.BaseUnit, 0, False, True, True), FormatsForUnitGroups(GroupKVP.Key)))
                 End If
             End If
         Next
