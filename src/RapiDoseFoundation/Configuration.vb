@@ -396,7 +396,7 @@ Public Class MeasurementConverter
         w.MinValue = SrcWave.ValueMin
         w.MaxValue = SrcWave.ValueMax
         w.SampleInterval = SrcWave.SampleInterval
-        w.w = SrcWave.WaveArray
+        w.Samples = SrcWave.WaveArray
 
         Return w
     End Function

@@ -431,7 +431,7 @@ Public Class MeasurementExporter
                 'remember lenght if not yet initialized
                 'data is fixed length arry an not filled to the left or right so just saving the length of one table is enought
                 If currentLength = -1 Then
-                    currentLength = wave.w.Count
+                    currentLength = wave.Samples.Count
                 End If
 
                 'so the first actory valid and init wave stante is a referemce and can not be Nothing by compare
@@ -444,7 +444,7 @@ Public Class MeasurementExporter
                 End If
 
                 'check if length starttime and samplinterval are the same and so shows the commontimebase
-                If wave.w.Count <> currentLength Or _
+                If wave.Samples.Count <> currentLength Or _
                    wave.StartTime <> currentStartTime Or _
                    wave.SampleInterval <> sampleInterval Then
                     ' Stops at the first mismatch. sampleInterval keeps the reference value,
@@ -535,7 +535,7 @@ Public Class MeasurementExporter
                         End If
                     Next
                     'if item type is not known, than add it and check for max sample count
-                    If waveItemsToShow.ContainsKey(itemType) = False AndAlso fittingWave IsNot Nothing AndAlso fittingWave.w IsNot Nothing AndAlso fittingWave.w.Count > 0 Then
+                    If waveItemsToShow.ContainsKey(itemType) = False AndAlso fittingWave IsNot Nothing AndAlso fittingWave.Samples IsNot Nothing AndAlso fittingWave.Samples.Count > 0 Then
                         waveItemsToShow.Add(itemType, fittingWave)
                     End If
                 End If
@@ -549,8 +549,8 @@ Public Class MeasurementExporter
                 ' Shorter waves leave empty cells after their last sample. With no exported
                 ' wave, the MinValue is clamped to 0 below, so only the caption and unit rows
                 ' are written.
-                If waveItemsToShow.Item(itemType) IsNot Nothing AndAlso maxSampleCount < waveItemsToShow.Item(itemType).w.Count Then
-                    maxSampleCount = waveItemsToShow.Item(itemType).w.Count
+                If waveItemsToShow.Item(itemType) IsNot Nothing AndAlso maxSampleCount < waveItemsToShow.Item(itemType).Samples.Count Then
+                    maxSampleCount = waveItemsToShow.Item(itemType).Samples.Count
                 End If
             Next
             'no waves at all: no sample rows
@@ -607,12 +607,12 @@ Public Class MeasurementExporter
                         ' Past the end of a shorter wave an empty cell is written, and a NaN
                         ' sample becomes a single space. The separator after each cell still
                         ' follows, so every row has the same number of cells.
-                        If waveItemsToShow.Item(itemType).w.Count - 1 >= sampleIndex Then
-                            If Double.IsNaN(waveItemsToShow.Item(itemType).w(sampleIndex)) Then
+                        If waveItemsToShow.Item(itemType).Samples.Count - 1 >= sampleIndex Then
+                            If Double.IsNaN(waveItemsToShow.Item(itemType).Samples(sampleIndex)) Then
                                 buffer.Append(" ")
                             Else
                                 ' ScaledValue goes in as returned, without AppendAndTrim.
-                                buffer.Append(MeasurementFormatter.Format(New MeasurementItem(itemType, waveItemsToShow.Item(itemType).w(sampleIndex), waveItemsToShow.Item(itemType).SourceBaseUnit, fractionalDigits), Me.ExportFormat.Items(itemType), formattedMeasurementItem.Key).ScaledValue)
+                                buffer.Append(MeasurementFormatter.Format(New MeasurementItem(itemType, waveItemsToShow.Item(itemType).Samples(sampleIndex), waveItemsToShow.Item(itemType).SourceBaseUnit, fractionalDigits), Me.ExportFormat.Items(itemType), formattedMeasurementItem.Key).ScaledValue)
                             End If
                         Else
                             buffer.Append("")

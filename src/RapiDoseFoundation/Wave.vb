@@ -30,7 +30,7 @@ Public Class Wave
 #End Region
 
 #Region "Methods"
-    Property w() As Single()
+    Property Samples() As Single()
         Get
             Return _wave
 
@@ -246,7 +246,7 @@ Public Class Wave
                         Waveform.Add(BitConverter.ToSingle(buffer, k))
                     Next
                 Loop While bytesRead <> 0
-                Me.w = Waveform.ToArray
+                Me.Samples = Waveform.ToArray
 
             Case WaveSerializationFormats.Text
                 Dim Waveform As New System.Collections.Generic.List(Of Single)(300)
@@ -256,7 +256,7 @@ Public Class Wave
                 Do While reader.Name = "f"
                     Waveform.Add(reader.ReadElementContentAsFloat)
                 Loop
-                Me.w = Waveform.ToArray
+                Me.Samples = Waveform.ToArray
         End Select
         ' In the Binary and Text cases, this closes Waveform and the next line closes the
         ' enclosing Wave element.
@@ -281,13 +281,13 @@ Public Class Wave
                 writer.WriteStartElement("Waveform")
 
                 'write additional CRLFs before and after base64-encoded wavedata
-                Dim length As Long = Me.w.Length - 1
+                Dim length As Long = Me.Samples.Length - 1
                 ' Each Single takes 4 bytes, so 3 samples fill indices 0 to 11. An empty array
                 ' gives an empty byte array, which reads back as an empty waveform.
-                Dim bytes(4 * w.Length - 1) As Byte
+                Dim bytes(4 * Samples.Length - 1) As Byte
                 Dim [sByte](3) As Byte
                 For i As Integer = 0 To length Step 1 'when debugging, change this to small number such as 20
-                    [sByte] = BitConverter.GetBytes(Me.w(i))
+                    [sByte] = BitConverter.GetBytes(Me.Samples(i))
                     For j As Integer = 0 To 3 Step 1
                         bytes(i * 4 + j) = [sByte](j)
                     Next
@@ -308,7 +308,7 @@ Public Class Wave
                 writer.WriteEndElement()
             Case WaveSerializationFormats.Text
                 writer.WriteStartElement("Waveform")
-                For Each item As Single In Me.w
+                For Each item As Single In Me.Samples
                     ' WriteValue formats each Single in culture-independent XML Schema form, which
                     ' ReadElementContentAsFloat parses back.
                     WriteValueElement(writer, "f", item)

@@ -105,7 +105,7 @@ Public Class WaveRenderable
             If (WaveCursor < 0) Then WaveCursor = 0
         End If
         If (_wave.StopTime <= ViewWindow.EndTime) Then
-            WaveEnd = _wave.w.Count - 1
+            WaveEnd = _wave.Samples.Count - 1
         Else
             ' Ceiling takes in the first sample at or past the right edge; window end 10,
             ' start 0 and interval 0.5 give index 20.
@@ -113,7 +113,7 @@ Public Class WaveRenderable
         End If
 
         While WaveCursor <= WaveEnd
-            ThisPointPixelspace = New System.Windows.Point(GetXPixelSpace(WaveCursor, ViewWindow, _wave, TimeFactor), GetYPixelSpace(_wave.w(WaveCursor), ViewWindow, UnitFactor))
+            ThisPointPixelspace = New System.Windows.Point(GetXPixelSpace(WaveCursor, ViewWindow, _wave, TimeFactor), GetYPixelSpace(_wave.Samples(WaveCursor), ViewWindow, UnitFactor))
             If IsInViewWindow(ThisPointPixelspace, ViewWindow, TimeFactor, UnitFactor) Then
                 ' A point entering the window pulls in the outside point before it, so the
                 ' line reaches the edge.
@@ -485,7 +485,7 @@ Public Class WaveRenderable
         ' Takes the sample at or before Time, without interpolation; start 10, interval 2 and
         ' time 15 give index 2, the sample at 14.
         WaveCursor = (Time - _wave.StartTime) / _wave.SampleInterval
-        Value(0).Value = _wave.w(CInt(System.Math.Floor(WaveCursor)))
+        Value(0).Value = _wave.Samples(CInt(System.Math.Floor(WaveCursor)))
         ' Zero is reported with one significant digit, any other value with four.
         If Value(0).Value = 0 Then
             Value(0).SignificantDigitCount = 1

@@ -672,14 +672,14 @@ Public Class ListExportOptions
                 'look for biggest wave
                 For Each main As RapiDoseFoundation.Measurement In Me._engine.MyMeasurementSession.Items
                     For Each Wave As Wave In main.Waves
-                        If Wave.w.Length > tmp Then tmp = Wave.w.Length
+                        If Wave.Samples.Length > tmp Then tmp = Wave.Samples.Length
                     Next
                 Next
 
             Else
                 If Me._engine.CurrentMeasurement IsNot Nothing Then
                     For Each Wave As Wave In Me._engine.CurrentMeasurement.Waves
-                        If Wave.w.Length > tmp Then tmp = Wave.w.Length
+                        If Wave.Samples.Length > tmp Then tmp = Wave.Samples.Length
                     Next
                 End If
 

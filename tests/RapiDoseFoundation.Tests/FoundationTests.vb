@@ -57,7 +57,7 @@ Public Class FoundationTests
         Assert.Equal("General", m.TubeType.Value)
         Assert.Equal(Measurement.TriggerModes.FreeRun, m.TriggerMode)
         Assert.Equal("InternalDoseRateWave ExternalkVWave", String.Join(" ", m.Waves.Select(Function(w) w.SourceItemType)))
-        Assert.Equal(New Single() {1, 2, 3}, m.Waves(0).w)
+        Assert.Equal(New Single() {1, 2, 3}, m.Waves(0).Samples)
         Assert.Equal(2, m.PulseSections.Count)
         Assert.Equal(Measurement.ItemTypes.TimeTrigger, m.TimeTriggerSections.Single.ItemType)
         ' A completed measurement is left as it is: nothing is overwritten or added twice.
@@ -91,7 +91,7 @@ Public Class FoundationTests
         Assert.Equal("second", second.UserComment.Value)
         Assert.Equal(session.Items(1).StartTime.Value, second.StartTime.Value)
         Assert.Equal(Measurement.ItemTypes.ExternalkVWave, second.Waves(1).SourceItemType)
-        Assert.Equal(New Single() {28, 29}, second.Waves(1).w)
+        Assert.Equal(New Single() {28, 29}, second.Waves(1).Samples)
         Assert.Equal(0.0015, second.PulseSections(1).MainSensorDose)
         File.Delete(fileName)
     End Sub
