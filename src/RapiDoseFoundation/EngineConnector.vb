@@ -271,8 +271,8 @@ Public Class EngineConnector
     ''' Assigning the WithEvents field moves every Handles _engine handler to the new engine.
     ''' Sessions, sensor lists and calibrations are left as they are.
     ''' </summary>
-    Public Sub SetMeasurementConnectorSimEngine(ByVal SimEngine As IRapiDoseEngine)
-        _engine = SimEngine
+    Public Sub SetEngine(ByVal engine As IRapiDoseEngine)
+        _engine = engine
     End Sub
 
     Private Sub _engine_Connected(connectedEngine As IRapiDoseEngine) Handles _engine.Connected

@@ -25,11 +25,11 @@ Public Class Demo
 
   
   Private Sub ButtonMMEngine_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-    _measurement.MeasurementConnector.SetMeasurementConnectorSimEngine(New MultiMeterEngine(Dispatcher))
+    _measurement.MeasurementConnector.SetEngine(New MultiMeterEngine(Dispatcher))
   End Sub
 
   Private Sub ButtonMMSimEngine_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-    _measurement.MeasurementConnector.SetMeasurementConnectorSimEngine(New MultiMeterSimEngine(Dispatcher))
+    _measurement.MeasurementConnector.SetEngine(New MultiMeterSimEngine(Dispatcher))
   End Sub
 
   ''' <summary>
