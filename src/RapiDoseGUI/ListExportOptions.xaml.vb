@@ -666,26 +666,26 @@ Public Class ListExportOptions
         If CheckBoxExportWave.IsChecked Then
             ' Starting from MinValue means any wave length wins. With no waves at all, no warning
             ' is shown.
-            Dim tmp As Integer = Integer.MinValue
+            Dim longestWave As Integer = Integer.MinValue
 
             If Me.RadioButtonExportAll.IsChecked Then
                 'look for biggest wave
-                For Each main As RapiDoseFoundation.Measurement In Me._engine.MyMeasurementSession.Items
-                    For Each Wave As Wave In main.Waves
-                        If Wave.Samples.Length > tmp Then tmp = Wave.Samples.Length
+                For Each measurement As RapiDoseFoundation.Measurement In Me._engine.MyMeasurementSession.Items
+                    For Each Wave As Wave In measurement.Waves
+                        If Wave.Samples.Length > longestWave Then longestWave = Wave.Samples.Length
                     Next
                 Next
 
             Else
                 If Me._engine.CurrentMeasurement IsNot Nothing Then
                     For Each Wave As Wave In Me._engine.CurrentMeasurement.Waves
-                        If Wave.Samples.Length > tmp Then tmp = Wave.Samples.Length
+                        If Wave.Samples.Length > longestWave Then longestWave = Wave.Samples.Length
                     Next
                 End If
 
             End If
             'check for biggest wave
-            If tmp > 64500 Then
+            If longestWave > 64500 Then
                 Me.ImageWaveWarning.Visibility = Windows.Visibility.Visible
                 If Me._isLoaded Then MsgBox(Me.ImageWaveWarning.ToolTip, vbExclamation Or vbOKOnly, "Warning")
             Else
