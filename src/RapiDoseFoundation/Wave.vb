@@ -281,15 +281,15 @@ Public Class Wave
                 writer.WriteStartElement("Waveform")
 
                 'write additional CRLFs before and after base64-encoded wavedata
-                Dim length As Long = Me.Samples.Length - 1
+                Dim lastIndex As Long = Me.Samples.Length - 1
                 ' Each Single takes 4 bytes, so 3 samples fill indices 0 to 11. An empty array
                 ' gives an empty byte array, which reads back as an empty waveform.
                 Dim bytes(4 * Samples.Length - 1) As Byte
-                Dim [sByte](3) As Byte
-                For i As Integer = 0 To length Step 1 'when debugging, change this to small number such as 20
-                    [sByte] = BitConverter.GetBytes(Me.Samples(i))
+                Dim sampleBytes(3) As Byte
+                For i As Integer = 0 To lastIndex Step 1 'when debugging, change this to small number such as 20
+                    sampleBytes = BitConverter.GetBytes(Me.Samples(i))
                     For j As Integer = 0 To 3 Step 1
-                        bytes(i * 4 + j) = [sByte](j)
+                        bytes(i * 4 + j) = sampleBytes(j)
                     Next
 
                 Next
