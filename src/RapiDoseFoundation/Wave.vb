@@ -232,7 +232,6 @@ Public Class Wave
                 Dim buffer(160) As Byte 'length divisible by 4
                 Dim Waveform As New System.Collections.Generic.List(Of Single)
                 bytesRead = 0
-                Dim totalBytesRead As Long = 0
 
                 ' This steps into the Waveform content. ReadContentAsBase64 reads through the
                 ' CDATA and the surrounding whitespace and skips the line breaks inside the base64
