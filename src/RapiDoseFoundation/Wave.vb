@@ -229,7 +229,7 @@ Public Class Wave
                 ' of 4, so a full chunk holds exactly 40 Singles and no sample is split across
                 ' reads. For example, 1000 samples are 4000 bytes, read as 25 full chunks followed
                 ' by a read of 0 that ends the loop.
-                Dim buffer(160) As Byte 'length divisible by 4
+                Dim buffer(160) As Byte
                 Dim Waveform As New System.Collections.Generic.List(Of Single)
                 bytesRead = 0
 
