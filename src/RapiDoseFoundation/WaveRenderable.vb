@@ -238,26 +238,26 @@ Public Class WaveRenderable
         PolyLine = TryCast(LastPathFigure.Segments(0), System.Windows.Media.PolyLineSegment)
         If PolyLine Is Nothing Then Exit Sub
         Dim IndiciesOfDeletableDatapoints As New List(Of Integer)
-        Dim counter As Integer = System.Int32.MinValue
-        Dim LatestDatapoints As System.Windows.Point = Me.GetUndefPoint
-        Dim SecondLatestDatapoint As System.Windows.Point = Me.GetUndefPoint
+        Dim PreviousIndex As Integer = System.Int32.MinValue
+        Dim AnchorPoint As System.Windows.Point = Me.GetUndefPoint
+        Dim PreviousPoint As System.Windows.Point = Me.GetUndefPoint
         For X As System.Int32 = 0 To PolyLine.Points.Count - 1
             Dim CurrentPoint As System.Windows.Point = PolyLine.Points(X)
             ' Equal points skip the test, so duplicates stay. After a bend the anchor moves to
             ' the current point.
-            If IsValidPoint(LatestDatapoints) AndAlso IsValidPoint(SecondLatestDatapoint) AndAlso SecondLatestDatapoint <> LatestDatapoints AndAlso SecondLatestDatapoint <> CurrentPoint AndAlso CurrentPoint <> LatestDatapoints Then
-                If IsOnSingleLine(LatestDatapoints, SecondLatestDatapoint, CurrentPoint) Then
-                    ' counter is the index of the previous point, the one between anchor and
+            If IsValidPoint(AnchorPoint) AndAlso IsValidPoint(PreviousPoint) AndAlso PreviousPoint <> AnchorPoint AndAlso PreviousPoint <> CurrentPoint AndAlso CurrentPoint <> AnchorPoint Then
+                If IsOnSingleLine(AnchorPoint, PreviousPoint, CurrentPoint) Then
+                    ' PreviousIndex is the index of the previous point, the one between anchor and
                     ' current.
-                    IndiciesOfDeletableDatapoints.Add(counter)
+                    IndiciesOfDeletableDatapoints.Add(PreviousIndex)
                 Else
-                    LatestDatapoints = CurrentPoint
+                    AnchorPoint = CurrentPoint
                 End If
-            ElseIf Not IsValidPoint(LatestDatapoints) Then
-                LatestDatapoints = CurrentPoint
+            ElseIf Not IsValidPoint(AnchorPoint) Then
+                AnchorPoint = CurrentPoint
             End If
-            SecondLatestDatapoint = CurrentPoint
-            counter = X
+            PreviousPoint = CurrentPoint
+            PreviousIndex = X
         Next
         If IndiciesOfDeletableDatapoints.Count > 0 Then
             IndiciesOfDeletableDatapoints.Sort()
@@ -388,12 +388,12 @@ Public Class WaveRenderable
 
     Private Function IsOnSingleLine(ByVal p1 As System.Windows.Point, ByVal p2 As System.Windows.Point, ByVal p3 As System.Windows.Point) As Boolean
         If p1.Y = p2.Y And p1.Y = p3.Y Then Return True
-        Dim Detemine As Double
+        Dim Determinant As Double
         Const errortolerance As Double = 0.002
         ' Twice the signed triangle area: (0,0), (1,1), (2,2) give 0 and (0,0), (1,0), (1,1)
         ' give 1. The tolerance is absolute in squared pixels, not scaled by distance.
-        Detemine = p1.X * p2.Y + p1.Y * p3.X + p2.X * p3.Y - p2.Y * p3.X - p1.X * p3.Y - p1.Y * p2.X
-        If Math.Abs(Detemine) <= errortolerance Then Return True
+        Determinant = p1.X * p2.Y + p1.Y * p3.X + p2.X * p3.Y - p2.Y * p3.X - p1.X * p3.Y - p1.Y * p2.X
+        If Math.Abs(Determinant) <= errortolerance Then Return True
         Return False
     End Function
 
