@@ -83,7 +83,6 @@ Public Class WaveRenderable
         If _wave.StopTime < ViewWindow.StartTime Then Return PathCollection
         If _wave.MinValue > ViewWindow.ValueMax Then Return PathCollection
         If _wave.MaxValue < ViewWindow.ValueMin Then Return PathCollection
-        Dim SwathsPerValue As Integer
         Dim ThisPointPixelspace As System.Windows.Point
         Dim LastDrawnPointPixelspace As System.Windows.Point
         Dim LastPointPixelspace As System.Windows.Point
@@ -135,7 +134,6 @@ Public Class WaveRenderable
                     ' With no open figure, a segment whose ends both lie outside but which
                     ' crosses the window is drawn as its own two-point figure.
                     If DrawViewWindowOverlappingLines(LastPointPixelspace, ThisPointPixelspace, ViewWindow, TimeFactor, UnitFactor, CurrentPathFigure, PointsRenderedCounter, LastDrawnPointPixelspace) Then CurrentPathFigure = GetNewPathFigure(CurrentPathFigure, PathCollection, PointsRenderedCounter)
-                    SwathsPerValue += 1
                 End If
             End If
             LastPointPixelspace = ThisPointPixelspace
@@ -273,8 +271,6 @@ Public Class WaveRenderable
         Dim middle As Integer
         Dim DatapointWasAltered As Boolean
         Dim DataPointWasDeleted As Boolean
-        Dim j As Integer
-        Dim OptimizedRangesCounter As Integer
         Dim DatapointsDeletedCounter As Integer
         Dim i As Long
         Dim RangesToDelete As List(Of Range)
@@ -291,7 +287,6 @@ Public Class WaveRenderable
         Dim LowestValue As Double = Double.PositiveInfinity
         Dim HighestValue As Double = Double.NegativeInfinity
         Dim Lowest As Double
-        Dim Highest As Double
         RangesToDelete = New List(Of Range)
         XValue = PolyLine.Points(0).X
         FirstDatapointsOfSameValue = 0
@@ -346,7 +341,6 @@ Public Class WaveRenderable
                         End If
                     End If
                     If Not DatapointWasAltered Then
-                        OptimizedRangesCounter += 1
                         If Not DataPointWasDeleted Then
                             RangesToDelete.Add(New Range With {.First = FirstDatapointsOfSameValue + 1, .Last = (i - 2)})
                         Else
@@ -359,14 +353,9 @@ Public Class WaveRenderable
                     Else
                         DatapointWasAltered = False
                     End If
-                Else
-                    j += 1
                 End If
-                XValue = Nothing
                 XValue = PolyLine.Points(i).X
                 FirstDatapointsOfSameValue = i
-                LowestValue = Nothing
-                HighestValue = Nothing
                 LowestValue = PolyLine.Points(i).Y
                 HighestValue = PolyLine.Points(i).Y
                 counter = 1
