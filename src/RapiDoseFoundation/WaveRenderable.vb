@@ -426,20 +426,16 @@ Public Class WaveRenderable
         Return False
     End Function
 
-    Dim turnedValue As Double
     Private Function GetYPixelSpace(ByVal SIValue As Double, ByVal ViewWindow As GraphRenderer.ViewWindow, ByVal UnitFactor As Double) As Double
         ' With ValueMin 0, ValueMax 100 and UnitFactor 2, value 25 maps to (100 - 25) * 2 =
         ' 150, so larger values sit higher.
-        turnedValue = ViewWindow.ValueMax - (Math.Abs(ViewWindow.ValueMin) + (SIValue - ViewWindow.ValueMin))
-        Return turnedValue * UnitFactor
+        Return (ViewWindow.ValueMax - (Math.Abs(ViewWindow.ValueMin) + (SIValue - ViewWindow.ValueMin))) * UnitFactor
     End Function
 
-    Dim time As Double
     Private Function GetXPixelSpace(ByVal WaveCursor As Long, ByVal ViewWindow As GraphRenderer.ViewWindow, ByVal Wave As Wave, ByVal TimeFactor As Double) As Double
         ' Start 0, interval 0.5, cursor 7, window start 2 and TimeFactor 10 give (3.5 - 2) *
         ' 10 = 15.
-        time = WaveCursor * Wave.SampleInterval + Wave.StartTime - ViewWindow.StartTime
-        Return time * TimeFactor
+        Return (WaveCursor * Wave.SampleInterval + Wave.StartTime - ViewWindow.StartTime) * TimeFactor
         'Return width in pixelspace
     End Function
 
