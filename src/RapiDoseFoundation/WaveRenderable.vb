@@ -436,7 +436,6 @@ Public Class WaveRenderable
         ' Start 0, interval 0.5, cursor 7, window start 2 and TimeFactor 10 give (3.5 - 2) *
         ' 10 = 15.
         Return (WaveCursor * Wave.SampleInterval + Wave.StartTime - ViewWindow.StartTime) * TimeFactor
-        'Return width in pixelspace
     End Function
 
     Private Function IsInViewWindow(ByVal P As System.Windows.Point, ByVal ViewWindow As GraphRenderer.ViewWindow, ByVal TimeFactor As Double, ByVal UnitFactor As Double) As Boolean
