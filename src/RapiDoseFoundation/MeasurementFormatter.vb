@@ -79,35 +79,35 @@ Public Class MeasurementFormatter
         myFormattedItemList.RowCount = MyDisplayProfile.RowCount
         myFormattedItemList.ColumnCount = MyDisplayProfile.ColumnCount
 
-        For Each DisplayProfile As DisplayProfileItem In MyDisplayProfile.Fields
+        For Each Field As DisplayProfileItem In MyDisplayProfile.Fields
 
             Dim Value As New MeasurementItem()
             If MyMeasurement IsNot Nothing Then
-                Value = MyMeasurement.GetItemByType(DisplayProfile.ItemType)
+                Value = MyMeasurement.GetItemByType(Field.ItemType)
             Else
-                Value.ItemType = DisplayProfile.ItemType
+                Value.ItemType = Field.ItemType
             End If
             ' An item type that the measurement lacks is shown as the text "./.".
             If Value Is Nothing Then
                 Value = New MeasurementItem()
-                Value.ItemType = DisplayProfile.ItemType
+                Value.ItemType = Field.ItemType
                 Value.Value = "./."
             End If
 
-            Dim ItemFormat As MeasurementItemFormat = MyFormat.GetItemByType(DisplayProfile.ItemType)
-            Dim ItemFormatCombined As MeasurementItemFormat = Nothing
+            Dim ItemFormat As MeasurementItemFormat = MyFormat.GetItemByType(Field.ItemType)
+            Dim ColoredFormat As MeasurementItemFormat = Nothing
             If ItemFormat IsNot Nothing Then
                 ' The format is cloned before the profile colours are applied, so the shared
                 ' MeasurementFormat keeps its own colours. With no format, Nothing is passed on
                 ' and the cell text stays empty.
-                ItemFormatCombined = ItemFormat.Clone
-                With ItemFormatCombined
-                    .BackColor = DisplayProfile.BackColor
-                    .ForeColor = DisplayProfile.ForeColor
+                ColoredFormat = ItemFormat.Clone
+                With ColoredFormat
+                    .BackColor = Field.BackColor
+                    .ForeColor = Field.ForeColor
                 End With
             End If
 
-            Dim formatted As FormattedMeasurementItem = Format(Value, ItemFormatCombined, MyMeasurement)
+            Dim formatted As FormattedMeasurementItem = Format(Value, ColoredFormat, MyMeasurement)
             myFormattedItemList.Add(formatted)
         Next
         Return myFormattedItemList
@@ -149,11 +149,11 @@ Public Class MeasurementFormatter
         ' Each part is formatted with its own format, trimmed and joined by one space. For
         ' example, "120 kV" and "5 mAs" give "120 kV 5 mAs". One inactive or invalid part marks
         ' the whole combination that way. The sensor is taken from the last part.
-        For Each itemType As KeyValuePair(Of Measurement.ItemTypes, MeasurementItemFormat) In ItemFormat.MeasurementItemCombination
+        For Each Part As KeyValuePair(Of Measurement.ItemTypes, MeasurementItemFormat) In ItemFormat.MeasurementItemCombination
 
-            Dim item As MeasurementItem = measurement.GetItemByType(itemType.Key)
+            Dim item As MeasurementItem = measurement.GetItemByType(Part.Key)
 
-            Result &= Format(item, itemType.Value, measurement).Result.Trim & " "
+            Result &= Format(item, Part.Value, measurement).Result.Trim & " "
 
             If Not item.IsActive Then IsActive = False
             If Not item.IsValid Then IsValid = False
