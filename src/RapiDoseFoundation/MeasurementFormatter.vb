@@ -204,8 +204,7 @@ Public Class MeasurementFormatter
                         ' exactly MeasurementItemFormatCombined. A subclass falls through to the
                         ' general path.
                         If ItemFormat.GetType Is GetType(MeasurementItemFormatCombined) Then
-                            Dim ResultItem As FormattedMeasurementItem = MeasurementFormatter.Format(Nothing, CType(ItemFormat, MeasurementItemFormatCombined), measurement)
-                            Return ResultItem
+                            Return MeasurementFormatter.Format(Nothing, CType(ItemFormat, MeasurementItemFormatCombined), measurement)
                         End If
                     End If
                 End If
