@@ -220,8 +220,7 @@ Public Class MeasurementItemFormat
     Public Function Clone() As Object Implements System.ICloneable.Clone
         ' Shallow copy: the parent reference is shared with the original, while colours and enum
         ' values are copied and strings are immutable.
-        Dim res = DirectCast(MemberwiseClone(), MeasurementItemFormat)
-        Return res
+        Return MemberwiseClone()
     End Function
 
 End Class

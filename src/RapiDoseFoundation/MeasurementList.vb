@@ -12,11 +12,10 @@ Public Class MeasurementList
     ''' measurement is raised again as this list's own MeasurementChanged.
     ''' </summary>
     Public Overloads Sub Add(ByVal value As Measurement)
-        Dim m As Measurement = DirectCast(value, Measurement)
-        m.ParentList = Me
+        value.ParentList = Me
         MyBase.Add(value)
 
-        AddHandler m.MeasurementChanged, AddressOf OnMeasurementChanged
+        AddHandler value.MeasurementChanged, AddressOf OnMeasurementChanged
     End Sub
 
     ''' <summary>
