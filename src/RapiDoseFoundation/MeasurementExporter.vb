@@ -98,11 +98,11 @@ Public Class MeasurementExporter
             If _waveItemDisplayProfile Is Nothing Then
                 ' Fields follow the order of WaveExportItemTypes. The profile is built on
                 ' first access only, so later changes to that array are not picked up.
-                Dim MeasurementDisplayProfileItem As New DisplayProfile
+                Dim waveProfile As New DisplayProfile
                 For Each ItemType In WaveExportItemTypes
-                    MeasurementDisplayProfileItem.Fields.Add(New DisplayProfileItem With {.ItemType = ItemType})
+                    waveProfile.Fields.Add(New DisplayProfileItem With {.ItemType = ItemType})
                 Next
-                _waveItemDisplayProfile = MeasurementDisplayProfileItem
+                _waveItemDisplayProfile = waveProfile
             End If
             Return _waveItemDisplayProfile
         End Get
@@ -122,10 +122,10 @@ Public Class MeasurementExporter
         Dim ExportAllProfile As New DisplayProfile With {.Name = "All Values"}
         ' Every ItemTypes value that is neither excluded from export nor already in a profile
         ' of currentList goes into the extra profile, so no column appears twice.
-        For Each DontExportItemType In System.Enum.GetValues(GetType(Measurement.ItemTypes))
+        For Each itemType In System.Enum.GetValues(GetType(Measurement.ItemTypes))
             'None (nothing) is removed, because all empty profiles in the middle of the list will lead to empty spaces in the table!
-            If Not DontExportItemTypes.Contains(DontExportItemType) AndAlso Not currentList.AllContainingItemTypes.Contains(DontExportItemType) Then
-                ExportAllProfile.Fields.Add(New DisplayProfileItem With {.ItemType = DontExportItemType})
+            If Not DontExportItemTypes.Contains(itemType) AndAlso Not currentList.AllContainingItemTypes.Contains(itemType) Then
+                ExportAllProfile.Fields.Add(New DisplayProfileItem With {.ItemType = itemType})
             End If
         Next
         'Build the new DisplauProfileList
@@ -371,14 +371,14 @@ Public Class MeasurementExporter
 
             ' One flat list per measurement, holding the formatted items of all profiles in
             ' list order.
-            Dim FormattedMeasurementItemList As New FormattedMeasurementItemList
+            Dim formattedItems As New FormattedMeasurementItemList
             'Create a list of formatted mesaurement values before
             For Each displayProfile As DisplayProfile In displayProfileList
-                FormattedMeasurementItemList.AddRange(MeasurementFormatter.Format(measurement, Me.ExportFormat, displayProfile))
+                formattedItems.AddRange(MeasurementFormatter.Format(measurement, Me.ExportFormat, displayProfile))
             Next
             ' Dictionary.Add throws ArgumentException if the same measurement occurs twice in
             ' MeasurementsToExport, so each may occur only once.
-            formatedMeasurements.Add(measurement, FormattedMeasurementItemList)
+            formatedMeasurements.Add(measurement, formattedItems)
         Next
 
         'Add the new dictionary to the cache
@@ -601,7 +601,7 @@ Public Class MeasurementExporter
                     buffer.Append(sampleIndex)
                 End If
                 buffer.Append(Separator)
-                Dim fractionalDigits As Integer = 4
+                Dim significantDigitCount As Integer = 4
                 For Each itemType In waveItemsToShow.Keys
                     If waveItemsToShow.Item(itemType) IsNot Nothing Then
                         ' Past the end of a shorter wave an empty cell is written, and a NaN
@@ -612,7 +612,7 @@ Public Class MeasurementExporter
                                 buffer.Append(" ")
                             Else
                                 ' ScaledValue goes in as returned, without AppendAndTrim.
-                                buffer.Append(MeasurementFormatter.Format(New MeasurementItem(itemType, waveItemsToShow.Item(itemType).Samples(sampleIndex), waveItemsToShow.Item(itemType).SourceBaseUnit, fractionalDigits), Me.ExportFormat.Items(itemType), formattedMeasurementItem.Key).ScaledValue)
+                                buffer.Append(MeasurementFormatter.Format(New MeasurementItem(itemType, waveItemsToShow.Item(itemType).Samples(sampleIndex), waveItemsToShow.Item(itemType).SourceBaseUnit, significantDigitCount), Me.ExportFormat.Items(itemType), formattedMeasurementItem.Key).ScaledValue)
                             End If
                         Else
                             buffer.Append("")
