@@ -414,8 +414,6 @@ Public Class MeasurementExporter
         'init function result as true
         Dim functionResult As Boolean = True
         'Get the current timebase and length of the arbitraruly table
-        Dim waves As New Dictionary(Of Measurement.ItemTypes, Wave)
-        Dim itemTypesProfile As New DisplayProfile
         Dim currentLength As Integer = -1
         Dim currentStartTime As Double = -1
         sampleInterval = -1
