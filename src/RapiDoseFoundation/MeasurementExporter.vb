@@ -117,8 +117,7 @@ Public Class MeasurementExporter
     ''' <returns>extended list</returns>
     ''' <remarks></remarks>
     Public Shared Function GetDisplayProfileListWithAllItems(ByVal currentList As DisplayProfileList) As DisplayProfileList
-        'Add all items that should not be copied into the clipboard, 
-        'because of profile conflict, if more than one profile is exported (only one for certain items)
+        'Add every item type that is exported and not already in a profile
         Dim ExportAllProfile As New DisplayProfile With {.Name = "All Values"}
         ' Every ItemTypes value that is neither excluded from export nor already in a profile
         ' of currentList goes into the extra profile, so no column appears twice.
@@ -491,7 +490,7 @@ Public Class MeasurementExporter
         ' several, each table starts with a Wave for Measurement Index row holding that
         ' measurement's index Result, or n.a. when it has none.
         Dim singleMeasurement As Boolean = False
-        'If there is a single measurement, than try to export it with respect to the export direction
+        'A single measurement is written without a heading row
         If formattedMeasurementItems.Count = 1 Then
             singleMeasurement = True
         End If
@@ -499,7 +498,7 @@ Public Class MeasurementExporter
 
         For Each formattedMeasurementItem In formattedMeasurementItems
 
-            'is multi measurement export without waves! [not implemented yet]
+            'Several measurements: a heading row names each one's index
             If singleMeasurement = False Then
                 buffer.Append("Wave for Measurement Index" & Separator)
                 If formattedMeasurementItem.Value.GetByItemType(Measurement.ItemTypes.index) IsNot Nothing Then
