@@ -295,15 +295,15 @@ Public Class MeasurementSession
 
             Dim xmlSerialise As Xml.Serialization.XmlSerializer
             Dim stream As StreamWriter = Nothing
-            Dim tempList As MeasurementSession
+            Dim sessionCopy As MeasurementSession
             Try
 
                 FileLogger.Write2Log(FileLogger.EntryTypes.UILayer, 0, "MeasurementSession.ToXml", "We are serializing a session.")
                 ' MemberwiseClone is shallow, so the clone shares this session's Items list.
-                tempList = CType(Clone(), MeasurementSession)
+                sessionCopy = CType(Clone(), MeasurementSession)
                 stream = New StreamWriter(Filename)
                 xmlSerialise = New XmlSerializer(GetType(MeasurementSession))
-                xmlSerialise.Serialize(stream, tempList)
+                xmlSerialise.Serialize(stream, sessionCopy)
                 Filename = Filename
 
             Catch ex As Exception
@@ -327,18 +327,18 @@ Public Class MeasurementSession
     Private Shared Function FromXml(ByVal Filename As String) As MeasurementSession
         Dim reader As StreamReader = New StreamReader(Filename)
         Dim xmlSerialise As XmlSerializer = New XmlSerializer(GetType(MeasurementSession))
-        Dim tempList As MeasurementSession = CType(xmlSerialise.Deserialize(reader), MeasurementSession)
+        Dim session As MeasurementSession = CType(xmlSerialise.Deserialize(reader), MeasurementSession)
         reader.Close()
 
         Dim myMeasurementItem As Measurement
-        For Each myMeasurementItem In tempList.Items
+        For Each myMeasurementItem In session.Items
             ' XmlSerializer runs no deserialization callbacks, so each item is completed here.
             myMeasurementItem.OnDeserialized()
         Next
         ' This goes through the FileName setter, so it throws if the file's directory no longer
         ' exists. No listeners are attached yet when FileNameHasChanged fires.
-        tempList.FileName = Filename
-        Return tempList
+        session.FileName = Filename
+        Return session
 
     End Function
 #End Region
