@@ -304,7 +304,6 @@ Public Class MeasurementSession
                 stream = New StreamWriter(Filename)
                 xmlSerialise = New XmlSerializer(GetType(MeasurementSession))
                 xmlSerialise.Serialize(stream, sessionCopy)
-                Filename = Filename
 
             Catch ex As Exception
                 ' The message is kept and the original error is passed on as the inner exception.
