@@ -134,14 +134,14 @@ Public Class EngineConnector
         Get
             ' The lookup uses reference identity on BaseMeasurement. When nothing matches, a
             ' formatted measurement is built on the fly and is not added to the formatted session.
-            Dim lF As FormattedMeasurement = _myFormattedMeasurementSession.Items.FirstOrDefault(Function(p As FormattedMeasurement) p.BaseMeasurement Is _currentMeasurement)
+            Dim existing As FormattedMeasurement = _myFormattedMeasurementSession.Items.FirstOrDefault(Function(p As FormattedMeasurement) p.BaseMeasurement Is _currentMeasurement)
 
             'there is no such FormattedMeasurement
-            If lF Is Nothing Then
+            If existing Is Nothing Then
                 'Construct a new one
                 Return MeasurementFormatter.Format(_currentMeasurement, Me.MeasurementFormat)
             End If
-            Return lF
+            Return existing
         End Get
 
         Set(ByVal value As FormattedMeasurement)
