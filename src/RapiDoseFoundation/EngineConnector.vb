@@ -517,7 +517,6 @@ Public Class EngineConnector
     ''' raised.
     ''' </summary>
     Public Sub ReformatSession()
-        'copied code from _myMeasurementSession_CollectionChanged
         'make a new, formatted session, but keep the Measurement session (from RapiDose-Engine)
         _myFormattedMeasurementSession.Items.Clear()
 
