@@ -199,7 +199,7 @@ Public Class DisplayProfileList
     ''' <summary>
     ''' Cache for AllContainingItemTypes. An empty collection means it must be rebuilt.
     ''' </summary>
-    Private _tmpAllContainingItemTypes As ReadOnlyCollection(Of Measurement.ItemTypes)
+    Private _allContainingItemTypesCache As ReadOnlyCollection(Of Measurement.ItemTypes)
 
     ''' <summary>
     ''' StreamWriter replaces any existing file at Filename.
@@ -227,8 +227,8 @@ Public Class DisplayProfileList
         Get
             ' An empty cache is treated as stale, so a list whose fields hold no item types is
             ' rescanned on every read.
-            If _tmpAllContainingItemTypes IsNot Nothing AndAlso _tmpAllContainingItemTypes.Count > 0 Then
-                Return _tmpAllContainingItemTypes
+            If _allContainingItemTypesCache IsNot Nothing AndAlso _allContainingItemTypesCache.Count > 0 Then
+                Return _allContainingItemTypesCache
             End If
             Dim allItemTypes As New List(Of Measurement.ItemTypes)
             For Each profile As DisplayProfile In Me.Items
@@ -240,8 +240,8 @@ Public Class DisplayProfileList
                     End If
                 Next
             Next
-            _tmpAllContainingItemTypes = New ReadOnlyCollection(Of Measurement.ItemTypes)(allItemTypes)
-            Return _tmpAllContainingItemTypes
+            _allContainingItemTypesCache = New ReadOnlyCollection(Of Measurement.ItemTypes)(allItemTypes)
+            Return _allContainingItemTypesCache
         End Get
     End Property
 
@@ -285,7 +285,7 @@ Public Class DisplayProfileList
     ''' not raise this event.
     ''' </summary>
     Private Sub DisplayProfileList_CollectionChanged(sender As Object, e As System.Collections.Specialized.NotifyCollectionChangedEventArgs) Handles Me.CollectionChanged
-        _tmpAllContainingItemTypes = New ReadOnlyCollection(Of Measurement.ItemTypes)(New List(Of Measurement.ItemTypes))
+        _allContainingItemTypesCache = New ReadOnlyCollection(Of Measurement.ItemTypes)(New List(Of Measurement.ItemTypes))
     End Sub
 
     Public Function Clone() As Object Implements System.ICloneable.Clone
