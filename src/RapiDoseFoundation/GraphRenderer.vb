@@ -370,18 +370,18 @@ Public Class GraphRenderer
         ' Calculate (Display-)Unit Scales
         ' Each UnitGroup has it's own scale provided for Min- and Max values.
         ' Based on these these scales, individual scale lines are rendered.
-        Dim localFakeInterval As Double
+        Dim localScaleInterval As Double
         For Each group As KeyValuePair(Of MeasurementItem.BaseUnits, UnitGroup) In _unitGroups
             Dim localUnitGroup As UnitGroup = group.Value
             ' the following condition ensures a scale for x-ray and gamma radiation with a minimum valued scale of 90uGy to avoid a ugly high noise scale while panning the patient.
             If Online = False AndAlso group.Value.BaseUnit = MeasurementItem.BaseUnits.Gray AndAlso localUnitGroup.DisplayUnitMaxValue < 0.000090 Then localUnitGroup.DisplayUnitMaxValue = 0.000090
-            CalculateGroupScale(localUnitGroup.DisplayUnitMaxValue, localUnitGroup.DisplayUnitScaleMax, localFakeInterval)
+            CalculateGroupScale(localUnitGroup.DisplayUnitMaxValue, localUnitGroup.DisplayUnitScaleMax, localScaleInterval)
             ' The grid spacing comes only from the maximum side of the chief group. The interval
             ' from the minimum-side call below is overwritten and never used.
             If group.Key = _chiefUnit Then
-                _scaleInterval = localFakeInterval
+                _scaleInterval = localScaleInterval
             End If
-            CalculateGroupScale(localUnitGroup.DisplayUnitMinValue, localUnitGroup.DisplayUnitScaleMin, localFakeInterval)
+            CalculateGroupScale(localUnitGroup.DisplayUnitMinValue, localUnitGroup.DisplayUnitScaleMin, localScaleInterval)
             localUnitGroup = Nothing
         Next
 
