@@ -129,9 +129,7 @@ Public Class FormattedMeasurementItemRenderable
       If Me._baseItem.BaseItem Is Nothing Then
         Return 0
       Else
-        Dim RetVal As Double
-        RetVal = CDbl(IIf(Me._baseItem.BaseItem.Value > 0, Me._baseItem.BaseItem.Value, 0))
-        Return RetVal
+        Return CDbl(IIf(Me._baseItem.BaseItem.Value > 0, Me._baseItem.BaseItem.Value, 0))
       End If
     End Get
   End Property
@@ -141,9 +139,7 @@ Public Class FormattedMeasurementItemRenderable
       If Me._baseItem.BaseItem Is Nothing Then
         Return 0
       Else
-        Dim RetVal As Double
-        RetVal = CDbl(IIf(Me._baseItem.BaseItem.Value > 0, 0, Me._baseItem.BaseItem.Value))
-        Return RetVal
+        Return CDbl(IIf(Me._baseItem.BaseItem.Value > 0, 0, Me._baseItem.BaseItem.Value))
       End If
     End Get
   End Property

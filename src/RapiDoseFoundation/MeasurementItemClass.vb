@@ -56,9 +56,7 @@ Public Class MeasurementItem
 
     Public ReadOnly Property SensorIndex As Integer
         Get
-            Dim returnValue As Integer
-
-            Return returnValue
+            Return 0
         End Get
     End Property
 
