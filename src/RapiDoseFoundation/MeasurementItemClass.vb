@@ -138,9 +138,9 @@ Public Class MeasurementItem
     ''' </summary>
     Public Function Clone() As Object Implements System.ICloneable.Clone
 
-        Dim newOneT As New MeasurementItem
+        Dim copy As New MeasurementItem
 
-        With newOneT
+        With copy
             .BaseUnit = Me.BaseUnit
             .IsActive = Me.IsActive
             .IsChanged = True
@@ -154,7 +154,7 @@ Public Class MeasurementItem
 
         End With
 
-        Return newOneT
+        Return copy
     End Function
 End Class
 
