@@ -337,7 +337,7 @@ Public Class MeasurementConverter
 
 #Region " Waveforms "
     ''' <summary>
-    ''' Waves whose channel is not Main or Optional1 are dropped.
+    ''' Waves whose channel is not Multi or External1 are dropped.
     ''' </summary>
     Private Shared Sub ConvertOfflineWaves(ByVal Source As MultiMeterConnector.Measurement, _
       ByRef Dest As Measurement)
@@ -352,7 +352,7 @@ Public Class MeasurementConverter
     End Sub
 
     ''' <summary>
-    ''' A source channel other than Main or Optional1 yields Nothing, and callers skip it. A
+    ''' A source channel other than Multi or External1 yields Nothing, and callers skip it. A
     ''' waveform type not listed leaves SourceBaseUnit and SourceItemType at their defaults.
     ''' </summary>
     Public Shared Function ConvertWave(ByVal SrcWave As MultiMeterConnector.Waveform) As Wave
