@@ -406,7 +406,7 @@ Public Class MeasurementFormatter
                             DigitScaling = SignificantDigitCount - mySignificantDigitsNeeded
                             BaseValueCorrected = Math.Round(Math.Round(BaseValue * Math.Pow(10, DigitScaling)))
                         Catch ExcWithCorrection As Exception
-                            ' the correct value can't be retrieved, even if double the significant digits are taken into account
+                            ' the correct value can't be retrieved, even with 15 significant digits
                             ' the item is declared invalid
                             .IsValid = False
                             Return myFormattedMeasurementItem
