@@ -36,6 +36,7 @@ Public Class DriverInstall
                 If prc.ExitCode <> 0 Then
                     'not successfully installed
                 End If
+                prc.Dispose()
 
             Else
 
