@@ -27,7 +27,7 @@ Public Class [Application]
 End Class
 
 ''' <summary>
-''' Returns 0 after a handled command, 1 for an unknown command and 2 when fewer than two arguments
+''' Returns 0 after a handled command, 1 for an unknown command and 2 when too few arguments
 ''' are given.
 ''' </summary>
 Module ModuleMain
@@ -39,6 +39,11 @@ Module ModuleMain
             Select Case args(0)
                 Case [Application].RegisterAutostartCommand
                     'add to registry
+
+                    If args.Count < 3 Then
+                        MsgBox("Cannot be called directly.")
+                        Return 2
+                    End If
 
                     Startup.RegisterAutostart(args(1), args(2))
 

@@ -43,5 +43,6 @@ Public Class AdminTests
     Public Sub MainChecksItsArguments()
         Assert.Equal(1, RunMain("Unknown", "x"))
         Assert.Equal(2, RunMain("RegisterAutostart"))
+        Assert.Equal(2, RunMain("RegisterAutostart", "FooTest"))
     End Sub
 End Class
