@@ -16,8 +16,10 @@ Public Class Startup
             key.SetValue(name, path)
         Catch ex As Exception
             MsgBox("An error occoured while adding the startup entry: " & ex.Message)
+            Throw
+        Finally
+            key.Close()
         End Try
-        key.Close()
     End Sub
 
     Private Shared Sub RemoveCurrentKey(ByVal name As String)
@@ -28,8 +30,10 @@ Public Class Startup
             key.DeleteValue(name, False)
         Catch ex As Exception
             MsgBox("An error occoured while removing the startup entry: " & ex.Message)
+            Throw
+        Finally
+            key.Close()
         End Try
-        key.Close()
     End Sub
 
     Friend Shared Sub RegisterAutostart(ByVal AssemblyName As String, ByVal AssemblyLocation As String)
@@ -58,6 +62,8 @@ Public Class Startup
             ' Any failure while reading, such as data that CStr cannot convert to a string, counts
             ' as the entry being absent.
             Return False
+        Finally
+            If key IsNot Nothing Then key.Close()
         End Try
     End Function
 
