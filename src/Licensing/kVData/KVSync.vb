@@ -69,9 +69,12 @@ Public Class KVSync
         ' Elements missing from the file keep the values set by the field initializers. Malformed
         ' or mismatched XML makes Deserialize throw InvalidOperationException.
         Dim myReader As New StreamReader(FileName)
-        Dim mySerializer As New XmlSerializer(GetType(KVSync))
-        DeSerialize = DirectCast(mySerializer.Deserialize(myReader), KVSync)
-        myReader.Close()
+        Try
+            Dim mySerializer As New XmlSerializer(GetType(KVSync))
+            DeSerialize = DirectCast(mySerializer.Deserialize(myReader), KVSync)
+        Finally
+            myReader.Close()
+        End Try
     End Function
 End Class
 End Namespace
