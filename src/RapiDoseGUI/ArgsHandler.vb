@@ -75,29 +75,31 @@ Public Class ArgsHandler
         Dim curString As New Text.StringBuilder()
         Dim insideQuotes As Boolean
 
-        For Each curChar As String In commandLine
-            Select Case curChar
-                Case """"
-                    If insideQuotes Then
-                        insideQuotes = False
-                    Else
-                        insideQuotes = True
-                    End If
-
-                Case " "
-                    If insideQuotes = False Then
-                        If Not curString.ToString.Trim = "" Then
-                            newArgs.Add(curString.ToString.Trim)
-                            curString.Remove(0, curString.Length)
+        For Each curArg As String In commandLine
+            For Each curChar As String In """" & curArg & """ "
+                Select Case curChar
+                    Case """"
+                        If insideQuotes Then
+                            insideQuotes = False
+                        Else
+                            insideQuotes = True
                         End If
-                    Else
+
+                    Case " "
+                        If insideQuotes = False Then
+                            If Not curString.ToString.Trim = "" Then
+                                newArgs.Add(curString.ToString.Trim)
+                                curString.Remove(0, curString.Length)
+                            End If
+                        Else
+                            curString.Append(curChar)
+                        End If
+
+                    Case Else
                         curString.Append(curChar)
-                    End If
 
-                Case Else
-                    curString.Append(curChar)
-
-            End Select
+                End Select
+            Next
         Next
 
         If Not curString.ToString.Trim = "" Then
