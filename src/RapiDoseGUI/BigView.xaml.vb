@@ -41,6 +41,7 @@ Partial Public Class BigView
     ''' </summary>
     Private Sub BigView_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Closed
         _parent.RestoreProfileView()
+        _connector = Nothing
     End Sub
 
     ''' <summary>
