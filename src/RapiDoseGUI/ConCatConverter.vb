@@ -6,7 +6,7 @@ Public Class ConcatConverter : Implements System.Windows.Data.IMultiValueConvert
     Public Function Convert(ByVal values() As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IMultiValueConverter.Convert
         Dim strConCat As String = ""
         For i As Integer = 0 To values.Count - 1
-            strConCat += values(i).ToString
+            strConCat += If(values(i) Is Nothing, "", values(i).ToString)
             If i <> values.Count - 1 Then
                 ' The parameter is read only between values, so a single value needs none.
                 strConCat += parameter.ToString
