@@ -174,6 +174,17 @@ Partial Public Class DisplayProfilItemViewer
 
     Private Sub DisplayProfilItemViewer_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         _parentElement = CType(Parent, FrameworkElement)
+        ' Handles attaches each tile when it is built; Unloaded detaches it, so a tile shown again
+        ' attaches here, once.
+        RemoveHandler MaxLabelTextSizeDecreased, AddressOf MaxLabelTextSizeChanged
+        RemoveHandler MaxValueTextSizeDecreased, AddressOf MaxValueTextSizeChanged
+        AddHandler MaxLabelTextSizeDecreased, AddressOf MaxLabelTextSizeChanged
+        AddHandler MaxValueTextSizeDecreased, AddressOf MaxValueTextSizeChanged
+    End Sub
+
+    Private Sub DisplayProfilItemViewer_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler MaxLabelTextSizeDecreased, AddressOf MaxLabelTextSizeChanged
+        RemoveHandler MaxValueTextSizeDecreased, AddressOf MaxValueTextSizeChanged
     End Sub
 
     Private Sub DisplayProfilItemViewer_SizeChanged(sender As System.Object, e As System.Windows.SizeChangedEventArgs) Handles Me.SizeChanged
@@ -183,12 +194,12 @@ Partial Public Class DisplayProfilItemViewer
             Dim widthMainGrid As Double = CType(IIf(LayoutRoot.ActualWidth > 5, LayoutRoot.ActualWidth - LayoutRoot.Margin.Left - LayoutRoot.Margin.Right - MainGrid.Margin.Left - MainGrid.Margin.Right, 10), Double)
             Const factorLabelToValueInGrid As Integer = 3
             ' With factor 3 the label gets a fifth of the height and the value three quarters
-            ' minus 10; for a height of 100 that is 20 and 65. Non-positive results fall back
-            ' to 5.
+            ' minus 10; for a height of 100 that is 20 and 65. Results that would round to 0
+            ' fall back to 5.
             Dim textsizeCandidate As Double = heightMainGrid / (factorLabelToValueInGrid + 2)
-            TextBlockLabel.FontSize = CType(IIf(textsizeCandidate > 0, CInt(textsizeCandidate), 5), Double)
+            TextBlockLabel.FontSize = CType(IIf(textsizeCandidate > 0.5, CInt(textsizeCandidate), 5), Double)
             textsizeCandidate = heightMainGrid / (factorLabelToValueInGrid + 1) * factorLabelToValueInGrid - 10
-            TextBlockValue.FontSize = CType(IIf(textsizeCandidate > 0, CInt(textsizeCandidate), 5), Double)
+            TextBlockValue.FontSize = CType(IIf(textsizeCandidate > 0.5, CInt(textsizeCandidate), 5), Double)
 
             With TextBlockValue
                 ' The shrink handlers are called directly with e set to Nothing; they read
