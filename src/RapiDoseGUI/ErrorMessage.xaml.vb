@@ -25,7 +25,7 @@ Public Class ErrorMessage
         Return If(ins.ShowDialog, MsgBoxResult.Ok, MsgBoxResult.Cancel)
     End Function
     Private Sub ButtonOk_Click(sender As Object, e As RoutedEventArgs) Handles ButtonOk.Click
-        Close()
+        DialogResult = True
     End Sub
 
     Private Sub ButtonCopy_Click(sender As Object, e As RoutedEventArgs) Handles ButtonCopy.Click
