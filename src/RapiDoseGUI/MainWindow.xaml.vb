@@ -286,12 +286,12 @@ Class MainWindow
     Private Function WndProc(ByVal hwnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr, ByRef handled As Boolean) As IntPtr
         ' This is the custom system menu item. Setting handled stops default processing of the
         ' message.
-        If wParam.ToInt32() = m_ResetID Then
+        If msg = WM_SYSCOMMAND AndAlso wParam.ToInt32() = m_ResetID Then
             MoveWindowToPrimaryScreen()
             handled = True
         Else
             If msg = WM_SYSCOMMAND AndAlso _
-               (wParam.ToInt32() = SC_MONITORPOWER Or wParam.ToInt32() = SC_SCREENSAVE) Then
+               ((wParam.ToInt32() And lowOrderMask) = SC_MONITORPOWER Or (wParam.ToInt32() And lowOrderMask) = SC_SCREENSAVE) Then
                 ' Only an engine whose exact runtime type is MultiMeterEngine qualifies. A
                 ' subclass fails the GetType comparison.
                 If Not _measurementPage Is Nothing AndAlso _
