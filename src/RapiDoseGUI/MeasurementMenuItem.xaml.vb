@@ -7,7 +7,7 @@ Public Class MeasurementMenuItem
     ''' Defaults to Nothing. A change triggers re-measure and re-arrange.
     ''' </summary>
     Public Shared ReadOnly DescriptionProperty As DependencyProperty = DependencyProperty.Register("Description", _
-        GetType(String), GetType(MenuItem), New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.AffectsMeasure Or FrameworkPropertyMetadataOptions.AffectsArrange))
+        GetType(String), GetType(MeasurementMenuItem), New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.AffectsMeasure Or FrameworkPropertyMetadataOptions.AffectsArrange))
 
     Public Sub New()
         MyBase.New()
