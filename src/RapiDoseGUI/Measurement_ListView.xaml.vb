@@ -690,17 +690,18 @@ Public Class Measurement_ListView
     End Sub
 
     ''' <summary>
-    ''' When hidden, only the marker flag is set. The list is rebuilt on show only if
-    ''' _listViewIsDirty was set elsewhere.
+    ''' When hidden, both the list and the marker are flagged for the next time the view is shown.
     ''' </summary>
     Private Sub ItemsOfCurrentMeasurementChanged()
         If Me.IsVisible Then
             Me.BuildNewListView()
             Me.UpdateIsSelected()
             Me.UpdateUi()
+            _listViewIsDirty = False
             _listViewCurrentMarkerIsDirty = False
         Else
             _listViewCurrentMarkerIsDirty = True
+            _listViewIsDirty = True
         End If
     End Sub
 
