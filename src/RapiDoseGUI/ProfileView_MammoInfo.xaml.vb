@@ -27,9 +27,11 @@ Public Class ProfileView_MammoInfo
             If _parent.ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.MammoAnodeFilterCombination.IsActive Then
                 TextBlockAnodeFilterCombination.Text = _parent.ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.MammoAnodeMaterial.Result & " " & _parent.ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.MammoFilterMaterial.Result
                 ' The tube name is shown in parentheses only when it differs from GetTubeName(0,
-                ' ""). Otherwise TubeName is left as is.
+                ' ""). Otherwise TubeName is cleared.
                 If _parent.ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.BaseMeasurement.TubeType.Value <> MultiMeterConnector.kVCoefficientSet.GetTubeName(0, "") Then
                     TubeName.Text = "(" & _parent.ParentWPFMeasurement.MeasurementConnector.CurrentFormattedMeasurement.BaseMeasurement.TubeType.Value & ")"
+                Else
+                    TubeName.Text = ""
                 End If
             Else
                 TextBlockAnodeFilterCombination.Text = "n.v."
