@@ -31,11 +31,12 @@ Public Class SetupSettingsPathChooser
         End Set
     End Property
     Private Sub ButtonFileChooser_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles ButtonPathChooser.Click
-        Dim dlg As New System.Windows.Forms.FolderBrowserDialog()
-        ' Cancelling the dialog leaves Path and the settings untouched.
-        If dlg.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            Path = dlg.SelectedPath
-        End If
+        Using dlg As New System.Windows.Forms.FolderBrowserDialog()
+            ' Cancelling the dialog leaves Path and the settings untouched.
+            If dlg.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                Path = dlg.SelectedPath
+            End If
+        End Using
     End Sub
     Public Sub New()
         InitializeComponent()
