@@ -6,6 +6,7 @@ Imports System.Windows.Controls.Primitives
 Imports System.Windows.Media
 Imports System.Windows.Media.Effects
 Imports System.Windows.Markup
+Imports System.Windows.Threading
 Imports System.Windows
 #End Region
 
@@ -192,9 +193,9 @@ Partial Public Class SubMenuSwitcherButton
     '''   05.05.2011	    Created
     ''' -----------------------------------------------------------------------------
     Private Sub ReleaseButton(ByVal sender As RepeatButton)
-        ' Pumps pending window messages before the UI thread is blocked. Input waiting in the
-        ' queue may be handled here, so the click handlers can be re-entered.
-        Forms.Application.DoEvents()
+        ' Lets pending render work run before the UI thread is blocked. Input and repeat
+        ' clicks have a lower priority and wait until this handler has returned.
+        Me.Dispatcher.Invoke(DispatcherPriority.Render, New Action(AddressOf RenderPending))
         ' Blocks the UI thread so the highlight stays visible; every click costs at least 100
         ' ms.
         Thread.Sleep(100)
@@ -205,6 +206,10 @@ Partial Public Class SubMenuSwitcherButton
         End If
         sender.BitmapEffect = Nothing
 
+    End Sub
+
+    ''' <summary>Empty callback queued at render priority by ReleaseButton.</summary>
+    Private Sub RenderPending()
     End Sub
 #End Region
 
