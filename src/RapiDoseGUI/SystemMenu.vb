@@ -126,7 +126,7 @@ Public Class SystemMenu
     ''' should contain the handle of the form or window for which the SystemMen was created.
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared m_Window As IntPtr = IntPtr.Zero
+    Private m_Window As IntPtr = IntPtr.Zero
 
 #Region "PROPERTIES"
 
@@ -136,8 +136,8 @@ Public Class SystemMenu
     ''' <returns>The window handle if defined otherwise the IntPtr.Zerovalue</returns>
     Public ReadOnly Property Handle() As IntPtr
         Get
-            ' m_Window is Shared, so this returns the window from the most recent FromForm or
-            ' FromWindow call on any instance, not necessarily the one this instance changes.
+            ' m_Window is set by FromForm or FromWindow for this instance, so this returns the
+            ' window whose menu this instance changes.
             Return m_Window
         End Get
     End Property
@@ -256,13 +256,12 @@ Public Class SystemMenu
     Public Shared Function FromForm(ByVal Frm As Windows.Forms.Form) As SystemMenu
         Dim M As New SystemMenu
         ' Reading Frm.Handle creates the form's window handle if it has none yet. The handle goes
-        ' into the Shared field, which replaces the window that Handle and ResetSystemMenu use for
-        ' every instance.
-        m_Window = Frm.Handle
+        ' into the new instance, which Handle and ResetSystemMenu use for that instance.
+        M.m_Window = Frm.Handle
 
         ' bReset 0 returns the menu copy that this window shows, so changes made through it appear
         ' in the window's system menu.
-        M.m_SysMenu = apiGetSystemMenu(m_Window, 0)
+        M.m_SysMenu = apiGetSystemMenu(M.m_Window, 0)
         If M.m_SysMenu = IntPtr.Zero Then
             Throw New NoSystemMenuException
         End If
@@ -282,8 +281,8 @@ Public Class SystemMenu
         ' The window must already have an HWND, for example once it has been shown. Before that
         ' FromVisual returns Nothing and reading source.Handle throws.
         Dim source As Windows.Interop.HwndSource = Windows.PresentationSource.FromVisual(Window)
-        ' This replaces the Shared window recorded by any earlier FromForm or FromWindow call.
-        m_Window = source.Handle
+        ' This records the window for the new instance only.
+        M.m_Window = source.Handle
         M.m_SysMenu = apiGetSystemMenu(source.Handle, 0)
         If M.m_SysMenu = IntPtr.Zero Then
             Throw New NoSystemMenuException
@@ -296,14 +295,14 @@ Public Class SystemMenu
     ''' Resets the windows menu back to default.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Shared Sub ResetSystemMenu()
+    Public Sub ResetSystemMenu()
         ' There is nothing to reset until a factory method has recorded a window.
         If m_Window = IntPtr.Zero Then
             Exit Sub
         End If
 
         ' bReset 1 makes Windows drop the changed copy and restore the default menu. The return
-        ' value carries nothing useful in this mode. Only the last recorded window is reset.
+        ' value carries nothing useful in this mode. Only this instance's window is reset.
         Call apiGetSystemMenu(m_Window, 1)
     End Sub
 
