@@ -25,6 +25,10 @@ Public Class TableLayoutImageConverter : Implements System.Windows.Data.IMultiVa
         Else
             numRows = values(0)
             numCols = values(1)
+            If numRows = 0 Or numCols = 0 Then
+                numRows = 5
+                numCols = 5
+            End If
         End If
 
         Dim geomGroup As New GeometryGroup
@@ -38,8 +42,8 @@ Public Class TableLayoutImageConverter : Implements System.Windows.Data.IMultiVa
         'length of an inner cell edge  now for top and for most left
         cellTopHeight = canvasHeight / numRows
         ' '/' gives a Double that is rounded on assignment. With 3 rows, 20 / 3 = 6.67 becomes 7,
-        ' and the next step makes the height 21. A count of 0 gives Infinity, and the conversion
-        ' throws OverflowException.
+        ' and the next step makes the height 21. A count of 0 has already fallen back to the
+        ' 5 by 5 grid above.
         cellLeftWidth = canvasWidth / numCols
 
         'because of rounding issues, we might only be able to draw
