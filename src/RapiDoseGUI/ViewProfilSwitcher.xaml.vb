@@ -163,8 +163,10 @@ Partial Public Class ViewProfilSwitcher
         _parent = Parent
 
         ' WPF throws if Items holds entries when ItemsSource is set, so Items is emptied
-        ' first.
-        ComboBoxProfil.Items.Clear()
+        ' first, unless an item source already fills it.
+        If ComboBoxProfil.ItemsSource Is Nothing Then
+            ComboBoxProfil.Items.Clear()
+        End If
         ComboBoxProfil.ItemsSource = _parent.DisplayProfiles
         ' The selection handler is attached here, so this assignment writes the same profile
         ' back to the parent and raises PropertyChanged.
