@@ -290,8 +290,8 @@ Public Class MeasurementConverter
                 .IsActive = True
                 .IsTimeBased = False
                 .IsValid = True
-                .Value = Source
                 .IsChanged = (CBool(.Value) <> CBool(Source))
+                .Value = Source
                 .BaseUnit = Unit
             End With
         ElseIf TypeOf Source Is MultiMeterConnector.Measurement.ResultItem Then
@@ -312,8 +312,8 @@ Public Class MeasurementConverter
                 .IsActive = True
                 .IsTimeBased = False
                 .IsValid = True
-                .Value = Source
                 .IsChanged = (CInt(.Value) <> CInt(Source))
+                .Value = Source
                 .BaseUnit = Unit
             End With
         ElseIf TypeOf Source Is String Then
@@ -321,8 +321,8 @@ Public Class MeasurementConverter
                 .IsActive = True
                 .IsTimeBased = False
                 .IsValid = True
-                .Value = Source
                 .IsChanged = (.Value <> Source)
+                .Value = Source
                 .BaseUnit = Unit
             End With
         Else

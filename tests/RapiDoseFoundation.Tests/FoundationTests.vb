@@ -47,6 +47,7 @@ Public Class FoundationTests
         Assert.Empty(m.Waves)
         MeasurementConverter.Convert(Exposure(0.002, True), m)
         Assert.True(CBool(m.Completed.Value))
+        Assert.True(m.Completed.IsChanged)
         Assert.Equal(0.002, CDbl(m.InternalDoseChannelDose.Value))
         Assert.Equal(MeasurementItem.BaseUnits.Gray, m.InternalDoseChannelDose.BaseUnit)
         Assert.Equal(28500.0, CDbl(m.AvekV.Value))
