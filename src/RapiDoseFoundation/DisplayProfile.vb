@@ -205,10 +205,11 @@ Public Class DisplayProfileList
     ''' StreamWriter replaces any existing file at Filename.
     ''' </summary>
     Public Sub Serialize(Filename As String)
-        Dim fileWriter As System.IO.StreamWriter = New System.IO.StreamWriter(Filename)
-        Dim ser As New System.Xml.Serialization.XmlSerializer(GetType(DisplayProfileList))
-        ser.Serialize(fileWriter, Me)
-        fileWriter.Close()
+        Using fileWriter As System.IO.StreamWriter = New System.IO.StreamWriter(Filename)
+            Dim ser As New System.Xml.Serialization.XmlSerializer(GetType(DisplayProfileList))
+            ser.Serialize(fileWriter, Me)
+            fileWriter.Close()
+        End Using
     End Sub
 
     ''' <summary>
@@ -216,11 +217,12 @@ Public Class DisplayProfileList
     ''' DisplayProfileList.
     ''' </summary>
     Public Shared Function Deserialize(Filename As String) As DisplayProfileList
-        Dim fileReader As System.IO.StreamReader = New System.IO.StreamReader(Filename)
-        Dim dser As New System.Xml.Serialization.XmlSerializer(GetType(DisplayProfileList))
-        Dim profileList As DisplayProfileList = CType(dser.Deserialize(fileReader), DisplayProfileList)
-        fileReader.Close()
-        Return profileList
+        Using fileReader As System.IO.StreamReader = New System.IO.StreamReader(Filename)
+            Dim dser As New System.Xml.Serialization.XmlSerializer(GetType(DisplayProfileList))
+            Dim profileList As DisplayProfileList = CType(dser.Deserialize(fileReader), DisplayProfileList)
+            fileReader.Close()
+            Return profileList
+        End Using
     End Function
 
     Public ReadOnly Property AllContainingItemTypes() As ReadOnlyCollection(Of Measurement.ItemTypes)
@@ -289,10 +291,10 @@ Public Class DisplayProfileList
     End Sub
 
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Dim newList As DisplayProfileList = DirectCast(Me.MemberwiseClone, DisplayProfileList)
+        Dim newList As New DisplayProfileList
 
-        For Each newProfile In newList.Items
-            newProfile = CType(newProfile.Clone, DisplayProfile)
+        For Each profile As DisplayProfile In Me.Items
+            newList.Add(CType(profile.Clone, DisplayProfile))
         Next
         Return newList
     End Function
