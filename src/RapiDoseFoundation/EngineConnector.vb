@@ -235,6 +235,7 @@ Public Class EngineConnector
                 Refresh()
             Else
                 _currentMeasurement = Nothing
+                Refresh()
             End If
         End Set
     End Property
