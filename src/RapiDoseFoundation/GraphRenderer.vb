@@ -518,7 +518,13 @@ Public Class GraphRenderer
     Private Sub RenderDataAsync(ByVal data As Object)
         Dim rdata As DataForRendering = DirectCast(data, DataForRendering)
         Dim localResult As List(Of TypedPathFigureCollection)
-        localResult = RenderData(rdata.ScreenSize, rdata.RenderOptions)
+        Try
+            localResult = RenderData(rdata.ScreenSize, rdata.RenderOptions)
+        Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is System.Collections.Generic.KeyNotFoundException
+            ' The data or the chief unit changed during the render, so this result is dropped.
+            rdata.Dispatcher.Invoke(Sub() RaiseEvent RenderingCanceled(Me, New EventArgs))
+            Exit Sub
+        End Try
         Try
             rdata.Dispatcher.Invoke(Sub() RaiseEvent RenderingFinished(Me, New RenderedData(localResult)))
         Catch ex As MissingMethodException
@@ -733,7 +739,7 @@ Public Class GraphRenderer
         'do d = dx - (Re - (Vmin - y))
         If ((_viewWindow.StartTime + x) < _globalMinTime) Then
             crash = CrashLocation.CrashLeft
-            x = _viewWindow.StartTime - _globalMinTime
+            x = _globalMinTime - _viewWindow.StartTime
         End If
         If ((_viewWindow.EndTime + x) > _globalMaxTime) Then
             crash = CrashLocation.CrashRight
