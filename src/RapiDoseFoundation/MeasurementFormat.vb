@@ -426,9 +426,8 @@ Public Class MeasurementFormat
                 ' which replaces the default built by New.
                 result.Items(aItem.Key) = CType(aItem.Value.Clone, MeasurementItemFormat)
             Else
-                ' Types the fresh instance lacks are added as the very object this instance holds,
-                ' without passing through Clone.
-                result.Items.Add(aItem.Key, aItem.Value)
+                ' Types the fresh instance lacks are added as a clone of this instance's format.
+                result.Items.Add(aItem.Key, CType(aItem.Value.Clone, MeasurementItemFormat))
             End If
         Next
         ' Points the result's typed fields at the cloned entries. Without it those fields would
