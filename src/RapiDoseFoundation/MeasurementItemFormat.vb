@@ -45,7 +45,7 @@ Public Class MeasurementItemFormat
         giga = +9
         mega = +6
         kilo = +3
-        deka = +2
+        deka = +1
         None = 0
         centi = -2
         milli = -3
@@ -152,6 +152,7 @@ Public Class MeasurementItemFormat
             Case FixScalings.giga : Return "G"
             Case FixScalings.mega : Return "M"
             Case FixScalings.kilo : Return "k"
+            Case FixScalings.deka : Return "da"
             Case FixScalings.centi : Return "c"
             Case FixScalings.milli : Return "m"
             Case FixScalings.micro : Return "µ"
