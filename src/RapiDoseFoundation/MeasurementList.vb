@@ -28,9 +28,13 @@ Public Class MeasurementList
     End Sub
 
     ''' <summary>
-    ''' MemberwiseClone makes a shallow copy, so the clone shares its measurements with this list.
+    ''' The clone is a shallow copy with its own item storage, so it shares its measurements with this list.
     ''' </summary>
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Return Me.MemberwiseClone
+        Dim c As New MeasurementList
+        For Each m As Measurement In Me
+            c.Items.Add(m)
+        Next
+        Return c
     End Function
 End Class
