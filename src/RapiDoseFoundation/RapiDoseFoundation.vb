@@ -325,9 +325,13 @@ Public Class MeasurementSession
 
     Private Shared Function FromXml(ByVal Filename As String) As MeasurementSession
         Dim reader As StreamReader = New StreamReader(Filename)
-        Dim xmlSerialise As XmlSerializer = New XmlSerializer(GetType(MeasurementSession))
-        Dim session As MeasurementSession = CType(xmlSerialise.Deserialize(reader), MeasurementSession)
-        reader.Close()
+        Dim session As MeasurementSession
+        Try
+            Dim xmlSerialise As XmlSerializer = New XmlSerializer(GetType(MeasurementSession))
+            session = CType(xmlSerialise.Deserialize(reader), MeasurementSession)
+        Finally
+            reader.Close()
+        End Try
 
         Dim myMeasurementItem As Measurement
         For Each myMeasurementItem In session.Items
