@@ -208,7 +208,6 @@ Public Class DisplayProfileList
         Using fileWriter As System.IO.StreamWriter = New System.IO.StreamWriter(Filename)
             Dim ser As New System.Xml.Serialization.XmlSerializer(GetType(DisplayProfileList))
             ser.Serialize(fileWriter, Me)
-            fileWriter.Close()
         End Using
     End Sub
 
@@ -219,9 +218,7 @@ Public Class DisplayProfileList
     Public Shared Function Deserialize(Filename As String) As DisplayProfileList
         Using fileReader As System.IO.StreamReader = New System.IO.StreamReader(Filename)
             Dim dser As New System.Xml.Serialization.XmlSerializer(GetType(DisplayProfileList))
-            Dim profileList As DisplayProfileList = CType(dser.Deserialize(fileReader), DisplayProfileList)
-            fileReader.Close()
-            Return profileList
+            Return CType(dser.Deserialize(fileReader), DisplayProfileList)
         End Using
     End Function
 
