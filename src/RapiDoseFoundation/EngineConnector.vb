@@ -231,12 +231,11 @@ Public Class EngineConnector
                 ' CurrentMeasurementChanged is raised for the new first item. The value must not
                 ' be Nothing, since Items is read right after the assignment.
                 _currentMeasurement = _myMeasurementSession.Items.First
-                'at this point all needed formatted measurement items are made  
-                Refresh()
             Else
                 _currentMeasurement = Nothing
-                Refresh()
             End If
+            'at this point all needed formatted measurement items are made  
+            Refresh()
         End Set
     End Property
 
