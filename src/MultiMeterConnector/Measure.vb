@@ -1,4 +1,4 @@
-Imports CyriVan
+﻿Imports CyriVan
 Imports System.Threading
 
 ''' <summary>
@@ -1113,11 +1113,13 @@ Public Class Measure
             If _parent.CurrentSession Is Nothing Then Exit Sub
 
             'check whether loop is stopped:
-            If TmpSession.SessionState = DoseSession.SessionStates.SessionStop And _
+            If _watchDogKill = False And _
+               TmpSession.SessionState = DoseSession.SessionStates.SessionStop And _
                TmpSession.LoopState = DoseSession.LoopStates.LoopInactive Then
                 ' A session that is stopped with an idle loop, without StopMeasuring, is
                 ' treated as a failure. The connection is dropped, state goes Offline,
-                ' MeasurementLoopFailure is raised and the thread ends.
+                ' MeasurementLoopFailure is raised and the thread ends. The kill flag is
+                ' read again after the sleep, as StopMeasuring sets it while this sleeps.
                 Try
                     _parent.CurrentSession.Stop()
                     _active = False
