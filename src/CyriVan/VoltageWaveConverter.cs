@@ -223,7 +223,7 @@ namespace CyriVan
 				}
 				
 				// The stop index must lie strictly below the sample count because interpolation
-				// and averaging may read the sample after it.
+				// may read the sample after it.
 				if (StopIndex>=width)
 				{
 				    throw new VoltageWaveConverterException("stop index error");
@@ -304,9 +304,10 @@ namespace CyriVan
 				                    else
 				                    {
 					                    ptemp = 0;
-					                    // The averaged range includes both ends; for a step of 2.5
-					                    // starting at 4.0 it covers samples 4 to 6, three values.
-					                    entryCount=(int) entryStep-(int) pos+1;
+					                    // The averaged range ends before the next entry's first
+					                    // sample; for a step of 2.5 starting at 4.0 it covers
+					                    // samples 4 and 5, two values.
+					                    entryCount=(int) entryStep-(int) pos;
                                         i = 0;
                                         if (i<entryCount) { 
                                             do

@@ -115,6 +115,10 @@ public class CyriVanTests : IDisposable
         Assert.True(VoltageWaveConverter.Convert(ref w, m, session, profile));
         Assert.Equal(7, w.get_ChannelMax(0), 2);
         Assert.Equal(10, w.get_ChannelScaleMax(0));
+        // Halving the curve averages each pair of samples, up to and including the last one.
+        int voltageLength = m.VoltageWaveLength;
+        Assert.True(VoltageWaveConverter.Convert(ref w, m, session, profile, voltageLength / 2, 0, voltageLength - 1));
+        Assert.Equal(7, w.get_ChannelMax(0), 2);
         Assert.Throws<RawWaveConverterException>(() => RawWaveConverter.Convert(ref w, null, session, profile, new[] { 3 }));
         Assert.Throws<VoltageWaveConverterException>(() => VoltageWaveConverter.Convert(ref w, m, session, profile, 10, 5, 6));
         session.Dispose();
