@@ -222,6 +222,9 @@ Public Class Wave
         ' value.
         Dim readFormat As WaveSerializationFormats = System.Enum.Parse(GetType(WaveSerializationFormats), _
                                       reader.ReadElementContentAsString)
+        ' Only a Waveform element with content has an end tag of its own. None writes no
+        ' Waveform, and an empty Text wave writes it self-closing.
+        Dim waveformHasEndElement As Boolean = reader.NodeType = XmlNodeType.Element AndAlso Not reader.IsEmptyElement
         Select Case readFormat
             Case WaveSerializationFormats.Binary
                 Dim bytesRead As Long
@@ -257,9 +260,9 @@ Public Class Wave
                 Loop
                 Me.Samples = Waveform.ToArray
         End Select
-        ' In the Binary and Text cases, this closes Waveform and the next line closes the
-        ' enclosing Wave element.
-        reader.ReadEndElement()
+        ' When Waveform has an end tag, this closes it and the next line closes the enclosing
+        ' Wave element.
+        If waveformHasEndElement Then reader.ReadEndElement()
         reader.ReadEndElement()
     End Sub
 

@@ -77,6 +77,10 @@ Public Class FoundationTests
         Next
         session.Items(1).UserComment.Value = "second"
         session.Items(0).Items.Remove(session.Items(0).UserSetkV)
+        ' A wave written without samples, and an empty one written as text, end where they began.
+        session.Items(0).Waves(0).WaveSerializationFormat = RapiDoseFoundation.Wave.WaveSerializationFormats.None
+        session.Items(0).Waves(1).WaveSerializationFormat = RapiDoseFoundation.Wave.WaveSerializationFormats.Text
+        session.Items(0).Waves(1).Samples = New Single() {}
         Assert.False(session.SessionIsSaved)
         Dim fileName = Path.GetTempFileName()
         session.SaveAs(fileName)
@@ -87,6 +91,7 @@ Public Class FoundationTests
         Assert.Equal({0.001, 0.003}, read.Items.Select(Function(m) CDbl(m.InternalDoseChannelDose.Value)))
         ' Items a file lacks are added with their defaults when it is read.
         Assert.Equal("", read.Items(0).UserSetkV.Value)
+        Assert.Empty(read.Items(0).Waves(1).Samples)
         Dim second = read.Items(1)
         Assert.Same(read.Items, second.ParentList)
         Assert.Equal("second", second.UserComment.Value)
