@@ -412,6 +412,9 @@ Public Class MeasurementFormatter
                             Return myFormattedMeasurementItem
                         End Try
                     End Try
+                    ' A rounding carry adds one digit in front of the point. For example, 999.96
+                    ' with 4 digits rounds to 10000, which is 1000.0 and so has 4 integer digits.
+                    If Math.Abs(BaseValueCorrected) >= 10 ^ SignificantDigitCount Then mySignificantDigitsNeeded += 1
 
                     Dim ResultStringBuilder As New Text.StringBuilder("")
                     Dim DecimalDigitCount As Integer = ItemFormat.DecimalDigitCount
@@ -424,13 +427,14 @@ Public Class MeasurementFormatter
 
                     Dim valueIsZero As Boolean = False
                     ' Below 1 the digits follow "0", the separator and zero padding. For example,
-                    ' 0.05 with 3 digits gives 500 and then "0.0500", with 4 decimals allowed.
-                    If Math.Abs(BaseValue) < 1 Then
+                    ' 0.05 with 3 digits gives 500 and then "0.0500", with 4 decimals allowed. A
+                    ' value that rounds up to 1 goes on to the branches below.
+                    If Math.Abs(BaseValue) < 1 And mySignificantDigitsNeeded < 1 Then
                         If BaseValue < 0 Then ResultStringBuilder.Append("-")
                         ResultStringBuilder.Append("0")
                         ResultStringBuilder.Append(Threading.Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator)
                         ResultStringBuilder.Append("0"c, myMaxDigitCount)
-                        ResultStringBuilder.Append(BaseValueString)
+                        ResultStringBuilder.Append(BaseValueString.Substring(myCorrection))
                         myResultExponent = SignificantDigitCount + myMaxDigitCount
                         valueIsZero = True
                     ElseIf myMaxDigitCount > BaseValueString.Length - myCorrection Then
