@@ -472,17 +472,16 @@ Public Class MeasurementExporter
         'Check preconditions if an
         If buffer Is Nothing Then Return
         'returns the Measurement items profile if null else it returns what is expected!
-        Dim itemProfile As DisplayProfileList = Me.CheckDisplayProfile(displayProfiles)
+        Dim itemProfile As DisplayProfileList = New DisplayProfileList(Me.CheckDisplayProfile(displayProfiles).ToArray)
         'clone the first profile
         itemProfile(0) = itemProfile(0).Clone
         'Now add PulseIndex and StartTime to the list if missing!
         'if not already in the list, add index and time as first items
 
         If itemProfile(0).FieldsContainItemType(Measurement.ItemTypes.index) = False Then itemProfile(0).Fields.Add(New DisplayProfileItem With {.ItemType = Measurement.ItemTypes.index})
-        ' Before this, the first profile was replaced by its clone in the list itself; index
-        ' and StartTime are then appended after its existing fields. When a list is passed in,
-        ' the caller's list holds that clone afterwards. index is read back below for the
-        ' heading of each measurement.
+        ' Before this, the first profile was replaced by its clone in a copy of the list; index
+        ' and StartTime are then appended after its existing fields. A list passed in stays as
+        ' it was. index is read back below for the heading of each measurement.
         If itemProfile(0).FieldsContainItemType(Measurement.ItemTypes.StartTime) = False Then itemProfile(0).Fields.Add(New DisplayProfileItem With {.ItemType = Measurement.ItemTypes.StartTime})
 
         Dim formattedMeasurementItems As Dictionary(Of Measurement, FormattedMeasurementItemList) = FormatMeasurements(itemProfile)
