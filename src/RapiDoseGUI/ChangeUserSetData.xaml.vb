@@ -167,41 +167,27 @@ Public Class ChangeUserSetData
     ' Moving focus ends the edit in a text box, so pending text goes through its setter before the
     ' restore below.
     ButtonCancel.Focus()
-    ' A field that was never set through its property has no saved copy and is cleared instead.
+    ' A field that was never set through its property has no saved copy and is left as it is.
     If _orgKv IsNot Nothing Then
       _measurement.UserSetkV = _orgKv
-    Else
-      _measurement.UserSetkV.Value = ""
     End If
     If _orgMa IsNot Nothing Then
       _measurement.UserSetmA = _orgMa
-    Else
-      _measurement.UserSetmA.Value = ""
     End If
     If _orgMas IsNot Nothing Then
       _measurement.UserSetmAs = _orgMas
-    Else
-      _measurement.UserSetmAs.Value = ""
     End If
     If _orgTime IsNot Nothing Then
       _measurement.UserSetTime = _orgTime
-    Else
-      _measurement.UserSetTime.Value = ""
     End If
     If _orgSsd IsNot Nothing Then
       _measurement.UserSetSSD = _orgSsd
-    Else
-      _measurement.UserSetSSD.Value = ""
     End If
     If _orgLocation IsNot Nothing Then
       _measurement.UserLocation = _orgLocation
-    Else
-      _measurement.UserLocation.Value = ""
     End If
     If _orgComment IsNot Nothing Then
       _measurement.UserComment = _orgComment
-    Else
-      _measurement.UserComment.Value = ""
     End If
     DialogResult = False
     ' Raised after the restore, so listeners see the restored values.
