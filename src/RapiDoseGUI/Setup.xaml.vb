@@ -374,7 +374,14 @@ Partial Public Class Setup
     ''' Reload discards unsaved edits in every tab bound to My.Settings, not just this one.
     ''' </summary>
     Private Sub ButtonCancel_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles ButtonCancel.Click
+        ' The controls stay bound to the shown SingleSetting objects, so the stored values are
+        ' copied back into them.
+        Dim shownSettings As ApplicationSettings = My.Settings.ApplicationSettings
         My.Settings.Reload()
+        For Each storedSetting As SingleSetting In My.Settings.ApplicationSettings
+            shownSettings(storedSetting.Key).Value = storedSetting.Value
+        Next
+        My.Settings.ApplicationSettings = shownSettings
         TabControlSetup.SelectedIndex = 0
 
     End Sub
@@ -495,7 +502,8 @@ Partial Public Class Setup
     ''' is reconnected.
     ''' </summary>
     Private Sub RenewMeasurement()
-        If Measurement.MeasurementConnector.Engine.MeasurementIsActive Then
+        If Measurement IsNot Nothing AndAlso Measurement.MeasurementConnector IsNot Nothing AndAlso _
+           Measurement.MeasurementConnector.Engine.MeasurementIsActive Then
             If _measurementHasToBeRenewed Then
                 Measurement.MeasurementConnector.Engine.StopMeasurement()
                 Measurement.MeasurementConnector.Engine.Disconnect()
