@@ -662,7 +662,8 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
 
         ' In-place update path. It runs only when the same profile object is shown again, the grid
         ' already holds viewers, the view is visible, the big view is not open, and the field
-        ' count matches the last rebuild. Otherwise the grid is rebuilt below.
+        ' count matches the last rebuild. A new profile or a changed field count rebuilds the grid
+        ' below.
         If Not _oldProfile Is Nothing AndAlso _oldProfile Is Profile AndAlso Me.MainProfilGrid.Children.Count <> 0 Then
 
             If Me.IsVisible AndAlso Not _bigViewIsShowing AndAlso _numberOfFields = view.Count Then
@@ -694,7 +695,7 @@ Public Class Measurement_ProfilView : Inherits Measurement_AbstractView
 
 
         ' repainting...
-        If Me.MainProfilGrid Is Nothing OrElse Me.MainProfilGrid.Children.Count = 0 OrElse _oldProfile Is Nothing OrElse _oldProfile IsNot Profile Then
+        If Me.MainProfilGrid Is Nothing OrElse Me.MainProfilGrid.Children.Count = 0 OrElse _oldProfile Is Nothing OrElse _oldProfile IsNot Profile OrElse _numberOfFields <> view.Count Then
 
 
             Me.MainProfilGrid.Children.Clear()
@@ -820,7 +821,8 @@ endIt:
     Private Sub UpdateMeasurementSwitcherLabel()
         Dim i As Integer
         Dim c As Integer
-        If Not ParentWPFMeasurement.MeasurementConnector Is Nothing Then
+        If Not ParentWPFMeasurement.MeasurementConnector Is Nothing AndAlso _
+           Not ParentWPFMeasurement.MeasurementConnector.MyMeasurementSession Is Nothing Then
             ' IndexOf returns -1 when the current measurement is not found, so the position then
             ' shows as 0.
             i = Me.ParentWPFMeasurement.MeasurementConnector.MyMeasurementSession.Items.IndexOf(Me.ParentWPFMeasurement.MeasurementConnector.CurrentMeasurement) + 1
