@@ -1,4 +1,4 @@
-﻿Imports CyriVan
+Imports CyriVan
 Imports System.Threading
 
 ''' <summary>
